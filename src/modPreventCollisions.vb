@@ -1,0 +1,139 @@
+Namespace TorreRio
+Module modPreventCollisions
+
+
+    Public Class classObstacleMoving
+
+        ''' <summary>
+        ''' Polling loop that runs until boolShutDown. While a forward or XY drive is under way it
+        ''' checks about every 100 ms whether an obstacle lies closer than the target and raises
+        ''' evntCollisionPredicted if so.
+        ''' </summary>
+        Public Sub subPreventCollisions()
+
+            Dim intPreventCollisionMoveCounter As Short
+            Dim sngFD As Single
+            Dim sng40_INCHES As Single
+            Dim sng6_INCHES As Single
+            Dim tbpObstacleAdjustedTarget As typeBotPose
+            Dim trvObstacleVector As typeRangeVector
+            Dim sngCurrentDistanceToTarget As Single
+            Dim boolLocalizationPerformed As Boolean
+
+
+            Try
+
+                'At any moment the bot could be bumped into abruptly and changed in angle
+
+                sng40_INCHES = sngfortyInches * sngBotLinearVelocity / 50
+                ' Both thresholds scale with sngBotLinearVelocity relative to 50. At the default
+                ' 20, forty inches becomes 16 inches and six inches becomes 2.4 inches, in map
+                ' units.
+                sng6_INCHES = sngSixInches * sngBotLinearVelocity / 50
+
+                intPreventCollisionMoveCounter = 0
+                ' typeBotPose is a Structure, so this is a copy. Advancing it below never moves
+                ' tbpBotPose itself.
+                tbpObstacleAdjustedTarget = tbpBotPose
+                sngFD = 0
+                boolLocalizationPerformed = False
+
+                Do Until boolShutDown
+
+                    'This loop runs while the bot is driving to a destination
+                    Do While boolBotIsMoving And boolDrivingToDestination And boolSimulatedMovement = False And boolStop = False
+
+                        intPreventCollisionMoveCounter = intPreventCollisionMoveCounter + 1
+
+                        ' Turns are never checked; only straight and XY moves are.
+                        If strTypeOfMove = "Fwd" Or strTypeOfMove = "XY" Then
+
+                            'Localize the test, but do not affect the Odometry
+
+                            tbpObstacleAdjustedTarget = ftnLocalizeUsingDeadReckoning(tbpObstacleAdjustedTarget, 0, tbpTargetPoseGlobal)
+
+                            sngCurrentDistanceToTarget = ftnDistanceBetweenLocations(tbpTargetPoseGlobal.Location, tbpObstacleAdjustedTarget.Location)
+
+                            ' Within the scaled six inches of the target, no obstacle check is
+                            ' made, so arriving is never reported as a collision.
+                            If sngCurrentDistanceToTarget > sng6_INCHES Then
+
+                                trvObstacleVector = ftnObstacleVectorTop(tbpObstacleAdjustedTarget, strTypeOfMove, tbpTargetPoseGlobal)
+
+
+                                sngFD = ftnObstacleForwardDistance(trvObstacleVector)
+
+                                'Get the point of interception between the Targets and the Obstacles
+
+                                'The forward distance is less than the distance to the target, and a collision will occur
+
+                                If (sngFD < sngCurrentDistanceToTarget) And sngFD < sng40_INCHES And sngCurrentDistanceToTarget > sng6_INCHES _
+                                    And boolBotIsMoving Then
+
+                                    ' Handlers run synchronously on this thread before the logging
+                                    ' and wait below.
+                                    RaiseEvent evntCollisionPredicted()
+                                    subDoEventsOnMainThread()
+                                    ' After one prediction this thread blocks until the bot stops
+                                    ' or a stop is given, so one approach raises the event once.
+                                    Threading.Thread.Sleep(100)
+
+                                    frmDebug.subWriteLogs(Color.Black, " /// Collision Predicted: Range = " + CStr(trvObstacleVector.sngRange) _
+                                               + " at " + CStr(trvObstacleVector.sngAngle) + " degrees.")
+
+                                    'Wait until the bot stops or the stop command is given
+                                    Do While boolBotIsMoving And boolStop = False
+                                        Threading.Thread.Sleep(100)
+                                    Loop
+
+                                    Threading.Thread.Sleep(100)
+                                End If
+
+
+
+
+                            End If      '  sngCurrentDistanceToTarget > sng6_INCHES
+
+                        End If  'strTypeOfMove = "Fwd"...
+
+                        Threading.Thread.Sleep(100)
+                    Loop
+
+                    ' The check count is reported only for forward moves, and only with obstacle
+                    ' debugging on.
+                    If intPreventCollisionMoveCounter > 0 And strTypeOfMove = "Fwd" Then
+                        If boolDebugObstacle Then
+                            frmDebug.subWriteLogs(Color.Black, "        (Checked for Obstacles " &
+                                    CStr(intPreventCollisionMoveCounter) & " times)")
+                        End If
+                    End If
+
+                    ' Reset so each count covers a single drive.
+                    intPreventCollisionMoveCounter = 0
+
+                    ' Slower idle poll while no drive is active.
+                    Threading.Thread.Sleep(250)
+
+                Loop
+
+            Catch exceptError As Exception
+
+                ' Any exception leaves the outer loop, so checking ends until this sub is called
+                ' again.
+                frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subPreventCollisions")
+
+            End Try
+
+        End Sub
+
+
+        ''' <summary>
+        ''' Raised on the collision-checking thread, not the UI thread.
+        ''' </summary>
+        Event evntCollisionPredicted()
+
+    End Class
+
+
+End Module
+End Namespace
