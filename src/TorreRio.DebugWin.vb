@@ -2,6 +2,7 @@ Namespace TorreRio
 Public Class frmDebug
 
     Dim strCouldntWrite As String = ""
+    Friend WithEvents timerDebug As New System.Windows.Forms.Timer
     Sub New()
         InitializeComponent()
     End Sub
@@ -10,7 +11,7 @@ Public Class frmDebug
         On Error Resume Next
         Me.Visible = False
         boolViewDebug = False
-        TorreRioClass.subRedraw(tbpBotPose)
+        frmTorreRioTop.subRedraw(tbpBotPose)
         ' Close raises FormClosing, so the hide and redraw steps run a second time.
         Me.Close()
 
@@ -19,7 +20,7 @@ Public Class frmDebug
         On Error Resume Next
         Me.Visible = False
         boolViewDebug = False
-        TorreRioClass.subRedraw(tbpBotPose)
+        frmTorreRioTop.subRedraw(tbpBotPose)
 
     End Sub
     Private Sub Got_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Paint
@@ -110,14 +111,14 @@ Public Class frmDebug
         End If
     End Sub
     Private Sub frmDebug_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Call TorreRioClass.subRedraw(tbpBotPose)
+        Call frmTorreRioTop.subRedraw(tbpBotPose)
     End Sub
     Sub subWriteMoveStartLogFile(ByVal strCommand As String, ByVal tbpTargetPose As typeBotPose)
         Dim strHeading As String
         Try
-            ' Only runs on the thread of TorreRioClass. This writes to the file only and not to
+            ' Only runs on the thread of frmTorreRioTop. This writes to the file only and not to
             ' the window.
-            If Not TorreRioClass.InvokeRequired And boolLogFileEnable Then
+            If Not frmTorreRioTop.InvokeRequired And boolLogFileEnable Then
                 ' Six blank lines separate each drive in the file.
                 strHeading = vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf
                 strHeading = strHeading & "===========  " & intDrivingSequenceNumber & " - " & Now() & "  =================================================" & vbCrLf
@@ -137,7 +138,7 @@ Public Class frmDebug
     End Sub
     Sub subWriteStrToLogFile(ByVal strToWrite As String)
         Try
-            If Not TorreRioClass.InvokeRequired And boolLogFileEnable Then
+            If Not frmTorreRioTop.InvokeRequired And boolLogFileEnable Then
 
                 ' Text left over from failed writes goes in front of the new text.
                 strToWrite = strCouldntWrite & strToWrite
@@ -157,7 +158,7 @@ Public Class frmDebug
         Try
             ' While the window is hidden, messages are not shown, but subWriteLogs still writes
             ' them to the file.
-            If Not TorreRioClass.InvokeRequired AndAlso Me.Visible Then
+            If Not frmTorreRioTop.InvokeRequired AndAlso Me.Visible Then
 
                 Dim i As Integer
                 If InStr(strtext, vbCrLf) Then
@@ -189,11 +190,11 @@ Public Class frmDebug
     Sub subWriteLogs(ByVal colFont As Color, ByVal strtext As String)
 
         Try
-            ' Calls from other threads are marshalled to the thread of TorreRioClass with a
+            ' Calls from other threads are marshalled to the thread of frmTorreRioTop with a
             ' blocking Invoke, and then take the Else branch.
-            If TorreRioClass.InvokeRequired Then
+            If frmTorreRioTop.InvokeRequired Then
                 Dim d As New DelegateWriteLogs(AddressOf Me.subWriteLogs)
-                TorreRioClass.Invoke(d, New Object() {colFont, strtext})
+                frmTorreRioTop.Invoke(d, New Object() {colFont, strtext})
             Else
                 ' When the log file is disabled, nothing is shown in the window either.
                 If boolLogFileEnable Then
@@ -205,6 +206,9 @@ Public Class frmDebug
             Call subWriteLogs(Color.Green, " EXCEPTION in subWriteLogs")
         End Try
 
+    End Sub
+    Sub subWriteLogs(ByVal strtext As String)
+        subWriteLogs(Color.Black, strtext)
     End Sub
     Sub subWriteFinishedMessage()
         Try
@@ -234,7 +238,7 @@ Public Class frmDebug
         Try
             ' Calls from other threads write nothing here, even though subWriteLogs could marshal
             ' them.
-            If Not TorreRioClass.InvokeRequired Then
+            If Not frmTorreRioTop.InvokeRequired Then
                 Me.subWriteLogs(Color.Green, " ****** " & strIdentify & " = " & tbpWritePose.Location.X & _
                                 ", " & tbpWritePose.Location.Y & " +/- " & tbpWritePose.LocationUncertainty.X & _
                                 ", " & tbpWritePose.LocationUncertainty.Y & " at " & tbpWritePose.Orientation & _
@@ -243,6 +247,14 @@ Public Class frmDebug
         Catch exc As Exception
             Call subWriteLogs(Color.Green, " EXCEPTION in WritePose")
         End Try
+    End Sub
+
+    Sub subWriteShortPose(ByVal strIdentify As String, ByVal tbpWritePose As typeBotPose)
+        subWriteLogs(strIdentify & " = " & tbpWritePose.Location.X & ", " & tbpWritePose.Location.Y & " at " & tbpWritePose.Orientation)
+    End Sub
+
+    Sub subWriteCoordinate(ByVal strIdentify As String, ByVal tmcWriteCoordinate As typeMapCoordinate)
+        subWriteLogs(strIdentify & " = " & tmcWriteCoordinate.X & ", " & tmcWriteCoordinate.Y)
     End Sub
 End Class
 End Namespace

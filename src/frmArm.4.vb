@@ -5,8 +5,6 @@ Partial Public Class frmArm
 #Region " Declarations "
 
 #Region " --------------------------------------------------------------  PUBLIC  " 
-    Public intShoulderBaseZ_mm As Integer
-    Public sngArmElbowSpringFactor As Single
 
 #End Region
 

@@ -9,7 +9,6 @@ Partial Public Class frmArm
     '                                                ARM PARAMETERS
     '----------------------------------------------------------------------------------------------------------------
 
-    Private Const constArmLength_mm As Integer = 382
 
     '(For wrist rotation purposes, there must be no change in force of grip - ie zero torque limit, and no forward motion)
 

@@ -8,8 +8,6 @@ Namespace TorreRio
 Partial Public Class frmArm
     Inherits System.Windows.Forms.Form
 
-    Private sngElbowDeflection As Single
-    Private Const constMoving As Integer = &H2E ' GOAL_ACCELERATION = 44 &H2C, GOAL_POSITION = 30 &H1E, TORQUE_ENABLE = 24 &H18, MOVING = 46 &H2E
 #Region "Initialization - close and dispose methods"
     Public Sub subLiftUp(ByRef sngDistance_mm As Single)
         Dim tpcGripperEnd As typePointCoordinate

@@ -4,9 +4,7 @@ Namespace TorreRio
 Partial Public Class frmArm
     Inherits Form
 
-    Public Const BROADCAST_ID As Integer = &HFE
 
-    Delegate Sub DelegateCloseGripper()
     Function ftnCloseGripper() As Boolean
         Try
             If Me.InvokeRequired Then
@@ -42,7 +40,6 @@ Partial Public Class frmArm
         End Try
     End Function
 
-    Delegate Sub DelegateOpenGripper()
     Sub subOpenGripper()
 
         Try
@@ -207,7 +204,6 @@ Partial Public Class frmArm
         Call subReleaseArmAccess()
     End Sub
 
-    Delegate Sub DelegateDeliverObject(intObjectNumber As Integer)
     Function ftnDeliverObject(intObjectNumber As Integer) As Boolean
 
         Try
@@ -257,7 +253,6 @@ Partial Public Class frmArm
         End Try
     End Function
 
-    Delegate Sub DelegateDeliverfromFridge(intObjectNumber As Integer)
     Sub subDeliverFromFridge(intObjectNumber As Integer)
 
         Try

@@ -124,7 +124,7 @@ Public Class frmCompass
 
             ' No update while the bot moves or while the user is editing the orientation control.
             If boolCompassAttached And Not boolBotIsMoving And _
-                Not TorreRioClass.updnOrientation.Focused Then
+                Not frmTorreRioTop.updnOrientation.Focused Then
                 Me.Refresh()
                 Dim shtOrientation As Short = Int(ftnConvertTo360(90 - intCompassOrientation - intCompassOrientationOffset))
 
@@ -134,7 +134,7 @@ Public Class frmCompass
                 If boolSlam Then
                     tbpBotPose.Orientation = shtOrientation
                     tbpBotPose.OrientationUncertainty = 16
-                    TorreRioClass.subUpdateAllText(tbpBotPose)
+                    frmTorreRioTop.subUpdateAllText(tbpBotPose)
                     subDrawBot(tbpBotPose)
 
                 ElseIf Not boolDrivingToDestination And _
@@ -145,7 +145,7 @@ Public Class frmCompass
                         tbpBotPose.OrientationUncertainty = 30
                         tbpBotPose.Orientation = shtOrientation
 
-                        TorreRioClass.subUpdateAllText(tbpBotPose)
+                        frmTorreRioTop.subUpdateAllText(tbpBotPose)
                         subDrawBot(tbpBotPose)
 
                     ElseIf tbpBotPose.OrientationUncertainty >= 16 And _
@@ -153,7 +153,7 @@ Public Class frmCompass
                         tbpBotPose.OrientationUncertainty = 16
                         tbpBotPose.Orientation = shtOrientation
 
-                        TorreRioClass.subUpdateAllText(tbpBotPose)
+                        frmTorreRioTop.subUpdateAllText(tbpBotPose)
                         subDrawBot(tbpBotPose)
 
                     End If
@@ -173,7 +173,7 @@ Public Class frmCompass
         On Error Resume Next
         frmSpatial.spatial_Detach(sender, e)
         boolCompassAttached = False
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
 
     End Sub
 

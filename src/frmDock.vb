@@ -90,7 +90,7 @@ Public Class frmDock
         DialogResult = Windows.Forms.DialogResult.OK
         ' Hiding the form before the redraw keeps the dialog out of the refreshed view.
         Me.Visible = False
-        TorreRioClass.subRedraw(tbpBotPose)
+        frmTorreRioTop.subRedraw(tbpBotPose)
         Me.Close()
     End Sub
     '   *****   Cancel_Button_Click   **************************************************************************************************     Cancel_Button_Click
@@ -99,13 +99,13 @@ Public Class frmDock
         Me.Close()
         ' The handlers above write the shared settings as soon as a control changes. Reloading the
         ' saved settings is what undoes those edits on Cancel.
-        TorreRioClass.mnuLoadSettings_Click(modPublicDeclarations.tlmLandMarkArray, e)
+        frmTorreRioTop.mnuLoadSettings_Click(modPublicDeclarations.tlmLandMarkArray, e)
     End Sub
     '*****   Exit_Click   ***************************************************************************************************************     Exit_Click
     Private Sub Exit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.FormClosing
         ' This handles FormClosing, so it runs on every close, including after OK and Cancel.
         Me.Visible = False
-        TorreRioClass.subRedraw(tbpBotPose)
+        frmTorreRioTop.subRedraw(tbpBotPose)
     End Sub
 #End Region
 
@@ -152,11 +152,11 @@ Public Class frmDock
                 tbpBotPose.Location = tmcDock
                 ' Form controls are updated only when already on the UI thread. Otherwise they are
                 ' skipped, while the spoken phrase still plays.
-                If TorreRioClass.InvokeRequired = False Then
+                If frmTorreRioTop.InvokeRequired = False Then
                     frmDebug.subWriteFinishedMessage()
-                    TorreRioClass.StatusDriving.ForeColor = Color.Black
+                    frmTorreRioTop.StatusDriving.ForeColor = Color.Black
                     strStatusDriving = "DOCKED"
-                    TorreRioClass.mnuDock.Checked = False
+                    frmTorreRioTop.mnuDock.Checked = False
                 End If
                 ftnSendCommand("play phraseA 'Docking Completed.'")
 
@@ -166,14 +166,14 @@ Public Class frmDock
                 boolDocked = True
             ElseIf boolStop Then
                 boolDocked = False
-                TorreRioClass.mnuDock.Checked = False
+                frmTorreRioTop.mnuDock.Checked = False
                 ftnSendCommand("play phrase 'By your command.'")
             Else
                 boolDocked = False
-                TorreRioClass.mnuDock.Checked = False
+                frmTorreRioTop.mnuDock.Checked = False
                 ftnSendCommand("play phraseA 'Docking Failed.'")
             End If
-            TorreRioClass.subRedraw(tbpBotPose)
+            frmTorreRioTop.subRedraw(tbpBotPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subDock")
         End Try
@@ -211,7 +211,7 @@ Public Class frmDock
                 intMovementsSinceLocalization = 99
                 tbpBotPose = ftnPostMovement(tbpBotPose, "Fwd", tbpBotPose, tbpBotPoseClone)
                 boolDocked = False
-                TorreRioClass.mnuDock.Checked = False
+                frmTorreRioTop.mnuDock.Checked = False
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subUnDock")

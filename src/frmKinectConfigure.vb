@@ -63,11 +63,11 @@ Public Class frmKinectConfigure
                 frmRangeFinder.subGetRangerReadings()
                 ' Waits at most one second for fresh vectors, then draws whatever is there.
                 evntVectorsAreFresh.WaitOne(1000)
-                TorreRioClass.subRedraw(tbpBotPose)
+                frmTorreRioTop.subRedraw(tbpBotPose)
                 subDrawScanVectors(tbpBotPose, True)
             End While
             If Not Me.Visible Then Me.chkContinuous.Checked = False
-            TorreRioClass.subRedraw(tbpBotPose)
+            frmTorreRioTop.subRedraw(tbpBotPose)
         End If
     End Sub
 
@@ -92,11 +92,11 @@ Public Class frmKinectConfigure
         Dim tbpSavedPose As typeBotPose = tbpBotPose
         Dim tlmSavedLandMarks(128) As typeLandMark
         tlmSavedLandMarks = tlmLandMarkArray
-        Call TorreRioClass.mnuLoadSettings_Click(trfRangeFinders, e)
+        Call frmTorreRioTop.mnuLoadSettings_Click(trfRangeFinders, e)
         tbpBotPose = tbpSavedPose
         tlmLandMarkArray = tlmSavedLandMarks
         strStatusDriving = ""
-        Call TorreRioClass.subRedraw(tbpBotPose)
+        Call frmTorreRioTop.subRedraw(tbpBotPose)
         Me.Close()
     End Sub
 
@@ -108,7 +108,7 @@ Public Class frmKinectConfigure
         Me.Visible = False
         On Error Resume Next
         strStatusDriving = ""
-        Call TorreRioClass.subRedraw(tbpBotPose)
+        Call frmTorreRioTop.subRedraw(tbpBotPose)
         subCalculateKinectBeamAngles()
         subCalculateKinectCoefficients()
         Me.Close()

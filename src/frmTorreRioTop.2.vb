@@ -338,7 +338,7 @@ Partial Public Class frmTorreRioTop
                     ' In SLAM mode the existing particles are kept, shifted above, and are not
                     ' re-created.
                     If boolSlam = False Then subInitParticles(tbpBotPose)
-                    boolDocked = ftnLocationsEqual(tbpBotPose.Location, tmcDock)
+                    boolDocked = ftnMapLocationsEqual(tbpBotPose.Location, tmcDock)
 
                     boolPlacementActive = True 'Movement of object on map is now active
 

@@ -277,7 +277,7 @@ Partial Public Class frmTorreRioTop
 
                 ' Every tick after the first comes at 60 second intervals.
                 timerWatchDog.Interval = 60000
-                boolDocked = ftnLocationsEqual(tbpBotPose.Location, tmcDock) And boolDrivingToDestination = False
+                boolDocked = ftnMapLocationsEqual(tbpBotPose.Location, tmcDock) And boolDrivingToDestination = False
                 ' The laser is switched off only when docked and no SLAM, continuous scan,
                 ' localization, guard mode or motion needs scans.
                 If boolDocked = True And boolSlam = False And classScanner.chkContinuous.Checked = False And boolLocalizationInProgress = False And boolGuardMode = False And tmiMoveInfo.boolBotIsMoving = False Then subUrgLaserOff()

@@ -204,7 +204,7 @@ Partial Public Class frmTorreRioTop
             subResizeMap()
 
             ' Starting on the dock spot counts as docked, and the laser is then switched off.
-            boolDocked = ftnLocationsEqual(tbpBotPose.Location, tmcDock)
+            boolDocked = ftnMapLocationsEqual(tbpBotPose.Location, tmcDock)
             If boolDocked Then subUrgLaserOff()
 
             subDrawBot(tbpBotPose, tbpBotPose.Location)

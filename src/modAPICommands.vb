@@ -15,7 +15,7 @@ Module modAPICommands
         '
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         On Error Resume Next
-        If TorreRioClass.InvokeRequired Then
+        If frmTorreRioTop.InvokeRequired Then
             ' do nothing
         Else
             If boolDebugAPI_IF Then
@@ -56,7 +56,7 @@ Module modAPICommands
             ElseIf strSplit(0) = "set" And strSplit(1) = "diameter" And Val(strSplit(2)) > 0 Then
                 sngBotDiameter = CSng(Val(strSplit(2)))
                 sngBotRadius = sngBotDiameter / 2
-                TorreRioClass.subAPI_Redraw()
+                frmTorreRioTop.subAPI_Redraw()
                 subConvertMapToArray()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "ltime" And Val(strSplit(2)) > 0 Then
@@ -67,14 +67,14 @@ Module modAPICommands
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "units" And (strSplit(2) = "inch" Or strSplit(2) = "cm") Then
                 strUnits = strSplit(2)
-                CType(TorreRioClass.mnuMapUnits, ToolStripControlHost).Text = strUnits
-                TorreRioClass.subRecalculatePreDefinedDistances()
+                CType(frmTorreRioTop.mnuMapUnits, ToolStripControlHost).Text = strUnits
+                subRecalculateVariables()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "offset" And Val(strSplit(2)) > 0 Then
                 sngCameraOffset = CSng(Val(strSplit(2)))
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "simulated" And (strSplit(2) = "true" Or strSplit(2) = "false") Then
-                TorreRioClass.mnuSimulatedMovement.Checked = CBool(strSplit(2))
+                frmTorreRioTop.mnuSimulatedMovement.Checked = CBool(strSplit(2))
                 boolSimulatedMovement = CBool(strSplit(2))
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "velocity" Then
@@ -95,7 +95,7 @@ Module modAPICommands
                 If Val(CDbl(strSplit(5)) >= 0) Then tbpBotPose.LocationUncertainty.Y = CShort(Int(Val(strSplit(5))))
                 If Val(CDbl(strSplit(6)) >= 0) Then tbpBotPose.Orientation = CShort(Int(Val(strSplit(6))))
                 If Val(CDbl(strSplit(7)) >= 0) Then tbpBotPose.OrientationUncertainty = CShort(Int(Val(strSplit(7))))
-                TorreRioClass.subAPI_Redraw()
+                frmTorreRioTop.subAPI_Redraw()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "ranger" Then
                 If Val(strSplit(2)) >= 0 And Val(strSplit(2)) <= UBound(trfRangeFinders) And Val(strSplit(3)) >= 0 Then
@@ -120,7 +120,7 @@ Module modAPICommands
                 If boolSlam = True Then
                     tbpBotPose.Orientation = intApiOrientation
                     tbpBotPose.OrientationUncertainty = intApiUncertainty
-                    If boolBotIsMoving = False And TorreRioClass.updnOrientation.Focused = False Then TorreRioClass.subUpdateAllText(tbpBotPose)
+                    If boolBotIsMoving = False And frmTorreRioTop.updnOrientation.Focused = False Then frmTorreRioTop.subUpdateAllText(tbpBotPose)
                     subDrawBot(tbpBotPose)
                 End If
                 If boolDrivingToDestination = False Then
@@ -128,7 +128,7 @@ Module modAPICommands
                         If intApiUncertainty <= tbpBotPose.OrientationUncertainty Then
                             tbpBotPose.OrientationUncertainty = intApiUncertainty
                             tbpBotPose.Orientation = intApiOrientation
-                            If boolBotIsMoving = False And TorreRioClass.updnOrientation.Focused = False Then TorreRioClass.subUpdateAllText(tbpBotPose)
+                            If boolBotIsMoving = False And frmTorreRioTop.updnOrientation.Focused = False Then frmTorreRioTop.subUpdateAllText(tbpBotPose)
                         End If
                     End If
                 End If
@@ -139,7 +139,7 @@ Module modAPICommands
                 If boolSlam = True Then
                     tbpBotPose.Orientation = intApiOrientation
                     tbpBotPose.OrientationUncertainty = Min(intApiUncertainty, tbpBotPose.OrientationUncertainty)
-                    If boolBotIsMoving = False Then TorreRioClass.subUpdateAllText(tbpBotPose)
+                    If boolBotIsMoving = False Then frmTorreRioTop.subUpdateAllText(tbpBotPose)
                     subDrawBot(tbpBotPose)
                 End If
                 If boolDrivingToDestination = False Then
@@ -154,7 +154,7 @@ Module modAPICommands
             ElseIf strSplit(0) = "set" And strSplit(1) = "laptop_battery" Then
                 If Val(CDbl(strSplit(2)) >= 0) Then
                     sngLaptopBatteryPercent = CSng(Int(Val(strSplit(2)) * 100))
-                    TorreRioClass.subUpdateAllText(tbpBotPose)
+                    frmTorreRioTop.subUpdateAllText(tbpBotPose)
                 End If
                 strAPIMessage = "OK"
             ElseIf strSplit(1) = "destination" Then
@@ -172,12 +172,12 @@ Module modAPICommands
                     frmDebug.subWriteLogs(Color.Black, "  ")
                     frmDebug.subWriteLogs(Color.Black, "  ")
                 End If
-                TorreRioClass.subAPI_Redraw()
+                frmTorreRioTop.subAPI_Redraw()
                 subDriveToDestination_Top(tmcDestination)
                 strAPIMessage = "OK"
 
             ElseIf strSplit(0) = "dock" Then
-                TorreRioClass.mnuDock.Checked = True
+                frmTorreRioTop.mnuDock.Checked = True
                 frmDock.subDock()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "localize" Then
@@ -190,7 +190,7 @@ Module modAPICommands
                 tbpBotPose = ftnBotStop(tbpBotPose)
                 boolPoseConfirmedAfterCollision = False
                 boolDock = False
-                TorreRioClass.subAPI_Redraw()
+                frmTorreRioTop.subAPI_Redraw()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "bumper" Then
                 Select Case strSplit(1)
@@ -202,14 +202,14 @@ Module modAPICommands
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "load" And strSplit(1) = "settings" And Dir(strSplit(2)) <> "" Then
                 LoadSettings(strSplit(2))
-                TorreRioClass.subAPI_Redraw()
+                frmTorreRioTop.subAPI_Redraw()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "load" And strSplit(1) = "map" And Dir(strSplit(2)) <> "" Then
-                TorreRioClass.subOpenMap(strSplit(2))
-                TorreRioClass.subAPI_Redraw()
+                frmTorreRioTop.subOpenMap(strSplit(2))
+                frmTorreRioTop.subAPI_Redraw()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "save" And strSplit(1) = "settings" Then
-                TorreRioClass.mnuSaveSettings_Click(tlmLandMarkArray, Nothing)
+                frmTorreRioTop.mnuSaveSettings_Click(tlmLandMarkArray, Nothing)
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "get" And strSplit(1) = "pose" Then
                 strAPIMessage = "POSE = " & CShort(tbpBotPose.Location.X) & " " & CShort(tbpBotPose.Location.Y) & " " & CShort(tbpBotPose.LocationUncertainty.X) & " " & CShort(tbpBotPose.LocationUncertainty.Y) & " " & CShort(tbpBotPose.Orientation) & " " & CShort(tbpBotPose.OrientationUncertainty) & vbCrLf

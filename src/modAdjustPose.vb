@@ -26,11 +26,11 @@ Module modAdjustPose ' adjust pose based on final robot coordinates and orientat
             ' Start driving
             ftnAdjustPose = tbpEstimatedPose
 
-            frmDebug.subWritePose(vbNewLine & ftnElapsedTimeS() & " ====================  Adjust Pose To ", tbpDestination)
+            frmDebug.WritePose(vbNewLine & ftnElapsedTimeS() & " ====================  Adjust Pose To ", tbpDestination)
             strStatusDriving = "Pose Adjustment"
 
 
-            If Not ftnLocationsEqual(tbpEstimatedPose.Location, tbpDestination.Location) Then
+            If Not ftnMapLocationsEqual(tbpEstimatedPose.Location, tbpDestination.Location) Then
                 subCheckForPause()
 
                 If tbpEstimatedPose.Orientation <> tbpDestination.Orientation Then
@@ -41,7 +41,7 @@ Module modAdjustPose ' adjust pose based on final robot coordinates and orientat
                 '    the bot moves in an arc around the point it has been set.
                 '    so complete the turn AND THEN do the move
 
-                If Not ftnLocationsEqual(ftnAdjustPose.Location, tbpDestination.Location) Then
+                If Not ftnMapLocationsEqual(ftnAdjustPose.Location, tbpDestination.Location) Then
 
                     ftnAdjustPose = ftnBotFwd(ftnAdjustPose, tbpDestination)
 
@@ -53,7 +53,7 @@ Module modAdjustPose ' adjust pose based on final robot coordinates and orientat
 
             End If ' Destination
 
-            If boolDebugArm Then frmDebug.subWritePose(ftnElapsedTimeS() & " ====================  ftnDriveCloserToDestination : At destination ", ftnAdjustPose)
+            If boolDebugArm Then frmDebug.WritePose(ftnElapsedTimeS() & " ====================  ftnDriveCloserToDestination : At destination ", ftnAdjustPose)
 
             If Not ftnPosesEqual(ftnAdjustPose, tbpDestination) Then _
                 ftnAdjustPose = ftnTurnToFinalOrientation(ftnAdjustPose, _
@@ -61,7 +61,7 @@ Module modAdjustPose ' adjust pose based on final robot coordinates and orientat
             strStatusDriving = "Pose Adjusted"
 
 
-            frmDebug.subWritePose(vbNewLine & ftnElapsedTimeS() & " ====================  Adjust Pose COMPLETE ", ftnAdjustPose)
+            frmDebug.WritePose(vbNewLine & ftnElapsedTimeS() & " ====================  Adjust Pose COMPLETE ", ftnAdjustPose)
         Catch ex As Exception
             ' Errors are logged, not rethrown. The caller gets whatever pose was last assigned as
             ' the result.
@@ -91,7 +91,7 @@ Module modAdjustPose ' adjust pose based on final robot coordinates and orientat
                     ' differs between the poses passed to the turn.
                     tbpDestination.Location = ftnTurnToFinalOrientation.Location
                     intB += 1
-                    frmDebug.subWritePose(" ============================= ftnTurnToFinalOrientation : tbpDestination " & intB & " ", tbpDestination)
+                    frmDebug.WritePose(" ============================= ftnTurnToFinalOrientation : tbpDestination " & intB & " ", tbpDestination)
 
                     ftnTurnToFinalOrientation = ftnBotTurn(ftnTurnToFinalOrientation, False, tbpDestination)
 

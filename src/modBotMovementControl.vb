@@ -28,7 +28,7 @@ Module modBotMovementControl
 
             intCollisions = 0
             boolBotIsMoving = False
-            TorreRioClass.subBotSpeedCalculations()
+            subRecalculateBotSpeeds()
             boolPoseConfirmedAfterCollision = True
             tmcLastLocalizedPosition = tbpEstimatedPose.Location
             intMovementsSinceLocalization = 0
@@ -60,7 +60,7 @@ Module modBotMovementControl
             As modPublicDeclarations.typeBotPose
         Try
             strStatusDriving = intDrivingSequenceNumber & " : Stop: "
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
             ftnBotStop = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPoseGlobal)
             ftnBotStop = ftnExecuteMove(tbpEstimatedPose, "stop", tbpEstimatedPose)
         Catch ex As Exception
@@ -342,7 +342,7 @@ Module modBotMovementControl
                         frmDebug.subWriteMoveStartLogFile(strCommand, tbpTargetPose)
 
                         strStatusDriving = intDrivingSequenceNumber & " : Driving: " & strCommand
-                        TorreRioClass.subUpdateStatusLine()
+                        frmTorreRioTop.subUpdateStatusLine()
                         'UPDATEWHEEL ERROR
                         If Math.Abs(ftnAngleDifference(tbpTargetPose.Orientation, tbpEstimatedPose.Orientation)) >= 25 Then
                             intMovementsSinceLocalization = 99
@@ -629,9 +629,9 @@ Module modBotMovementControl
                 If strStatusBotVoltage = "   ??   " Or InStr(strStatusBotVoltage, "--") <> 0 Or sngBotBatteryVoltage < (sngDockTriggerBot * 0.7) Then 'trigger is not temporary but system is unlikely to navigate docking routine
                     If boolMute = False Then Beep()
                     ftnCheckBatteryForDisconnect = True
-                    TorreRioClass.StatusDriving.ForeColor = Drawing.Color.Red
+                    frmTorreRioTop.StatusDriving.ForeColor = Drawing.Color.Red
                     strStatusDriving = intDrivingSequenceNumber & " : BATTERY DISCONNECTED! "
-                    TorreRioClass.subUpdateStatusLine()
+                    frmTorreRioTop.subUpdateStatusLine()
                     subWait(1000)
 
                     frmDebug.subWriteLogs(Drawing.Color.Black, CStr(Now()) & "    |||||||||||  BATTERY DISCONNECT DETECTED  |||||||||||")

@@ -125,8 +125,8 @@ Module modCollision
                     Select Case byteCollisionCode
                         Case 4
                             'Front bumper hit
-                            If Not TorreRioClass.InvokeRequired Then
-                                TorreRioClass.StatusDriving.ForeColor = Color.Red
+                            If Not frmTorreRioTop.InvokeRequired Then
+                                frmTorreRioTop.StatusDriving.ForeColor = Color.Red
                                 subDrawBumperSwitch(tbpBotPose, 0)
                             End If
                             strStatusDriving = intDrivingSequenceNumber & ": COLLISION DETECTED -  Front"
@@ -134,8 +134,8 @@ Module modCollision
 
                         Case 6
                             'Right from front bumper hit
-                            If Not TorreRioClass.InvokeRequired Then
-                                TorreRioClass.StatusDriving.ForeColor = Color.Red
+                            If Not frmTorreRioTop.InvokeRequired Then
+                                frmTorreRioTop.StatusDriving.ForeColor = Color.Red
                                 subDrawBumperSwitch(tbpBotPose, -45)
                             End If
                             strStatusDriving = intDrivingSequenceNumber & ": COLLISION DETECTED - Right Front"
@@ -143,8 +143,8 @@ Module modCollision
 
                         Case 5
                             'Left from front bumper hit
-                            If Not TorreRioClass.InvokeRequired Then
-                                TorreRioClass.StatusDriving.ForeColor = Color.Red
+                            If Not frmTorreRioTop.InvokeRequired Then
+                                frmTorreRioTop.StatusDriving.ForeColor = Color.Red
                                 subDrawBumperSwitch(tbpBotPose, 45)
                             End If
                             strStatusDriving = intDrivingSequenceNumber & ": COLLISION DETECTED - Left Front"
@@ -152,16 +152,16 @@ Module modCollision
 
                         Case 3
                             'Rear bumper hit
-                            If Not TorreRioClass.InvokeRequired Then
-                                TorreRioClass.StatusDriving.ForeColor = Color.Red
+                            If Not frmTorreRioTop.InvokeRequired Then
+                                frmTorreRioTop.StatusDriving.ForeColor = Color.Red
                                 subDrawBumperSwitch(tbpBotPose, 180)
                             End If
                             strStatusDriving = intDrivingSequenceNumber & ": COLLISION DETECTED - Rear"
                             frmDebug.subWriteLogs(Color.Purple, " }}}}}}}}}}  WARNING: Collision Detected - Rear")
 
                         Case Else
-                            If Not TorreRioClass.InvokeRequired Then
-                                TorreRioClass.StatusDriving.ForeColor = Color.Red
+                            If Not frmTorreRioTop.InvokeRequired Then
+                                frmTorreRioTop.StatusDriving.ForeColor = Color.Red
                                 subDrawBumperSwitch(tbpBotPose, 180)
                                 subDrawBumperSwitch(tbpBotPose, 45)
                                 subDrawBumperSwitch(tbpBotPose, -45)
@@ -174,7 +174,7 @@ Module modCollision
                 End If
 
                 ' Runs on every call while detection is enabled, even when no collision was found.
-                TorreRioClass.subUpdateStatusLine()
+                frmTorreRioTop.subUpdateStatusLine()
             End If 'boolCollisionDetectionEnable 
 
             ' On an exception the result is whatever was assigned before the failure: False from
@@ -249,7 +249,7 @@ Module modCollision
 
                         'Write to screen
                         strStatusDriving = intDrivingSequenceNumber & ": COLLISION Recovery - Right Front"
-                        TorreRioClass.subUpdateStatusLine()
+                        frmTorreRioTop.subUpdateStatusLine()
 
                         'In order to set camera pan angle, define a pose for the camera with the 
                         '   location behind the bot with a distance of sngBackupDistance.
@@ -277,7 +277,7 @@ Module modCollision
 
                         'Write to screen
                         strStatusDriving = intDrivingSequenceNumber & ": COLLISION Recovery - Left Front"
-                        TorreRioClass.subUpdateStatusLine()
+                        frmTorreRioTop.subUpdateStatusLine()
 
                         'Move the bot backwards sngBackupDistance.
                         tbpCameraPose.Location = ftnLocationFromEstimatedPose(ftnCollisionRecovery, 180, sngBackupDistance)
@@ -303,7 +303,7 @@ Module modCollision
                         ftnCollisionRecovery = ftnPoseAfterCollision(tbpEstimatedPose, 0)
                         'Write to screen
                         strStatusDriving = intDrivingSequenceNumber & ": COLLISION Recovery -  Front"
-                        TorreRioClass.subUpdateStatusLine()
+                        frmTorreRioTop.subUpdateStatusLine()
 
                         'Don't change the angle at all.  Just back up.
                         tbpCameraPose.Location = ftnLocationFromEstimatedPose(ftnCollisionRecovery, 180, sngBackupDistance)
@@ -318,7 +318,7 @@ Module modCollision
                         ' if the ER1 bumper switches are ever fixed.
                         'Write to screen
                         strStatusDriving = intDrivingSequenceNumber & ": COLLISION Recovery - Rear"
-                        TorreRioClass.subUpdateStatusLine()
+                        frmTorreRioTop.subUpdateStatusLine()
 
                         ' The move type is set before the obstacle vector is computed, because
                         ' that call takes it as an argument.
@@ -339,8 +339,8 @@ Module modCollision
                 End Select
 
                 ' The color is reset only on the UI thread, matching where it was set to red.
-                If Not TorreRioClass.InvokeRequired Then
-                    TorreRioClass.StatusDriving.ForeColor = Color.Black
+                If Not frmTorreRioTop.InvokeRequired Then
+                    frmTorreRioTop.StatusDriving.ForeColor = Color.Black
                 End If
 
                 'Check if bot is still on the map and a valid location

@@ -52,12 +52,12 @@ Module modDriveToDestination
             ' loop handles its own exceptions.
             ftnSendCommand("stop")
             ' Status is updated only when not docking and when running on the UI thread.
-            If TorreRioClass.mnuDock.Checked = False And Not TorreRioClass.InvokeRequired And boolDock = False Then
+            If frmTorreRioTop.mnuDock.Checked = False And Not frmTorreRioTop.InvokeRequired And boolDock = False Then
                 frmDebug.subWriteFinishedMessage()
-                TorreRioClass.StatusDriving.ForeColor = Color.Black
+                frmTorreRioTop.StatusDriving.ForeColor = Color.Black
                 strStatusDriving = intDrivingSequenceNumber & " : Finished Driving "
             End If
-            TorreRioClass.subRedraw(tbpBotPose)
+            frmTorreRioTop.subRedraw(tbpBotPose)
             boolDrivingToDestination = False
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subDriveToDestination_Top")
@@ -75,8 +75,8 @@ Module modDriveToDestination
             While ftnDistanceBetweenLocations(tbpBotPose.Location, tmcDestination) > sngBotDiameter * 0.33333 And boolStop = False And boolKeepGoing = True And Not (boolSlam = True And (byteSlamRawMapArray(tmcDestination.X, tmcDestination.Y) <> 127 Or boolSlamCollision = True))
                 If boolDebugDrive = True Then frmDebug.subWriteLogs(Color.Red, "          <<<<<  subDriveToDestinationLoop  START     ftnElapsedTime() = " & ftnElapsedTime())
                 subCheckForPause()
-                TorreRioClass.subRedraw(tbpBotPose)
-                If Not TorreRioClass.InvokeRequired Then TorreRioClass.StatusDriving.ForeColor = Color.Black
+                frmTorreRioTop.subRedraw(tbpBotPose)
+                If Not frmTorreRioTop.InvokeRequired Then frmTorreRioTop.StatusDriving.ForeColor = Color.Black
                 ' The pose before the move, handed to ftnPostMovement together with the result.
                 tbpActualStartingPose = tbpBotPose
                 If boolDebugDrive Then frmDebug.WritePose(" subDriveToDestinationLoop: " & ftnElapsedTime() & " tbpBotPose = ", tbpBotPose)

@@ -319,7 +319,7 @@ Module modIF_BotTop
                 If intPercent < 0 Then intPercent = 0
                 intPercent = intPercent \ 20 * 20
                 ' The status text is only written when on the form's thread.
-                If Not TorreRioClass.InvokeRequired Then
+                If Not frmTorreRioTop.InvokeRequired Then
                     strStatusBotVoltage = "Bot: " & intPercent.ToString & "%"
                 End If
                 ' This skips the ER1 read but still falls through to the laptop battery and
@@ -354,7 +354,7 @@ Module modIF_BotTop
             ' BatteryLifePercent is a fraction, and it is scaled to 0..100 here.
             sngLaptopBatteryPercent = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
 
-            Call TorreRioClass.subUpdateAllText(tbpBotPose)
+            Call frmTorreRioTop.subUpdateAllText(tbpBotPose)
 
         Catch oEx As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnGetBattery")
@@ -422,7 +422,6 @@ Module modIF_BotTop
     Private Function ftnSpeak(ByVal strCommand As String) As String
         '*** Speak a phrase through the bot or through the PC's voice
         Dim strParsedText() As String
-        Dim objReader As Speech.Synthesis.SpeechSynthesizer
 
         Try
             '*** Parse the input text so that we know which command is being issued
@@ -448,6 +447,22 @@ Module modIF_BotTop
                 ftnSpeak &= ftnER1_Communicate("events", "play done", 1500 + (UBound(strParsedText) * 650))
             Else
                 '*** Automatic switch to onboard voice if in simulation mode)
+                subSpeak(strCommand)
+                Return ("OK")
+            End If
+
+        Catch oEx As Exception
+            ftnSpeak = ""
+            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnSpeak")
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Speaks a "play phrase '...'" command through the PC's voice, unless muted.
+    ''' </summary>
+    Public Sub subSpeak(ByVal strCommand As String)
+        Dim objReader As Speech.Synthesis.SpeechSynthesizer
+        Try
                 If Not boolMute Then
                     objReader = New Speech.Synthesis.SpeechSynthesizer
 
@@ -465,14 +480,10 @@ Module modIF_BotTop
                     End If
 
                 End If
-                Return ("OK")
-            End If
-
         Catch oEx As Exception
-            ftnSpeak = ""
-            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnSpeak")
+            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subSpeak")
         End Try
-    End Function
+    End Sub
 
     Private Sub subBotComError(ByVal strCommand As String, ByVal oEX As Exception)
         On Error Resume Next
@@ -485,7 +496,7 @@ Module modIF_BotTop
         frmDebug.subWriteLogs(Color.Red, "  ")
 
         If Not boolSlam Then
-            Call TorreRioClass.subRedraw(tbpBotPose)
+            Call frmTorreRioTop.subRedraw(tbpBotPose)
         End If
 
         '*** Stop ER1 by PING timeout

@@ -344,7 +344,7 @@ Module modIF_ER1_AClient
                 ' the caller has to repeat the command after login.
                 If Not boolBotConnected Then
                     strStatusDriving = "ER1 Not Logged In "
-                    TorreRioClass.subUpdateStatusLine()
+                    frmTorreRioTop.subUpdateStatusLine()
                     ftnLogin()
                 ElseIf boolShutDown = False Then
                     ' A stop command marks the current move complete so a collision-monitoring
@@ -399,7 +399,7 @@ Module modIF_ER1_AClient
         ' and sensor modes.
         If boolBotConnected Then
             strStatusDriving = "ER1 Logged In "
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
             ftnER1_Communicate("sense speech off", "OK", 1000)
             ftnER1_Communicate("set collision detection off", "OK", 1000)
             ftnER1_Communicate("set obstacle avoidance off", "OK", 1000)
@@ -507,7 +507,7 @@ Module modIF_ER1_AClient
                 strDataReceived = "com error"
                 frmDebug.subWriteLogs(Color.Red, " :  WARNING - Bot not connected")
                 strStatusDriving = ":  WARNING - Bot not connected"
-                TorreRioClass.subUpdateStatusLine()
+                frmTorreRioTop.subUpdateStatusLine()
                 ' Clearing this makes the next ftnER1_Communicate call log in again once
                 ' connected.
                 boolBotConnected = False
@@ -559,7 +559,7 @@ Module modIF_ER1_AClient
     ''' </summary>
     Public Sub subUpdateMapDuringMove()
         tbpBotPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, 0, tbpTargetPoseGlobal)
-        TorreRioClass.subRedraw(tbpBotPose)
+        frmTorreRioTop.subRedraw(tbpBotPose)
     End Sub
 
 

@@ -48,7 +48,7 @@ Module modIF_ER1_Top
         Public Const ClearPositionError As [Byte] = &H47
         Public Const GetAcceleration As [Byte] = &H4C
         Public Const GetActivityStatus As [Byte] = &HA6
-        Public Const GetActualPosition As [Integer] = &H37
+        Public Const GetActualPosition As [Byte] = &H37
         Public Const GetActualPositionUnits As [Byte] = &HBF
         Public Const GetActualVelocity As [Byte] = &HAD
         Public Const GetAutoStopMode As [Byte] = &HD3

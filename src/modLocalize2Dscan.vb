@@ -91,7 +91,7 @@ Module modLocalize2Dscan
                 End If
                 If Not boolBotIsMoving Then
                     strStatusDriving = strStatusSaved & " 2D=" & FormatNumber(sngRMS_Error, 2) & "; "
-                    TorreRioClass.subRedraw(tbpLocalizedPose)
+                    frmTorreRioTop.subRedraw(tbpLocalizedPose)
                     If boolGood2DLocalization Then subDrawScanVectors(tbpScanPose, True)
                     frmDebug.WritePose(modLocalizeDeadReckoning.ftnElapsedTime() & "       Pose Derived From 2D Scan Data  ", tbpScanPose)
                     If boolGood2DLocalization Then
@@ -111,7 +111,7 @@ Module modLocalize2Dscan
         Try
             ' Drawing happens only on the UI thread, only when stopped, and only with boolShowMore
             ' set.
-            If boolShowMore And Not boolBotIsMoving And Not TorreRioClass.InvokeRequired Then
+            If boolShowMore And Not boolBotIsMoving And Not frmTorreRioTop.InvokeRequired Then
                 ' The Kinect fan spans 58.5 degrees over 128 beams (about 0.457 degrees each),
                 ' starting 29.25 degrees from the heading. At heading 90, beam 0 is drawn at
                 ' 119.25 and beam 64 at 90.

@@ -331,6 +331,13 @@ Module modLocalizeDeadReckoning
   ''' Seconds since timeMoveCommandSent, minus sngStartOfMoveDelay milliseconds. Example: 1700 ms
   ''' minus 200 gives 1.5 s.
   ''' </summary>
+  ''' <summary>
+  ''' Seconds since the given time.
+  ''' </summary>
+  Public Function ftnElapsedTime(ByVal timeStart As Date) As Single
+    Return CSng(Now.Subtract(timeStart).TotalSeconds)
+  End Function
+
   Public Function ftnElapsedTime() As Single
     ' Compute the time from the start of the move to the current time (in seconds)
     ' Deducts the expected start up time versus the actual time required to get the bot started.

@@ -154,8 +154,8 @@ Public Module modLocalizeRBPF
                     frmDebug.subWriteShortPose("ftnLocalizeRBPF_Top: " & intParticleNumber & ": " & FormatNumber(sngPoseError(intParticleNumber), 2) & " / " & FormatNumber(sngPoseErrorAvg(intParticleNumber), 2) & ":  tbpParticlePose ", tbpParticlePose(intParticleNumber))
                 Next
 
-                frmDebug.subWritePose(ftnElapsedTimeS() & " ftnLocalizeRBPF_Top:   Best tbpParticleProposalPose " & intBestParticle & ": " & tmiMoveInfo.boolBotIsMoving & " - " & sngPoseError(intBestParticle).ToString & " /  " & sngPoseErrorAvg(intBestParticle).ToString, tbpParticleProposalPose(intBestParticle))
-                frmDebug.subWritePose(ftnElapsedTimeS() & " ftnLocalizeRBPF_Top:   Best tbpParticlePose " & intBestParticle & ": " & tmiMoveInfo.boolBotIsMoving & " - " & sngPoseError(intBestParticle).ToString & " /  " & sngPoseErrorAvg(intBestParticle).ToString, tbpParticlePose(intBestParticle))
+                frmDebug.WritePose(ftnElapsedTimeS() & " ftnLocalizeRBPF_Top:   Best tbpParticleProposalPose " & intBestParticle & ": " & tmiMoveInfo.boolBotIsMoving & " - " & sngPoseError(intBestParticle).ToString & " /  " & sngPoseErrorAvg(intBestParticle).ToString, tbpParticleProposalPose(intBestParticle))
+                frmDebug.WritePose(ftnElapsedTimeS() & " ftnLocalizeRBPF_Top:   Best tbpParticlePose " & intBestParticle & ": " & tmiMoveInfo.boolBotIsMoving & " - " & sngPoseError(intBestParticle).ToString & " /  " & sngPoseErrorAvg(intBestParticle).ToString, tbpParticlePose(intBestParticle))
             End If
 
             boolLocalizationInProgress = False
@@ -265,9 +265,9 @@ Public Module modLocalizeRBPF
 
         If boolDebugRBPF Then
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " subGenerateProposal:  END =============================== " & tmiMoveInfo.tomTypeOfMove.ToString)
-            frmDebug.subWritePose(ftnElapsedTimeS() & " subGenerateProposal:   tmiMoveInfoLocal.tbpStartingPose ", tmiMoveInfoLocal.tbpStartingPose)
-            frmDebug.subWritePose(ftnElapsedTimeS() & "  subGenerateProposal:        Pose Derived From Odometry ", tbpPseudoPoseFromStart)
-            frmDebug.subWritePose(ftnElapsedTimeS() & " subGenerateProposal:       BEST tbpParticleProposalPose ", tbpParticleProposalPose(intBestParticle))
+            frmDebug.WritePose(ftnElapsedTimeS() & " subGenerateProposal:   tmiMoveInfoLocal.tbpStartingPose ", tmiMoveInfoLocal.tbpStartingPose)
+            frmDebug.WritePose(ftnElapsedTimeS() & "  subGenerateProposal:        Pose Derived From Odometry ", tbpPseudoPoseFromStart)
+            frmDebug.WritePose(ftnElapsedTimeS() & " subGenerateProposal:       BEST tbpParticleProposalPose ", tbpParticleProposalPose(intBestParticle))
         End If
     End Sub
 
@@ -639,11 +639,11 @@ Public Module modLocalizeRBPF
             If boolSlam = False Then Exit Sub
             frmDebug.subWriteLogs(" subChangeParticlePose :  " & intOffsetX & ", " & intOffsetY & " at " & intOffsetOrientation)
             For intparticleIndex As Integer = 0 To intParticles - 1
-                frmDebug.subWritePose(ftnElapsedTimeS() & " subChangeParticlePose:    old " & intparticleIndex, tbpParticlePose(intparticleIndex))
+                frmDebug.WritePose(ftnElapsedTimeS() & " subChangeParticlePose:    old " & intparticleIndex, tbpParticlePose(intparticleIndex))
                 tbpParticlePose(intparticleIndex).Orientation = ftnConvertTo360(tbpParticlePose(intparticleIndex).Orientation + intOffsetOrientation)
                 tbpParticlePose(intparticleIndex).Location.X += intOffsetX
                 tbpParticlePose(intparticleIndex).Location.Y += intOffsetY
-                frmDebug.subWritePose(ftnElapsedTimeS() & " subChangeParticlePose:   new " & intparticleIndex, tbpParticlePose(intparticleIndex))
+                frmDebug.WritePose(ftnElapsedTimeS() & " subChangeParticlePose:   new " & intparticleIndex, tbpParticlePose(intparticleIndex))
                 tbpParticleStartPose(intparticleIndex) = tbpParticlePose(intparticleIndex)
                 tbpParticleProposalPose(intparticleIndex) = tbpParticlePose(intparticleIndex)
 

@@ -69,7 +69,7 @@ Module modLocalizeTop
 
                 ' The map is redrawn here only while not driving to a destination.
                 If boolDrivingToDestination = False Then
-                    TorreRioClass.subRedraw(ftnLocalize_Top)
+                    frmTorreRioTop.subRedraw(ftnLocalize_Top)
                 End If
             End If
 

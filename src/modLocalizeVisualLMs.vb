@@ -26,12 +26,12 @@ Module modLocalizeVisualLMs
             frmDebug.subWriteLogs(System.Drawing.Color.Green, "  Completed Image Localization.  Valid  = " + CStr(intValidRecognitions) + ", Total = " + CStr(intTotalRecognitions))
             frmDebug.WritePose(CStr(ftnElapsedTime()) + "       Pose Derived From LM Recognition:", ftnLocalizeUsingVisualLMsTop)
             strStatusDriving = strSaveStatus + " LMs= " + CStr(intValidRecognitions) + "/" + CStr(intTotalRecognitions)
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
             ' This can only turn a good result to False when no sighting was valid; it never sets
             ' it to True.
             If boolGoodVisualDLocalization Then boolGoodVisualDLocalization = intValidRecognitions > 0
 
-            TorreRioClass.subRedraw(ftnLocalizeUsingVisualLMsTop)
+            frmTorreRioTop.subRedraw(ftnLocalizeUsingVisualLMsTop)
         End If
     End Function
 
@@ -52,7 +52,7 @@ Module modLocalizeVisualLMs
                 If Not boolBotIsMoving Then
                     ' display the status
                     strStatusDriving = strSaveStatus + "  LMs= Searching ..."
-                    TorreRioClass.subUpdateStatusLine()
+                    frmTorreRioTop.subUpdateStatusLine()
                     ' draw the bot location
                     subDrawBot(tbpCurrentPose)
                     ' log the pose
@@ -83,7 +83,7 @@ Module modLocalizeVisualLMs
                             ' "object" is stripped only for the status text, after decoding.
                             If InStr(strImageRecognized, "object") <> 0 Then strImageRecognized = strImageRecognized.Replace("object", "")
                             strStatusDriving = strSaveStatus + " LMs= (" & intValidRecognitions & "/" & intTotalRecognitions & ") " & strImageRecognized
-                            TorreRioClass.subUpdateStatusLine()
+                            frmTorreRioTop.subUpdateStatusLine()
                         End If
                         subDoEventsIfMainThread()
                         tmeMyTime = Now()
@@ -123,7 +123,7 @@ Module modLocalizeVisualLMs
             tlmLandMarkArray(tirRecognizedLandmark.intNumber).LandMarkRecognized += 1
             ' The editor is refreshed only when the bot is stopped and the call is already on the
             ' UI thread.
-            If Not boolBotIsMoving And frmLandMarkEdit.Visible And Not TorreRioClass.InvokeRequired Then
+            If Not boolBotIsMoving And frmLandMarkEdit.Visible And Not frmTorreRioTop.InvokeRequired Then
                 frmLandMarkEdit.Refresh()
             End If
             boolValidLocation = False
@@ -263,7 +263,7 @@ Module modLocalizeVisualLMs
     Private Sub UpdateStats()
         ' The counts shown are for the landmark currently selected in the editor, and they update
         ' only on the UI thread.
-        If Not TorreRioClass.InvokeRequired Then
+        If Not frmTorreRioTop.InvokeRequired Then
             frmLandMarkEdit.TextBoxRecognized.Text = tlmLandMarkArray(frmLandMarkEdit.UpDnLM.Value).LandMarkRecognized
             frmLandMarkEdit.TextBoxValid.Text = tlmLandMarkArray(frmLandMarkEdit.UpDnLM.Value).LandMarkValid
             If frmLandMarkEdit.Visible Then frmLandMarkEdit.Refresh()

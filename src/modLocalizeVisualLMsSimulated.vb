@@ -25,11 +25,11 @@ Module modLocalizeVisualLMsSimulated
                 'Trace the line between the location and the previous LM location
                 tlcNextPoint = ftnFirstPointOnLine(tlcPrevLMLoc, tlcLMLoc)
                 ' Stopping at the map edge keeps a trace from running off the map.
-                Do Until (ftnLocationsEqual(tlcNextPoint, tlcLMLoc) = True) Or (ftnLocationOnMapEdge(tlcNextPoint) = True)
+                Do Until (ftnMapLocationsEqual(tlcNextPoint, tlcLMLoc) = True) Or (ftnLocationOnMapEdge(tlcNextPoint) = True)
 
                     'Check if the next pixel is a LandMark
                     For intArrIdx = 0 To 127
-                        ftnLocationsEqual(tlcNextPoint, tlmLandMarkArray(intArrIdx).LandMarkLocation)
+                        ftnMapLocationsEqual(tlcNextPoint, tlmLandMarkArray(intArrIdx).LandMarkLocation)
                     Next intArrIdx
 
                     tlcNextPoint = ftnNextPointOnLine(tlcNextPoint)

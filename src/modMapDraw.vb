@@ -40,7 +40,7 @@ Module modMapDraw
         Dim intOrientationEndY As Integer
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.myMap.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.myMap.InvokeRequired Then Exit Sub
 
 
         ' A location of exactly (0,0) is treated as unset, so no bot is drawn for it.
@@ -63,21 +63,21 @@ Module modMapDraw
             intPixelY = CInt(Int(tbpBotPose.Location.Y * sngZoom))
 
             'draw green circle to represent bot
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter)
 
             'draw a yellow line to represent botsorientation
             intOrientationEndX = CInt(intPixelX + (intDiameter * Math.Cos(ftnDegreeToRadian(tbpBotPose.Orientation))))
             ' Screen Y grows downward, so the sine term is subtracted. A heading of 90 degrees
             ' therefore points straight up the screen, intDiameter pixels from the centre.
             intOrientationEndY = CInt(intPixelY - (intDiameter * Math.Sin(ftnDegreeToRadian(tbpBotPose.Orientation))))
-            TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Yellow, intPixelX, intPixelY, intOrientationEndX, intOrientationEndY)
+            frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Yellow, intPixelX, intPixelY, intOrientationEndX, intOrientationEndY)
             ' This is drawn after the disc so the outline stays visible on top of it.
             If Not boolBotIsMoving Then
                 subDrawBotUncertaintyOutline()
             End If
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
 
 
@@ -107,7 +107,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         'only draws in white if showmore is true.
         If boolShowMore = True Then
@@ -121,12 +121,12 @@ Module modMapDraw
 
             'don't erase the position if it hasn't been set
             If tmcOldBotLocation.X = 0 And tmcOldBotLocation.Y = 0 Then Exit Sub
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter)
 
 
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 
@@ -140,7 +140,7 @@ Module modMapDraw
         Dim intPixelX As Integer
         Dim intPixelY As Integer
 
-        If boolShowMore And Not TorreRioClass.InvokeRequired Then
+        If boolShowMore And Not frmTorreRioTop.InvokeRequired Then
             ' The lines are half the zoomed bot diameter long, which is one bot radius.
             sngZoomedDiameter = CSng(0.5 * sngBotDiameter * sngZoom / sngGridSize)
 
@@ -165,21 +165,21 @@ Module modMapDraw
 
 
             'orientation start point = 1 uncertainty
-            TorreRioClass.myMap.CreateGraphics.DrawRectangle(Pens.YellowGreen, shtMinimumX * sngZoom, shtMinimumY * sngZoom, (shtMaximumX - shtMinimumX) * sngZoom, (shtMaximumY - shtMinimumY) * sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawRectangle(Pens.YellowGreen, shtMinimumX * sngZoom, shtMinimumY * sngZoom, (shtMaximumX - shtMinimumX) * sngZoom, (shtMaximumY - shtMinimumY) * sngZoom)
             ' The two lines mark heading plus and minus the heading uncertainty. CShort rounds
             ' each angle to whole degrees before conversion.
-            TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.YellowGreen, _
+            frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.YellowGreen, _
                                                        intPixelX, _
                                                        intPixelY, _
                                                        CInt(intPixelX + (sngZoomedDiameter * Math.Cos(ftnDegreeToRadian(CShort(tbpBotPose.Orientation + tbpBotPose.OrientationUncertainty))))), _
                                                        CInt(intPixelY - (sngZoomedDiameter * Math.Sin(ftnDegreeToRadian(CShort(tbpBotPose.Orientation + tbpBotPose.OrientationUncertainty))))))
-            TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.YellowGreen, _
+            frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.YellowGreen, _
                                                        CSng(intPixelX), _
                                                        tbpBotPose.Location.Y * sngZoom, _
                                                        CSng(CInt(intPixelX + (sngZoomedDiameter * Math.Cos(ftnDegreeToRadian(CShort(tbpBotPose.Orientation - tbpBotPose.OrientationUncertainty)))))), _
                                                        CSng(CInt(intPixelY - (sngZoomedDiameter * Math.Sin(ftnDegreeToRadian(CShort(tbpBotPose.Orientation - tbpBotPose.OrientationUncertainty)))))))
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 
@@ -197,7 +197,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
 
         ' This is the same zoomed diameter as in subDrawBot, only with the operations in a
@@ -217,11 +217,11 @@ Module modMapDraw
         pnRedCrossPen.LineJoin = LineJoin.Bevel
 
         ' The pen is 8 pixels wide at every zoom; only the arm length scales with zoom.
-        TorreRioClass.myMap.CreateGraphics.DrawLine(pnRedCrossPen, intPixelX - intSize, intPixelY - intSize, intPixelX + intSize, intPixelY + intSize)
-        TorreRioClass.myMap.CreateGraphics.DrawLine(pnRedCrossPen, intPixelX - intSize, intPixelY + intSize, intPixelX + intSize, intPixelY - intSize)
+        frmTorreRioTop.myMap.CreateGraphics.DrawLine(pnRedCrossPen, intPixelX - intSize, intPixelY - intSize, intPixelX + intSize, intPixelY + intSize)
+        frmTorreRioTop.myMap.CreateGraphics.DrawLine(pnRedCrossPen, intPixelX - intSize, intPixelY + intSize, intPixelX + intSize, intPixelY - intSize)
         pnRedCrossPen.Dispose()
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
     
     End Sub
 
@@ -234,7 +234,7 @@ Module modMapDraw
         'on its own.
 
         'only draw showmore info
-        If boolShowMore = True And Not TorreRioClass.InvokeRequired Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             Dim tmcLocation As typeMapCoordinate
 
@@ -245,14 +245,14 @@ Module modMapDraw
             If boolGreen Then
                 ' The line starts at the global tbpBotPose, while its end comes from
                 ' tbpEstimatedPose; the two only line up when they hold the same location.
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Lime, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLocation.X * sngZoom, tmcLocation.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Lime, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLocation.X * sngZoom, tmcLocation.Y * sngZoom)
                 subDrawSmallLimeCircle(tmcLocation)
             Else
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Red, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLocation.X * sngZoom, tmcLocation.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Red, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLocation.X * sngZoom, tmcLocation.Y * sngZoom)
                 subDrawSmallRedCircle(tmcLocation)
             End If
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
 
 
@@ -269,20 +269,20 @@ Module modMapDraw
         Dim tmcMapLocation As typeMapCoordinate
 
         'only draw showmore info
-        If boolShowMore = True And Not TorreRioClass.InvokeRequired Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             tmcMapLocation = ftnLocationFromLocation(tmcStartLocation, trvVector.sngAngle, trvVector.sngRange)
             ' Only the dot routine holds the end point inside the map; the line runs to the raw
             ' end point.
             If boolGreen Then
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Lime, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Lime, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
                 subDrawSmallLimeCircle(tmcMapLocation)
             Else
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Red, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Red, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
                 subDrawSmallRedCircle(tmcMapLocation)
             End If
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 
@@ -297,18 +297,18 @@ Module modMapDraw
         Dim tmcMapLocation As typeMapCoordinate
 
         'only draw showmore info
-        If boolShowMore = True And Not TorreRioClass.InvokeRequired Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             tmcMapLocation = ftnLocationFromLocation(tmcStartLocation, sngOrientation, sngRange)
             If boolGreen Then
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Lime, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Lime, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
                 subDrawSmallLimeCircle(tmcMapLocation)
             Else
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Red, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Red, tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcMapLocation.X * sngZoom, tmcMapLocation.Y * sngZoom)
                 subDrawSmallRedCircle(tmcMapLocation)
             End If
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 
@@ -319,7 +319,7 @@ Module modMapDraw
     Public Sub subDrawBotToLM(ByVal tmcLM As typeMapCoordinate, ByVal colColor As Color)
         'This sub plots a green line if the object is far away or a gray line in the case of a lm detection
 
-        If boolShowMore = True And Not TorreRioClass.InvokeRequired Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
             'make sure locations don't cause the array to crash
             tmcLM = ftnCheckMapArrayLimits(tmcLM)
 
@@ -327,15 +327,15 @@ Module modMapDraw
             ' Color equality also compares how the colour was made, so a green built from ARGB
             ' values falls through to red.
             If colColor = Color.Green Then
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Green, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Green, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
             ElseIf colColor = Color.Yellow Then
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Yellow, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Yellow, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
             ElseIf colColor = Color.Gray Then
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Gray, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Gray, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
             ElseIf colColor = Color.Blue Then
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Blue, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Blue, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
             Else
-                TorreRioClass.myMap.CreateGraphics.DrawLine(Pens.Red, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
+                frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Red, tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcLM.X * sngZoom, tmcLM.Y * sngZoom)
             End If
 
             If frmLandMarkEdit.Visible = True Then
@@ -344,8 +344,8 @@ Module modMapDraw
                 frmLandMarkEdit.Refresh()
             End If
 
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
 
         End If
     End Sub
@@ -362,7 +362,7 @@ Module modMapDraw
         Dim sngValidX, sngValidY, sngValidWidth, sngValidHeight As Single
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         sngX = CSng(frmLandMarkEdit.UpDnLocX.Value)
         sngY = CSng(frmLandMarkEdit.UpDnLocY.Value)
@@ -382,14 +382,14 @@ Module modMapDraw
         sngDiameter = 4 * sngZoom
 
         ' Draw a cornflower blue circle to represent the LM position
-        TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.CornflowerBlue, sngX * sngZoom - sngDiameter / 2, sngY * sngZoom - sngDiameter / 2, sngDiameter, sngDiameter, 0, 360)
-        TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.CornflowerBlue, sngX * sngZoom - sngDiameter / 2, sngY * sngZoom - sngDiameter / 2, sngDiameter, sngDiameter)
+        frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.CornflowerBlue, sngX * sngZoom - sngDiameter / 2, sngY * sngZoom - sngDiameter / 2, sngDiameter, sngDiameter, 0, 360)
+        frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.CornflowerBlue, sngX * sngZoom - sngDiameter / 2, sngY * sngZoom - sngDiameter / 2, sngDiameter, sngDiameter)
 
         'draw the validation box around the landmark
-        TorreRioClass.myMap.CreateGraphics.DrawRectangle(Pens.CornflowerBlue, sngValidX * sngZoom, sngValidY * sngZoom, sngValidWidth * sngZoom, sngValidHeight * sngZoom)
+        frmTorreRioTop.myMap.CreateGraphics.DrawRectangle(Pens.CornflowerBlue, sngValidX * sngZoom, sngValidY * sngZoom, sngValidWidth * sngZoom, sngValidHeight * sngZoom)
 
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
     End Sub
 
 
@@ -398,33 +398,33 @@ Module modMapDraw
     ''' </summary>
     Public Sub subDrawMapPixel(ByVal intPixelX As Short, ByVal intPixelY As Short, ByVal colPixel As Color)
 
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         If colPixel = Color.Red Then
             ' The dot is one zoom step wide and its box starts one cell up and left of the
             ' coordinate. For example, X 10 at zoom 3 gives a dot from pixel 27 to 30, ending at
             ' the coordinate's own screen position.
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Red, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Red, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Red, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Red, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
         ElseIf colPixel = Color.Yellow Then
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Yellow, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Yellow, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Yellow, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Yellow, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
         ElseIf colPixel = Color.Black Then
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Black, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Black, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Black, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Black, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
         ElseIf colPixel = Color.White Then
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.White, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.White, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.White, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.White, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
         ElseIf colPixel = Color.CornflowerBlue Then
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.CornflowerBlue, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.CornflowerBlue, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.CornflowerBlue, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.CornflowerBlue, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
         Else
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Green, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Green, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Green, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Green, intPixelX * sngZoom - sngZoom, intPixelY * sngZoom - sngZoom, sngZoom, sngZoom)
         End If
 
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
     End Sub
 
     ''' <summary>
@@ -436,7 +436,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
 
         Dim boolComplete As Boolean = False
@@ -482,7 +482,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intRadius As Integer 'the radius of the bot in pixels
 
@@ -500,12 +500,12 @@ Module modMapDraw
 
         ' The disc size here is rounded by CInt, while the radius above goes through \, so an odd
         ' size can leave the disc off-centre by one pixel.
-        TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Yellow, intX, intY, CInt(sngBotDiameter * sngRatio), CInt(sngBotDiameter * sngRatio), 0, 360)
-        TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Yellow, intX, intY, CInt(sngBotDiameter * sngRatio), CInt(sngBotDiameter * sngRatio))
+        frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Yellow, intX, intY, CInt(sngBotDiameter * sngRatio), CInt(sngBotDiameter * sngRatio), 0, 360)
+        frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Yellow, intX, intY, CInt(sngBotDiameter * sngRatio), CInt(sngBotDiameter * sngRatio))
 
 
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
     End Sub
 
 
@@ -519,7 +519,7 @@ Module modMapDraw
 
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -528,8 +528,8 @@ Module modMapDraw
 
         'don't draw the dot on the centre of the bot
         If tmcMapLocation.X = 0 And tmcMapLocation.Y = 0 Then
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
             Exit Sub
         End If
 
@@ -545,11 +545,11 @@ Module modMapDraw
         intSize = CInt(5 * sngZoom)
 
         'draw the dot
-        TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Lime, intX, intY, intSize, intSize, 0, 360)
-        TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Lime, intX, intY, intSize, intSize)
+        frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Lime, intX, intY, intSize, intSize, 0, 360)
+        frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Lime, intX, intY, intSize, intSize)
 
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
     End Sub
 
     ''' <summary>
@@ -563,14 +563,14 @@ Module modMapDraw
 
         ' When called off the interface thread during shutdown, or with show-more off, this
         ' routine does nothing.
-        If TorreRioClass.InvokeRequired And boolShutDown = False And boolShowMore = True Then
+        If frmTorreRioTop.InvokeRequired And boolShutDown = False And boolShowMore = True Then
             delDrawSmallRedCircle = New DelegateDrawSmallBlueCircle(AddressOf subDrawSmallRedCircle)
             ' Invoke waits until the drawing is done. The worker then pauses 50 ms, which limits
             ' how fast worker threads can post dots.
-            TorreRioClass.Invoke(delDrawSmallRedCircle, New Object() {tmcMapLocation})
+            frmTorreRioTop.Invoke(delDrawSmallRedCircle, New Object() {tmcMapLocation})
             System.Threading.Thread.Sleep(50)
 
-        ElseIf boolShowMore = True And TorreRioClass.InvokeRequired = False Then
+        ElseIf boolShowMore = True And frmTorreRioTop.InvokeRequired = False Then
 
             Dim intX As Integer
             Dim intY As Integer
@@ -579,8 +579,8 @@ Module modMapDraw
 
             'don't draw the dot on the centre of the bot
             If tmcMapLocation.X = 0 And tmcMapLocation.Y = 0 Then
-                TorreRioClass.myMap.CreateGraphics.Flush()
-                TorreRioClass.myMap.CreateGraphics.Dispose()
+                frmTorreRioTop.myMap.CreateGraphics.Flush()
+                frmTorreRioTop.myMap.CreateGraphics.Dispose()
                 Exit Sub
             End If
 
@@ -595,11 +595,11 @@ Module modMapDraw
             intSize = CInt(5 * sngZoom)
 
             'draw the dot
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Red, intX, intY, intSize, intSize, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Red, intX, intY, intSize, intSize)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Red, intX, intY, intSize, intSize, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Red, intX, intY, intSize, intSize)
 
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 
@@ -613,7 +613,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -622,8 +622,8 @@ Module modMapDraw
 
         'don't draw the dot on the centre of the bot
         If tmcMapLocation.X = 0 And tmcMapLocation.Y = 0 Then
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
             Exit Sub
         End If
 
@@ -638,11 +638,11 @@ Module modMapDraw
         intSize = CInt(5 * sngZoom)
 
         'draw the dot
-        TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Purple, intX, intY, intSize, intSize, 0, 360)
-        TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Purple, intX, intY, intSize, intSize)
+        frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Purple, intX, intY, intSize, intSize, 0, 360)
+        frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Purple, intX, intY, intSize, intSize)
 
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
 
 
     End Sub
@@ -656,7 +656,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If TorreRioClass.InvokeRequired Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -665,8 +665,8 @@ Module modMapDraw
 
         'don't draw the dot on the centre of the bot
         If tmcMapLocation.X = 0 And tmcMapLocation.Y = 0 Then
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
             Exit Sub
         End If
 
@@ -681,11 +681,11 @@ Module modMapDraw
         intSize = CInt(5 * sngZoom)
 
         'draw the dot
-        TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Yellow, intX, intY, intSize, intSize, 0, 360)
-        TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Yellow, intX, intY, intSize, intSize)
+        frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Yellow, intX, intY, intSize, intSize, 0, 360)
+        frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Yellow, intX, intY, intSize, intSize)
 
-        TorreRioClass.myMap.CreateGraphics.Flush()
-        TorreRioClass.myMap.CreateGraphics.Dispose()
+        frmTorreRioTop.myMap.CreateGraphics.Flush()
+        frmTorreRioTop.myMap.CreateGraphics.Dispose()
 
 
     End Sub
@@ -699,13 +699,13 @@ Module modMapDraw
         'This procedure draws a small round blue circle inidcating a detected object within the given pixel
         Dim delDrawSmallBlueCircle As DelegateDrawSmallBlueCircle
 
-        If TorreRioClass.InvokeRequired And boolShutDown = False And boolShowMore = True Then
+        If frmTorreRioTop.InvokeRequired And boolShutDown = False And boolShowMore = True Then
             delDrawSmallBlueCircle = New DelegateDrawSmallBlueCircle(AddressOf subDrawSmallBlueCircle)
-            TorreRioClass.Invoke(delDrawSmallBlueCircle, New Object() {tmcMapLocation})
+            frmTorreRioTop.Invoke(delDrawSmallBlueCircle, New Object() {tmcMapLocation})
 
             System.Threading.Thread.Sleep(50)
 
-        ElseIf boolShowMore = True And TorreRioClass.InvokeRequired = False Then
+        ElseIf boolShowMore = True And frmTorreRioTop.InvokeRequired = False Then
 
 
             Dim intX As Integer
@@ -715,8 +715,8 @@ Module modMapDraw
 
             'don't draw the dot on the centre of the bot
             If tmcMapLocation.X = 0 And tmcMapLocation.Y = 0 Then
-                TorreRioClass.myMap.CreateGraphics.Flush()
-                TorreRioClass.myMap.CreateGraphics.Dispose()
+                frmTorreRioTop.myMap.CreateGraphics.Flush()
+                frmTorreRioTop.myMap.CreateGraphics.Dispose()
                 Exit Sub
             End If
 
@@ -731,11 +731,11 @@ Module modMapDraw
             intSize = CInt(5 * sngZoom)
 
             'draw the dot
-            TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Blue, intX, intY, intSize, intSize, 0, 360)
-            TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Blue, intX, intY, intSize, intSize)
+            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Blue, intX, intY, intSize, intSize, 0, 360)
+            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Blue, intX, intY, intSize, intSize)
 
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 
@@ -749,7 +749,7 @@ Module modMapDraw
         Dim sngDiameter As Single 'the diameter of the bumper dot
         Dim tmcLocation As typeMapCoordinate
 
-        If boolShowMore = True And Not TorreRioClass.InvokeRequired Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             ' draws a small dot to represent the bumper switch being hit
             sngDiameter = sngBotDiameter / sngGridSize / 4 * sngZoom
@@ -762,13 +762,13 @@ Module modMapDraw
             'don't draw anything if the coordinate is invalid
             If Not (tmcLocation.X = 0 And tmcLocation.Y = 0) Then
                 'draw the red dot
-                TorreRioClass.myMap.CreateGraphics.DrawArc(Pens.Red, tmcLocation.X * sngZoom - sngBotRadius, tmcLocation.Y * sngZoom - sngBotRadius, sngDiameter, sngDiameter, 0, 360)
-                TorreRioClass.myMap.CreateGraphics.FillEllipse(Brushes.Red, tmcLocation.X * sngZoom - sngBotRadius, tmcLocation.Y * sngZoom - sngBotRadius, sngDiameter, sngDiameter)
+                frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Red, tmcLocation.X * sngZoom - sngBotRadius, tmcLocation.Y * sngZoom - sngBotRadius, sngDiameter, sngDiameter, 0, 360)
+                frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Red, tmcLocation.X * sngZoom - sngBotRadius, tmcLocation.Y * sngZoom - sngBotRadius, sngDiameter, sngDiameter)
             End If
 
 
-            TorreRioClass.myMap.CreateGraphics.Flush()
-            TorreRioClass.myMap.CreateGraphics.Dispose()
+            frmTorreRioTop.myMap.CreateGraphics.Flush()
+            frmTorreRioTop.myMap.CreateGraphics.Dispose()
         End If
     End Sub
 

@@ -3,17 +3,17 @@ Module modNavigationArray
     Public Sub subConvertMapToArray()
         Try
             strStatusDriving = "Generating Map Array"
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
             Dim intX As Short
             Dim intY As Short
             Dim clrTemp As Color
             If boolSlam = False Then
-                ReDim byteNavigationMap(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
-                ReDim boolOccupiedCell(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
-                ReDim boolCompassIsSuspect(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
-                ReDim byteDistanceFromWallArray(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
-                For intX = 0 To TorreRioClass.imgMap.Width - 1
-                    For intY = 0 To TorreRioClass.imgMap.Height - 1
+                ReDim byteNavigationMap(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+                ReDim boolOccupiedCell(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+                ReDim boolCompassIsSuspect(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+                ReDim byteDistanceFromWallArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+                For intX = 0 To frmTorreRioTop.imgMap.Width - 1
+                    For intY = 0 To frmTorreRioTop.imgMap.Height - 1
                         clrTemp = bmpMap.GetPixel(intX, intY)
                         ' Compass-suspect cells are flagged by exact colour. Any other colour
                         ' falls through to the green-channel cost.
@@ -34,8 +34,8 @@ Module modNavigationArray
             Else
                 ' The arrays are not ReDim'd here, so they must already cover the image size.
                 ' boolCompassIsSuspect is left as it was.
-                For intX = 0 To TorreRioClass.imgMap.Width - 1
-                    For intY = 0 To TorreRioClass.imgMap.Height - 1
+                For intX = 0 To frmTorreRioTop.imgMap.Width - 1
+                    For intY = 0 To frmTorreRioTop.imgMap.Height - 1
                         ' Raw values below 128 count as free, and the rest as occupied.
                         If byteSlamRawMapArray(intX, intY) < 128 Then
                             byteNavigationMap(intX, intY) = 0
@@ -56,7 +56,7 @@ Module modNavigationArray
             ' Both subs catch their own exceptions, so this status line shows even if one of them
             ' failed part-way.
             strStatusDriving = "Map Array Generated "
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
 
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subConvertMapToArray")
@@ -75,19 +75,19 @@ Module modNavigationArray
             Dim intMinY As Short
             Dim intMaxY As Short
             ' Default all values to max pixel Distance
-            For typeUnknownLocation.X = 0 To TorreRioClass.imgMap.Width - 1
-                For typeUnknownLocation.Y = 0 To TorreRioClass.imgMap.Height - 1
+            For typeUnknownLocation.X = 0 To frmTorreRioTop.imgMap.Width - 1
+                For typeUnknownLocation.Y = 0 To frmTorreRioTop.imgMap.Height - 1
                     ' Cells beyond every edge window keep this "far" value.
                     byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = byteMaxPixelDistance
                     If boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y) Then
                         ' check to see if there is wall contact in each direction
-                        If (typeUnknownLocation.Y < TorreRioClass.imgMap.Height - 1) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y + 1)) Then
+                        If (typeUnknownLocation.Y < frmTorreRioTop.imgMap.Height - 1) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y + 1)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
                         If (typeUnknownLocation.Y > 0) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y - 1)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
-                        If (typeUnknownLocation.X < TorreRioClass.imgMap.Width - 1) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X + 1, typeUnknownLocation.Y)) Then
+                        If (typeUnknownLocation.X < frmTorreRioTop.imgMap.Width - 1) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X + 1, typeUnknownLocation.Y)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
                         If (typeUnknownLocation.X > 0) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X - 1, typeUnknownLocation.Y)) Then
@@ -98,8 +98,8 @@ Module modNavigationArray
             Next
             ' This runs only after the first pass has finished, so no edge cell is reset to the
             ' maximum after its window has been written.
-            For intX As Short = 0 To TorreRioClass.imgMap.Width - 1
-                For intY As Short = 0 To TorreRioClass.imgMap.Height - 1
+            For intX As Short = 0 To frmTorreRioTop.imgMap.Width - 1
+                For intY As Short = 0 To frmTorreRioTop.imgMap.Height - 1
                     typeUnknownLocation.X = intX
                     typeUnknownLocation.Y = intY
                     ' determin known status
@@ -145,8 +145,8 @@ Module modNavigationArray
 
             Dim typeCoordinate1 As typeMapCoordinate
             Dim typeTempCoordinate2 As typeMapCoordinate
-            For intX As Short = 0 To TorreRioClass.imgMap.Width - 1
-                For intY As Short = 0 To TorreRioClass.imgMap.Height - 1
+            For intX As Short = 0 To frmTorreRioTop.imgMap.Width - 1
+                For intY As Short = 0 To frmTorreRioTop.imgMap.Height - 1
                     typeCoordinate1.X = intX
                     typeCoordinate1.Y = intY
                     ' Only wall-edge cells, marked 0 by subGenerateDistanceFromWallArray, seed the

@@ -17,10 +17,10 @@ Module modNavigationPath
     Public Sub subGeneratePathMatrix()
         ' ReDim bounds are inclusive, so the array is Width + 1 by Height + 1 and the loops below
         ' reach both edges.
-        ReDim intPathArray(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
+        ReDim intPathArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
 
         strStatusDriving = intDrivingSequenceNumber & " : Generating Path Matrix "
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
 
         ' A bot radius of 6 inches gives 32 - 6 - 0.5 = 25.5 before it is stored.
         byteNoGoNearWallSpaceThreshold = 32 - ftnMapUnitsToInches(sngBotRadius) - 0.5
@@ -31,8 +31,8 @@ Module modNavigationPath
         If byteThreshold < 2 Then
             byteThreshold = 2
         End If
-        For intX As Short = 0 To TorreRioClass.imgMap.Width - 0
-            For intY As Short = 0 To TorreRioClass.imgMap.Height - 0
+        For intX As Short = 0 To frmTorreRioTop.imgMap.Width - 0
+            For intY As Short = 0 To frmTorreRioTop.imgMap.Height - 0
                 byteSpaceValue = byteNavigationMap(intX, intY)
                 ' Walls become UInt16.MaxValue and near-wall no-go values become 61439. Both are
                 ' above the spreading limit, so costs never enter them. Values from byteThreshold
@@ -55,7 +55,7 @@ Module modNavigationPath
             ftnGeneratePathCosts = True
 
             strStatusDriving = intDrivingSequenceNumber & " : Finding Path to Destination "
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
 
             Dim intCurrentLocationCost As UInt16, intNextLocationCost As UInt16
             Dim intX, intY As Short
@@ -98,7 +98,7 @@ Module modNavigationPath
                 ftnGeneratePathCosts = False
                 If boolSlam = False Then
                     strStatusDriving = intDrivingSequenceNumber & " : Invalid Destination." & " -"
-                    TorreRioClass.subUpdateAllText(tbpBotPose)
+                    frmTorreRioTop.subUpdateAllText(tbpBotPose)
                     ftnSendCommand("play phrase 'Error - Invalid Destination'")
                 End If
                 Exit Function

@@ -45,7 +45,7 @@ Module modObstacle
                         ' at 12 inches and 5 at 24. A range of 0 makes this Single ratio infinite.
                         If ftnConvertTo180(trvObstacleVector.sngAngle) < 0 Then
                             strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Left"
-                            TorreRioClass.subUpdateStatusLine()
+                            frmTorreRioTop.subUpdateStatusLine()
                             frmDebug.subWriteLogs(Color.Green, intDrivingSequenceNumber & ": Avoiding Obstacle - Turning Left")
                             tbpTargetPose.Orientation = ftnConvertTo360(tbpTargetPose.Orientation + 10 * (ftnInchesToMapUnits(12) / trvObstacleVector.sngRange))
                             ftnObstacleAvoid = ftnBotTurn(ftnObstacleAvoid, False, tbpTargetPose)
@@ -54,7 +54,7 @@ Module modObstacle
                             tbpTargetPose.Orientation = ftnConvertTo360(tbpTargetPose.Orientation - 15 * (ftnInchesToMapUnits(12) / trvObstacleVector.sngRange))
                             ftnObstacleAvoid = ftnBotTurn(ftnObstacleAvoid, False, tbpTargetPose)
                             strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Right"
-                            TorreRioClass.subUpdateStatusLine()
+                            frmTorreRioTop.subUpdateStatusLine()
                             frmDebug.subWriteLogs(Color.Green, intDrivingSequenceNumber & ": Avoiding Obstacle - Turning Right")
                         End If
                     Else
@@ -62,7 +62,7 @@ Module modObstacle
                         ' backing up.
                         If ftnConvertTo180(trvObstacleVector.sngAngle) < 0 Then
                             strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Left"
-                            TorreRioClass.subUpdateStatusLine()
+                            frmTorreRioTop.subUpdateStatusLine()
                             frmDebug.subWriteLogs(Color.Green, intDrivingSequenceNumber & ": Avoiding Obstacle - Turning Left")
                             tbpTargetPose.Orientation = ftnConvertTo360(tbpTargetPose.Orientation + 10 * (ftnInchesToMapUnits(12) / trvObstacleVector.sngRange))
                             ftnObstacleAvoid = ftnBotTurn(ftnObstacleAvoid, False, tbpTargetPose)
@@ -70,7 +70,7 @@ Module modObstacle
                             tbpTargetPose.Orientation = ftnConvertTo360(tbpTargetPose.Orientation - 15 * (ftnInchesToMapUnits(12) / trvObstacleVector.sngRange))
                             ftnObstacleAvoid = ftnBotTurn(ftnObstacleAvoid, False, tbpTargetPose)
                             strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Right"
-                            TorreRioClass.subUpdateStatusLine()
+                            frmTorreRioTop.subUpdateStatusLine()
                             frmDebug.subWriteLogs(Color.Green, intDrivingSequenceNumber & ": Avoiding Obstacle - Turning Right")
                         End If
                     End If

@@ -43,6 +43,37 @@ Public Module modPublicDeclarations
         Dim OrientationUncertainty As Short
     End Structure
 
+    Public Structure typeMapOffset
+        Dim X As Single
+        Dim Y As Single
+    End Structure
+
+    Public Enum TypeOfMove
+        HALT
+        FWD
+        TURN
+        CURVE
+    End Enum
+
+    ''' <summary>
+    ''' The move under way, set by ftnSetMoveInfo and read through ftnGetMoveInfo.
+    ''' </summary>
+    Public Structure typeMoveInfo
+        Dim boolBotIsMoving As Boolean
+        Dim boolMoveCommandInProgress As Boolean
+        Dim boolCourseCorrection As Boolean
+        Dim tomTypeOfMove As TypeOfMove
+        Dim tbpStartingPose As typeBotPose
+        Dim tbpTargetPose As typeBotPose
+        Dim sngBotLinearVelocity As Single
+        Dim timeMoveCommandSent As Date
+        Dim tmoStartingOdometry As typeMapOffset
+    End Structure
+    Public tmiMoveInfo As typeMoveInfo
+    Public tomTypeOfMovePlanned As TypeOfMove = TypeOfMove.HALT
+    Public tbpStartingPosePlanned As typeBotPose
+    Public tbpTargetPosePlanned As typeBotPose
+
     Public Structure typeRangeVector
         Dim sngAngle As Single
         Dim sngRange As Single
@@ -52,7 +83,10 @@ Public Module modPublicDeclarations
         Dim Name As String
         Dim intNumber As Short
         Dim intPixelX As Short
+        Dim intPixelY As Short
         Dim Range As Single
+        Dim sngRange As Single
+        Dim intFeaturesMatched As Short
         Dim sngYRotation As Single
     End Structure
 
@@ -115,21 +149,54 @@ Public Module modPublicDeclarations
     ''' </summary>
     Public byteNavigationMap(400, 300) As Byte
     Public byteDistanceFromWallArray(400, 300) As Byte
-    Public boolOccupiedCell(400, 300) As Boolean
     Public boolCompassIsSuspect(400, 300) As Boolean
+
+    ''' <summary>
+    ''' Map size in cells, set when the map opens; the grids below are sized again from it then.
+    ''' The per-particle grids take the particle number first.
+    ''' </summary>
+    Public intMapWidth As Integer = 400
+    Public intMapHeight As Integer = 300
+    Public strMapFileName As String = "TorreRio_Map.bmp"
+    Public boolMapLocked As Boolean = False
+    Public Const intParticles As Integer = 32
+    Public intBestParticle As Integer = 0
+    Public tbpParticlePose(intParticles) As typeBotPose
+    Public sngPoseError(intParticles) As Single
+    Public boolOccupiedCell(intParticles, intMapWidth, intMapHeight) As Boolean
+    Public byteParticleMapOccupencyOdds(intParticles, intMapWidth, intMapHeight) As Byte
+    Public intDistanceFromWallSquaredArray(intParticles, intMapWidth, intMapHeight) As Integer
+    Public boolGreySpace(intMapWidth, intMapHeight) As Boolean
+    Public boolNoGo(intMapWidth, intMapHeight) As Boolean
+    ''' <summary>
+    ''' intSquareDistanceArray(dx, dy) = dx * dx + dy * dy, filled by subRecalculateVariables.
+    ''' </summary>
+    Public intSquareDistanceArray(,) As Integer
 
     Public sngGridSize As Single = 1.0
     Public sngZoom As Single = 1.0
 
     Public boolShowMore As Boolean = True
     Public boolER1Selected As Boolean = True
+    Public boolHeroSelected As Boolean = False
+    Public boolGBotSelected As Boolean = False
     Public boolRoboRealmBotSelected As Boolean = False
+    Public strBotComName As String = "COM1"
     Public sngBotDiameter As Single = 17
     ''' <summary>
-    ''' Computed once at module initialization. Changing sngBotDiameter later does not update the
-    ''' radius.
+    ''' Computed at module initialization and again by subRecalculateVariables whenever
+    ''' sngBotDiameter changes.
     ''' </summary>
     Public sngBotRadius As Single = sngBotDiameter / 2
+    ''' <summary>
+    ''' Squared clearances in cells, set by subRecalculateVariables: the bot radius, then a path's
+    ''' safe, safer and totally safe distances from a wall.
+    ''' </summary>
+    Public sngBotRadiusSquared As Single
+    Public intSafeDistanceFromWallSquared As Integer
+    Public intSaferDistanceFromWallSquared As Integer
+    Public intTotallySafeDistanceFromWall As Integer
+    Public intTotallySafeDistanceFromWallSquared As Integer
     Public sngCameraOffset As Single = -2.0
     Public sngCameraFOV As Single = 42
 
@@ -138,10 +205,9 @@ Public Module modPublicDeclarations
     Public boolEnableEvolutionIR_ER1 As Boolean = False
 
     ''' <summary>
-    ''' Sized from imgMap when this module initializes, so TorreRioClass.imgMap must already exist.
-    ''' Each dimension gets one extra index.
+    ''' Sized again from the map size when the map opens. Each dimension gets one extra index.
     ''' </summary>
-    Public intPathArray(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height) As UShort
+    Public intPathArray(intMapWidth, intMapHeight) As UShort
 
     ''' <summary>
     ''' The result is rounded into a Byte. A value outside 0..255 throws OverflowException during
@@ -155,6 +221,14 @@ Public Module modPublicDeclarations
 
     '  Motor General
     Public sngBotLinearVelocity As Single = 20.0
+    Public sngBotLinearVelocityMax As Single = 20.0
+    Public sngBotLinearVelocityPlanned As Single = 20.0
+    '     Percent of full motor power while moving and while holding still
+    Public intPowerMoving As Integer = 60
+    Public intPowerStopped As Integer = 6
+    '     cm
+    Public sngBotWheelSeparation As Single = 38
+    Public sngSteeringBiasOffsetCorrection As Single = 0
     Public sngBotLinearVelocityXY As Single = 20.0
     Public sngBotLinearAcceleration As Single = 70.0
     ''' <summary>
@@ -194,6 +268,7 @@ Public Module modPublicDeclarations
     Public boolSimulatedMovement As Boolean = False
     Public boolDrivingToDestination As Boolean = False
     Public sngMaxTravel As Single = 72
+    Public sngMaxTravel_i As Single = 72
 
     Public boolCollisionDetected As Boolean = False
     Public boolPoseConfirmedAfterCollision As Boolean = True
@@ -221,6 +296,10 @@ Public Module modPublicDeclarations
     Public tlm2DScanLandMarkArray(128) As typeLandMark
 
     Public strAPIPasswordReceived As String = ""
+    Public strApiPassword As String = "Password"
+    Public boolApiShutDown As Boolean = False
+    Public boolApiQuit As Boolean = False
+    Public boolApiTakePhoto As Boolean = False
     Public boolLocalizationInProgress As Boolean = False
     Public boolEnableLocalizationWhileMoving As Boolean = True
 
@@ -243,6 +322,10 @@ Public Module modPublicDeclarations
     Public boolEnableYRotation As Boolean = False
     Public boolEnableGotAGlyph As Boolean = True
     Public boolEnableAVM As Boolean = False
+    Public boolEnableRcc As Boolean = False
+    Public booRccConnected As Boolean = False
+    Public boolEnableCourseCorrection As Boolean = True
+    Public boolEnableRBPF As Boolean = False
 
     '   Number of installed range finders
     Public intHighestEnabledRangerNumber As Short = 14
@@ -396,19 +479,34 @@ Public Module modPublicDeclarations
     Public sngOneSigma As Single = ftnInchesToMapUnits(5)
     Public sngOneDotFiveSigma As Single = 1.5 * sngOneSigma
     Public sngTwoSigma As Single = 2.0 * sngOneSigma
+    Public sngOneSigmaSquared As Single
+    Public sngTwoInchesGrid As Single
+    Public sngTenInchesGrid As Single
 
 
     ''' <summary>
-    ''' trvScanVectors(128) has 129 slots, so a full 128 beams fits, indices 0..127.
+    ''' trvScanVectors(640) has 641 slots, so a full 640-beam scan fits, indices 0..639.
     ''' </summary>
     Public intNumberOfBeamsDefault As Short = 128
     Public intNumberOfBeams As Short = 128
-    Public trvScanVectors(128) As typeRangeVector
+    Public trvScanVectors(640) As typeRangeVector
     ''' <summary>
-    ''' Scan ranges are kept between 20 and 177 inches.
+    ''' Scan ranges are kept between 20 and 177 inches unless a scanner sets its own.
     ''' </summary>
-    Public Const intScanVectorsMaxRangeInches As Short = 177
-    Public Const intScanVectorsMinRangeInches As Short = 20
+    Public intScanVectorsMaxRangeInches As Short = 177
+    Public intScanVectorsMinRangeInches As Short = 20
+    Public boolURGConnected As Boolean = False
+    Public boolUrgLaserOn As Boolean = False
+    Public boolBeamsSetToMax As Boolean = False
+    Public boolShowGreenVectors As Boolean = False
+    Public sngScanFOV As Single = 58.5
+    Public intScanOffsetDegrees As Integer = 0
+    Public intBeamStep As Integer = 1
+    Public intHeadAngle As Integer = 0
+    Public intScannerDelay As Integer = 0
+    Public sngScannerCalibrate As Single = 1
+    Public sngScannerCurveAdjust As Single = 0
+    Public sngScannerCalCoefficients(640) As Single
     Public tmcScanVectorOffset As typeMapCoordinate
 
     ''' <summary>
@@ -422,6 +520,15 @@ Public Module modPublicDeclarations
     Public strWeatherURL As String = "http://weather.yahooapis.com/forecastrss?w=743&u=c"
 
     Public boolPCVoice As Boolean = True
+
+    '   Video and face recognition
+    Public boolEnableVideo As Boolean = False
+    Public boolVideoStarted As Boolean = False
+    Public boolEnableFaceRecognition As Boolean = False
+    Public boolTrained As Boolean = False
+    Public strPersonName As String = ""
+    Public intVideoSource As Integer = 0
+    Public sngCameraOffsetDegrees As Single = 0
 
     Public boolVoiceCommandEnable As Boolean = True
 
@@ -444,6 +551,13 @@ Public Module modPublicDeclarations
     Public boolDebugPath As Boolean = False
     Public boolDebugCollision As Boolean = False
     Public boolDebugSpeech As Boolean = False
+    Public boolDebugArm As Boolean = False
+    Public boolDebugCC As Boolean = False
+    Public boolDebugDR As Boolean = False
+    Public boolDebugGBotIF As Boolean = False
+    Public boolDebugHero As Boolean = False
+    Public boolDebugRBPF As Boolean = False
+    Public boolDebugURG As Boolean = False
     Public boolLogFileEnable As Boolean = True
 
 

@@ -7,7 +7,7 @@ Module modSLAM
     ''' VB bounds are inclusive, so the array is one larger than the map in each direction. Values:
     ''' 0 free, 255 occupied, exactly 127 unexplored.
     ''' </summary>
-    Public byteSlamRawMapArray(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height) As Byte
+    Public byteSlamRawMapArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height) As Byte
 
 
     Public Sub subSlamTop(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -107,7 +107,7 @@ Module modSLAM
 
         intNumberOfBeams = intPreviousNumberOfBeams
         strStatusDriving = "  Waiting For Command "
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
     End Sub
 
 
@@ -213,18 +213,18 @@ Module modSLAM
     Public Sub subLoadSlamMapArray()
 
         strStatusDriving = "Loading SLAM Map "
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
 
         ' ReDim clears these arrays and sizes them to the current map before they are refilled.
-        ReDim byteNavigationMap(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
-        ReDim boolOccupiedCell(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
+        ReDim byteNavigationMap(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+        ReDim boolOccupiedCell(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
 
-        ReDim boolCompassIsSuspect(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
-        ReDim byteDistanceFromWallArray(TorreRioClass.imgMap.Width, TorreRioClass.imgMap.Height)
+        ReDim boolCompassIsSuspect(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+        ReDim byteDistanceFromWallArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
 
         ' The Short loop counters require map dimensions below 32768.
-        For intXcoordinate As Short = 0 To TorreRioClass.imgMap.Width - 1
-            For intYcoordinate As Short = 0 To TorreRioClass.imgMap.Height - 1
+        For intXcoordinate As Short = 0 To frmTorreRioTop.imgMap.Width - 1
+            For intYcoordinate As Short = 0 To frmTorreRioTop.imgMap.Height - 1
 
                 ' Darker pixels mean more occupied. Example: G = 0 gives 255, G = 255 gives 0, G =
                 ' 128 gives 127 (unexplored).
@@ -258,7 +258,7 @@ Module modSLAM
         ftnSlamExecuteMove = False
 
         strStatusDriving = intDrivingSequenceNumber & ": Moving  "
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
 
 
         strTypeOfMove = "Fwd"
@@ -299,7 +299,7 @@ Module modSLAM
             If tvTargetVector.sngAngle < 0 Then
                 frmDebug.subWriteLogs(Color.DarkGray, Now & intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Left")
                 strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Left"
-                TorreRioClass.subUpdateStatusLine()
+                frmTorreRioTop.subUpdateStatusLine()
                 tbpTargetPoseGlobal.Orientation = ftnConvertTo360(tbpTargetPoseGlobal.Orientation + 20)
                 tbpBotPose = ftnBotTurn(tbpBotPose, False, tbpTargetPoseGlobal)
             Else
@@ -307,7 +307,7 @@ Module modSLAM
                 strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Right"
                 tbpTargetPoseGlobal.Orientation = ftnConvertTo360(tbpTargetPoseGlobal.Orientation - 35)
                 tbpBotPose = ftnBotTurn(tbpBotPose, False, tbpTargetPoseGlobal)
-                TorreRioClass.subUpdateStatusLine()
+                frmTorreRioTop.subUpdateStatusLine()
             End If
 
         End If
@@ -325,7 +325,7 @@ Module modSLAM
             ' Waits updnTime seconds in one-second steps, showing the seconds remaining.
             For intSlamScanDelay As Integer = 1 To frmSlam.updnTime.Value
                 strStatusDriving = intDrivingSequenceNumber & ":  Waiting For Range Data " & (frmSlam.updnTime.Value - intSlamScanDelay + 1).ToString
-                TorreRioClass.subUpdateStatusLine()
+                frmTorreRioTop.subUpdateStatusLine()
                 subWait(1000)
             Next
         End If
@@ -397,7 +397,7 @@ Module modSLAM
             intNumberOfTurns = 360 / (sngCameraFOV * 0.8)
 
             strStatusDriving = intDrivingSequenceNumber & ": Position unsure.  Scanning. "
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
 
             Do While intScanCount < intNumberOfTurns And boolStop = False And boolShutDown = False And ftnGoodLocalization() = False
 
@@ -482,7 +482,7 @@ Module modSLAM
         Dim tvRangeVector As typeRangeVector
 
         strStatusDriving = ":  Mapping Ranger Data "
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
 
         If boolStop Then
             Exit Sub
@@ -533,7 +533,7 @@ Module modSLAM
         Dim tvRangeVector As typeRangeVector
 
         strStatusDriving = ":  Mapping ScanVector Data "
-        TorreRioClass.subUpdateStatusLine()
+        frmTorreRioTop.subUpdateStatusLine()
 
         If boolStop Then
             Exit Sub
@@ -659,9 +659,9 @@ Module modSLAM
 
         subConvertMapToArray()
 
-        For intXcoordinate = 0 To TorreRioClass.imgMap.Width - 1
+        For intXcoordinate = 0 To frmTorreRioTop.imgMap.Width - 1
             subDoEventsIfMainThread()
-            For intYcoordinate = 0 To TorreRioClass.imgMap.Height - 1
+            For intYcoordinate = 0 To frmTorreRioTop.imgMap.Height - 1
 
                 ' Free navigation cells are drawn as 255 and blocked ones as 0, matching the
                 ' inverted grey used in subUpdateSlamMap.
@@ -684,7 +684,7 @@ Module modSLAM
 
         ' Drawing happens only on the UI thread. Calls from another thread update nothing on
         ' screen.
-        If TorreRioClass.InvokeRequired = False Then
+        If frmTorreRioTop.InvokeRequired = False Then
 
             If frmSlam.mnuMapRaw.Checked Then
 
@@ -715,15 +715,15 @@ Module modSLAM
 
             End If
 
-            TorreRioClass.subUpdateStatusLine()
+            frmTorreRioTop.subUpdateStatusLine()
 
 
             ' The displayed map is replaced by the processed bitmap. The smooth and edge modes
             ' thereby overwrite bmpSlamMap itself.
-            TorreRioClass.imgMap = bmpSlamMap
+            frmTorreRioTop.imgMap = bmpSlamMap
 
 
-            TorreRioClass.subRedraw(tbpBotPose)
+            frmTorreRioTop.subRedraw(tbpBotPose)
 
         End If
 
@@ -769,8 +769,8 @@ Module modSLAM
 
         ' Look in the four closest quadrants, up, down, right and left.
         'Find the nearest location that qualifies
-        For intXoffset As Short = sngBotRadius To TorreRioClass.imgMap.Width
-            For intYoffset As Short = sngBotRadius To TorreRioClass.imgMap.Height
+        For intXoffset As Short = sngBotRadius To frmTorreRioTop.imgMap.Width
+            For intYoffset As Short = sngBotRadius To frmTorreRioTop.imgMap.Height
 
 
                 If boolFoundUnexplored = False Then

@@ -49,7 +49,7 @@ Public Module modSettings
                 .xml_sngVideoDelay = sngStartOfMoveDelay
                 .xml_sngGridSize = sngGridSize
                 ' Units are taken from the menu text, not from strUnits.
-                .xml_strUnits = TorreRioClass.mnuMapUnits.Text
+                .xml_strUnits = frmTorreRioTop.mnuMapUnits.Text
                 .xml_tbpBotPose = tbpBotPose
                 .xml_trfRangeFinders = trfRangeFinders
                 .xml_intRangeCorrectionFactor = intRangeCorrectionFactor
@@ -65,11 +65,11 @@ Public Module modSettings
                 .xml_boolSimulatedMovement = boolSimulatedMovement
                 ' These five options are saved from the menu Checked state rather than from their
                 ' flags. A flag changed without its menu item is not persisted.
-                .xml_mnuEnableLocalRCC = TorreRioClass.mnuEnableLocalRCC.Checked
-                .xml_mnuEnableGotAGlyph = TorreRioClass.mnuEnableGotAGlyph.Checked
-                .xml_mnuEnableAVM = TorreRioClass.mnuEnableAVM.Checked
-                .xml_mnuEnableLocalRR = TorreRioClass.mnuEnableLocalRR.Checked
-                .xml_mnuEnableBotRCC = TorreRioClass.mnuEnableBotRCC.Checked
+                .xml_mnuEnableLocalRCC = frmTorreRioTop.mnuEnableLocalRCC.Checked
+                .xml_mnuEnableGotAGlyph = frmTorreRioTop.mnuEnableGotAGlyph.Checked
+                .xml_mnuEnableAVM = frmTorreRioTop.mnuEnableAVM.Checked
+                .xml_mnuEnableLocalRR = frmTorreRioTop.mnuEnableLocalRR.Checked
+                .xml_mnuEnableBotRCC = frmTorreRioTop.mnuEnableBotRCC.Checked
                 .xml_boolViewLM = boolViewLM
                 .xml_boolViewDebug = boolViewDebug
                 .xml_boolEnableLocalizationWhileMoving = boolEnableLocalizationWhileMoving
@@ -89,7 +89,7 @@ Public Module modSettings
             ' Catch below, and the redraw still runs.
             selectSettings.SaveSettingsXml(strFileName)
 
-            TorreRioClass.subRedraw(tbpBotPose)
+            frmTorreRioTop.subRedraw(tbpBotPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in SaveSettings")
         End Try
@@ -201,7 +201,7 @@ Public Module modSettings
 
             ' Units are kept both as the menu text and as strUnits. SaveSettings reads the menu
             ' text, so the menu is what gets persisted.
-            TorreRioClass.mnuMapUnits.Text = selectSettings.xml_strUnits
+            frmTorreRioTop.mnuMapUnits.Text = selectSettings.xml_strUnits
             strUnits = selectSettings.xml_strUnits
             ' This depends on sngBotRadius, so it must run after the radius is derived above. If
             ' the radius converts to 9 inches, the result is 32 - 9 - 0.5 = 22.5 before it is
@@ -224,16 +224,16 @@ Public Module modSettings
             tlm2DScanLandMarkArray = selectSettings.xml_RangeLandMark
 
             boolPCVoice = selectSettings.xml_boolPCVoice
-            TorreRioClass.mnuPCVoice.Checked = boolPCVoice
+            frmTorreRioTop.mnuPCVoice.Checked = boolPCVoice
 
             boolVoiceCommandEnable = selectSettings.xml_boolVoiceCommandEnable
-            TorreRioClass.mnuVoiceCommandEnable.Checked = boolVoiceCommandEnable
+            frmTorreRioTop.mnuVoiceCommandEnable.Checked = boolVoiceCommandEnable
 
             boolShowMore = selectSettings.xml_boolShowMore
-            TorreRioClass.mnuShowDebugGraphics.Checked = boolShowMore
+            frmTorreRioTop.mnuShowDebugGraphics.Checked = boolShowMore
 
             boolVerboseLogFile = selectSettings.xml_boolVerboseLogFile
-            TorreRioClass.mnuVerboseLogFile.Checked = boolVerboseLogFile
+            frmTorreRioTop.mnuVerboseLogFile.Checked = boolVerboseLogFile
             ' This only switches the debug flags on. A False value leaves each flag as it was, it
             ' does not clear it.
             If boolVerboseLogFile = True Then
@@ -251,66 +251,66 @@ Public Module modSettings
             End If
 
             boolEnableYRotation = selectSettings.xml_boolEnableYRotation
-            TorreRioClass.mnuEnableYRotation.Checked = boolEnableYRotation
+            frmTorreRioTop.mnuEnableYRotation.Checked = boolEnableYRotation
 
             boolSimulatedMovement = selectSettings.xml_boolSimulatedMovement
-            TorreRioClass.mnuSimulatedMovement.Checked = boolSimulatedMovement
+            frmTorreRioTop.mnuSimulatedMovement.Checked = boolSimulatedMovement
 
             ' For these menu options the menu item is set first, and the flag is then read back
             ' from it. The menu state therefore decides the flag, matching SaveSettings, which
             ' saves the menu Checked state.
-            TorreRioClass.mnuEnableLocalRCC.Checked = selectSettings.xml_mnuEnableLocalRCC
-            boolEnableLocalRCC = TorreRioClass.mnuEnableLocalRCC.Checked
+            frmTorreRioTop.mnuEnableLocalRCC.Checked = selectSettings.xml_mnuEnableLocalRCC
+            boolEnableLocalRCC = frmTorreRioTop.mnuEnableLocalRCC.Checked
 
-            TorreRioClass.mnuEnableGotAGlyph.Checked = selectSettings.xml_mnuEnableGotAGlyph
-            TorreRioClass.mnuEnableAVM.Checked = selectSettings.xml_mnuEnableAVM
+            frmTorreRioTop.mnuEnableGotAGlyph.Checked = selectSettings.xml_mnuEnableGotAGlyph
+            frmTorreRioTop.mnuEnableAVM.Checked = selectSettings.xml_mnuEnableAVM
 
-            boolEnableGotAGlyph = TorreRioClass.mnuEnableGotAGlyph.Checked
-            boolEnableAVM = TorreRioClass.mnuEnableAVM.Checked
+            boolEnableGotAGlyph = frmTorreRioTop.mnuEnableGotAGlyph.Checked
+            boolEnableAVM = frmTorreRioTop.mnuEnableAVM.Checked
 
-            TorreRioClass.mnuEnableLocalRR.Checked = selectSettings.xml_mnuEnableLocalRR
-            boolEnableLocalRR = TorreRioClass.mnuEnableLocalRR.Checked
+            frmTorreRioTop.mnuEnableLocalRR.Checked = selectSettings.xml_mnuEnableLocalRR
+            boolEnableLocalRR = frmTorreRioTop.mnuEnableLocalRR.Checked
 
-            TorreRioClass.mnuEnableBotRCC.Checked = selectSettings.xml_mnuEnableBotRCC
-            boolEnableBotRCC = TorreRioClass.mnuEnableBotRCC.Checked
+            frmTorreRioTop.mnuEnableBotRCC.Checked = selectSettings.xml_mnuEnableBotRCC
+            boolEnableBotRCC = frmTorreRioTop.mnuEnableBotRCC.Checked
 
             ' These two flags have no menu item updated here.
             boolViewLM = selectSettings.xml_boolViewLM
             boolViewDebug = selectSettings.xml_boolViewDebug
 
             boolEnableLocalizationWhileMoving = selectSettings.xml_boolEnableLocalizationWhileMoving
-            TorreRioClass.mnuEnableLocalizationWhileMoving.Checked = boolEnableLocalizationWhileMoving
+            frmTorreRioTop.mnuEnableLocalizationWhileMoving.Checked = boolEnableLocalizationWhileMoving
 
             boolEnableMidCourseCorrection = selectSettings.xml_boolEnableMidCourseCorrection
-            TorreRioClass.mnuMidCourseCorrection.Checked = boolEnableMidCourseCorrection
+            frmTorreRioTop.mnuMidCourseCorrection.Checked = boolEnableMidCourseCorrection
 
             boolEnableXY_Motion = selectSettings.xml_boolEnableXY_Motion
-            TorreRioClass.mnuXYMotion.Checked = boolEnableXY_Motion
+            frmTorreRioTop.mnuXYMotion.Checked = boolEnableXY_Motion
 
             boolMute = selectSettings.xml_boolMute
-            TorreRioClass.mnuMute.Checked = boolMute
+            frmTorreRioTop.mnuMute.Checked = boolMute
 
             boolLogFileEnable = selectSettings.xml_boolLogFileEnable
-            TorreRioClass.mnuLogFileEnable.Checked = boolLogFileEnable
+            frmTorreRioTop.mnuLogFileEnable.Checked = boolLogFileEnable
 
             boolER1Selected = selectSettings.xml_boolER1Selected
-            TorreRioClass.mnuER1Selected.Checked = boolER1Selected
+            frmTorreRioTop.mnuER1Selected.Checked = boolER1Selected
 
             boolEnableBumperSwitches_ER1 = selectSettings.xml_boolEnableBumperSwitches_ER1
-            TorreRioClass.mnuEnableBumperSwitches.Checked = boolEnableBumperSwitches_ER1
+            frmTorreRioTop.mnuEnableBumperSwitches.Checked = boolEnableBumperSwitches_ER1
 
             boolEnableEvolutionIR_ER1 = selectSettings.xml_boolEnableEvolutionIR_ER1
-            TorreRioClass.mnuEnableEvolutionIRs.Checked = boolEnableEvolutionIR_ER1
+            frmTorreRioTop.mnuEnableEvolutionIRs.Checked = boolEnableEvolutionIR_ER1
             ' The threshold is restored without a matching control.
             intEvolution_IR_Threshold = selectSettings.xml_intEvolution_IR_Threshold
 
             boolEnableRangerAveraging = selectSettings.xml_boolEnableRangerAveraging
-            TorreRioClass.mnuEnableRangerAveraging.Checked = boolEnableRangerAveraging
+            frmTorreRioTop.mnuEnableRangerAveraging.Checked = boolEnableRangerAveraging
 
             boolRoboRealmBotSelected = selectSettings.xml_boolRoboRealmBotSelected
-            TorreRioClass.mnuRoboRealmBotSelected.Checked = boolRoboRealmBotSelected
+            frmTorreRioTop.mnuRoboRealmBotSelected.Checked = boolRoboRealmBotSelected
             boolAllowRoboRealmToControlBot = selectSettings.xml_boolAllowRoboRealmToControlBot
-            TorreRioClass.mnuAllowRoboRealmToControlBot.Checked = boolAllowRoboRealmToControlBot
+            frmTorreRioTop.mnuAllowRoboRealmToControlBot.Checked = boolAllowRoboRealmToControlBot
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in LoadSettings")
         End Try
@@ -514,7 +514,7 @@ Public Module modSettings
                 sngZoom = xml_sngZoom
                 sngStartOfMoveDelay = xml_sngVideoDelay
                 sngGridSize = xml_sngGridSize
-                TorreRioClass.mnuMapUnits.Text = xml_strUnits
+                frmTorreRioTop.mnuMapUnits.Text = xml_strUnits
                 tbpBotPose.Location = xml_tbpBotPose.Location
                 tbpBotPose.LocationUncertainty = xml_tbpBotPose.LocationUncertainty
                 tbpBotPose.Orientation = xml_tbpBotPose.Orientation
@@ -540,14 +540,14 @@ Public Module modSettings
                 boolEnableYRotation = xml_boolEnableYRotation
                 boolSimulatedMovement = xml_boolSimulatedMovement
 
-                TorreRioClass.mnuEnableLocalRCC.Checked = xml_mnuEnableLocalRCC
+                frmTorreRioTop.mnuEnableLocalRCC.Checked = xml_mnuEnableLocalRCC
                 boolEnableLocalRCC = xml_mnuEnableLocalRCC
-                TorreRioClass.mnuEnableGotAGlyph.Checked = xml_mnuEnableGotAGlyph
+                frmTorreRioTop.mnuEnableGotAGlyph.Checked = xml_mnuEnableGotAGlyph
                 boolEnableGotAGlyph = xml_mnuEnableGotAGlyph
                 boolEnableAVM = xml_mnuEnableAVM
-                TorreRioClass.mnuEnableLocalRR.Checked = xml_mnuEnableLocalRR
+                frmTorreRioTop.mnuEnableLocalRR.Checked = xml_mnuEnableLocalRR
                 boolEnableLocalRR = xml_mnuEnableLocalRR
-                TorreRioClass.mnuEnableBotRCC.Checked = xml_mnuEnableBotRCC
+                frmTorreRioTop.mnuEnableBotRCC.Checked = xml_mnuEnableBotRCC
                 boolEnableBotRCC = xml_mnuEnableBotRCC
 
                 boolViewLM = xml_boolViewLM
@@ -557,8 +557,8 @@ Public Module modSettings
                 boolEnableXY_Motion = xml_boolEnableXY_Motion
                 boolMute = xml_boolMute
                 boolLogFileEnable = xml_boolLogFileEnable
-                TorreRioClass.mnuLogFileEnable.Checked = boolLogFileEnable
-                TorreRioClass.mnuMute.Checked = boolMute
+                frmTorreRioTop.mnuLogFileEnable.Checked = boolLogFileEnable
+                frmTorreRioTop.mnuMute.Checked = boolMute
                 boolER1Selected = xml_boolER1Selected
                 boolEnableBumperSwitches_ER1 = xml_boolEnableBumperSwitches_ER1
                 boolEnableEvolutionIR_ER1 = xml_boolEnableEvolutionIR_ER1

@@ -58,7 +58,7 @@ Module modSpeechRecognition
         On Error Resume Next
         ' Recognition follows the menu check, started in multiple mode so it keeps listening after
         ' each result.
-        If TorreRioClass.mnuVoiceCommandEnable.Checked = True Then
+        If frmTorreRioTop.mnuVoiceCommandEnable.Checked = True Then
             reco.RecognizeAsync(RecognizeMode.Multiple)
         Else
             reco.RecognizeAsyncStop()

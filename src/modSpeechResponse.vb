@@ -46,9 +46,9 @@ Module modSpeechResponse
         ' degrees" gives Words(2) = "30".
         Words = Words(0).Split(Chr(32))
 
-        ' Commands are acted on only when this runs on the thread that owns TorreRioClass. From any
+        ' Commands are acted on only when this runs on the thread that owns frmTorreRioTop. From any
         ' other thread only the "distance" branch below can run.
-        If InStr(strVoiceCommand, "command") And TorreRioClass.InvokeRequired = False Then
+        If InStr(strVoiceCommand, "command") And frmTorreRioTop.InvokeRequired = False Then
             ' Keywords are matched as substrings and the first match wins. A phrase holding two
             ' keywords runs only the earlier branch, so new keywords must be placed with that
             ' order in mind.
@@ -116,7 +116,7 @@ Module modSpeechResponse
                 Else
                     Call ftnSendCommand("play phrase 'Battery is full'")
                 End If
-                If TorreRioClass.InvokeRequired = False Then Call subWait(300)
+                If frmTorreRioTop.InvokeRequired = False Then Call subWait(300)
                 ' At most one location phrase is spoken, in this order of priority: at dock,
                 ' docking, driving, lost. If none applies, nothing is said about location. The
                 ' pause phrase is added independently of these.
@@ -176,7 +176,7 @@ Module modSpeechResponse
 
             ' The map is redrawn after every command-prefixed input, including speech-only
             ' replies.
-            Call TorreRioClass.subRedraw(tbpBotPose)
+            Call frmTorreRioTop.subRedraw(tbpBotPose)
 
         ElseIf UBound(Words) >= 2 And InStr(strVoiceCommand, "distance") <> 0 Then
             ' "distance 30 40" sets X from 30 cm and Y from 40 cm. This branch runs only when the

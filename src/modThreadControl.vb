@@ -30,9 +30,9 @@ Public Module modThreadControl
         On Error Resume Next
         ' Invoke runs this again on the UI thread and blocks the caller until it returns. Once
         ' boolShutDown is set, neither branch does anything.
-        If TorreRioClass.myMap.InvokeRequired And Not boolShutDown Then
+        If frmTorreRioTop.myMap.InvokeRequired And Not boolShutDown Then
             Dim d As New DelegateevntAPI(AddressOf APICommandReceived)
-            TorreRioClass.Invoke(d)
+            frmTorreRioTop.Invoke(d)
         Else
             If Not boolShutDown Then
                 ' Marks the connection as active before parsing, so a failing parse still counts
@@ -51,9 +51,9 @@ Public Module modThreadControl
     End Sub
     Public Sub API2CommandReceived()
         On Error Resume Next
-        If TorreRioClass.InvokeRequired And Not boolShutDown Then
+        If frmTorreRioTop.InvokeRequired And Not boolShutDown Then
             Dim d As New DelegateevntAPI2(AddressOf API2CommandReceived)
-            TorreRioClass.Invoke(d)
+            frmTorreRioTop.Invoke(d)
         Else
             If Not boolShutDown Then
                 boolAPIActivity2 = True
@@ -79,9 +79,9 @@ Public Module modThreadControl
     Public Sub subCollisionPredicted()
         On Error Resume Next
         ' Unlike the command paths, this one has no shutdown check.
-        If TorreRioClass.InvokeRequired Then
+        If frmTorreRioTop.InvokeRequired Then
             Dim d As New DelegateevntCollisionPredicted(AddressOf subCollisionPredicted)
-            TorreRioClass.Invoke(d)
+            frmTorreRioTop.Invoke(d)
         Else
             ' A prediction while the robot is not moving is ignored.
             If boolBotIsMoving Then
@@ -102,7 +102,7 @@ Public Module modThreadControl
             intApiUncertainty = 9999
             subAPITimeout()
             frmDebug.subWriteLogs(Color.DarkGray, " $$$$$$$$######################################## API 1 TIMEOUT = ")
-            TorreRioClass.subUpdateAllText(tbpBotPose)
+            frmTorreRioTop.subUpdateAllText(tbpBotPose)
             subDoEventsIfMainThread()
         End If
         If classAPI2Server.Connected And Not boolAPIActivity2 Then
@@ -110,7 +110,7 @@ Public Module modThreadControl
             intApiUncertainty = 9999
             subAPITimeout()
             frmDebug.subWriteLogs(Color.DarkGray, " $$$$$$$$######################################## API 2 TIMEOUT = ")
-            TorreRioClass.subUpdateAllText(tbpBotPose)
+            frmTorreRioTop.subUpdateAllText(tbpBotPose)
             subDoEventsIfMainThread()
         End If
         ' Clearing both flags after every check means a connection times out when no command

@@ -8,7 +8,7 @@ Public Module modUtilities
     ''' level, so only one line can be traced at a time, and ftnFirstPointOnLine must run before any
     ''' ftnNextPointOnLine for that line.
     ''' </summary>
-    Dim dx, dy, e2, sx, sy, Err As Short
+    Public dx, dy, e2, sx, sy, Err As Short
     Delegate Sub DelegateSubMainThread()
 
     ''' <summary>
@@ -101,6 +101,14 @@ Public Module modUtilities
         End If
     End Function
 
+    Public Function ftnInchesToCm(ByVal sngInches As Single) As Single
+        Return sngInches * 2.54
+    End Function
+
+    Public Function ftnCmToInches(ByVal sngCm As Single) As Single
+        Return sngCm * 0.3937
+    End Function
+
     Public Function ftnInchesToMapUnits(ByVal sngDistanceInMapUnits As Single) As Single
         If strUnits = "cm" Then
             Return sngDistanceInMapUnits * 2.54
@@ -127,13 +135,138 @@ Public Module modUtilities
         Dim dateTimeMax As Date
         dateTimeMax = Now.AddMilliseconds(intMillseconds)
         Do
-            If TorreRioClass.InvokeRequired Then
+            If frmTorreRioTop.InvokeRequired Then
                 subDoEventsOnMainThread()
             Else
                 subDoEventsIfMainThread()
             End If
         Loop Until Now > dateTimeMax Or boolShutDown
         dateTimeMax = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' subWait on the window's thread; other threads, which have no messages to pump, sleep.
+    ''' </summary>
+    Public Sub subWait_ms(ByVal intMillseconds As Integer)
+        If Threading.Thread.CurrentThread.Name = "threadTorreRioTop" Then
+            subWait(intMillseconds)
+        Else
+            Threading.Thread.Sleep(intMillseconds)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Seconds since the move command under way was sent.
+    ''' </summary>
+    Public Function ftnElapsedTimeS() As Single
+        Return CSng(Now.Subtract(tmiMoveInfo.timeMoveCommandSent).TotalSeconds)
+    End Function
+
+    Private objMoveInfoLock As New Object
+    ''' <summary>
+    ''' Records the move under way. A move that starts takes a new command time; while the flag
+    ''' is set the command counts as in progress.
+    ''' </summary>
+    Public Function ftnSetMoveInfo(ByVal tomTypeOfMove As TypeOfMove, ByVal tbpStartingPose As typeBotPose, ByVal tbpTargetPose As typeBotPose, _
+                                   ByVal boolMoving As Boolean, Optional ByVal sngBotLinearVelocity As Single = -1) As typeMoveInfo
+        SyncLock objMoveInfoLock
+            If boolMoving Then tmiMoveInfo.timeMoveCommandSent = Now
+            tmiMoveInfo.tomTypeOfMove = tomTypeOfMove
+            tmiMoveInfo.tbpStartingPose = tbpStartingPose
+            tmiMoveInfo.tbpTargetPose = tbpTargetPose
+            tmiMoveInfo.boolBotIsMoving = boolMoving
+            tmiMoveInfo.boolMoveCommandInProgress = boolMoving
+            If sngBotLinearVelocity >= 0 Then tmiMoveInfo.sngBotLinearVelocity = sngBotLinearVelocity
+            boolBotIsMoving = boolMoving
+            Return tmiMoveInfo
+        End SyncLock
+    End Function
+
+    Public Function ftnGetMoveInfo() As typeMoveInfo
+        SyncLock objMoveInfoLock
+            Return tmiMoveInfo
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Locks bmpMap for direct reading and writing as 32-bit pixels until subUnLockMap.
+    ''' </summary>
+    Public Function ftnLockMap() As Imaging.BitmapData
+        boolMapLocked = True
+        Return bmpMap.LockBits(New Rectangle(0, 0, bmpMap.Width, bmpMap.Height), Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format32bppArgb)
+    End Function
+
+    Public Sub subUnLockMap(ByVal bmpdMapData As Imaging.BitmapData)
+        bmpMap.UnlockBits(bmpdMapData)
+        boolMapLocked = False
+    End Sub
+
+    ''' <summary>
+    ''' Recomputes everything derived from the bot size, speeds, units and grid size.
+    ''' </summary>
+    Public Sub subRecalculateVariables()
+        subRecalculateBotSpeeds()
+
+        sngOneSigma = ftnInchesToMapUnits(5)
+        ' 1.5 sigma and 2 sigma are multiples of the 5-inch value, that is 7.5 and 10 inches in
+        ' map units.
+        sngOneDotFiveSigma = 1.5 * sngOneSigma
+        sngTwoSigma = 2 * sngOneSigma
+        sngOneInch = ftnInchesToMapUnits(1)
+        sngTwoInches = ftnInchesToMapUnits(2)
+        sngThreeInches = ftnInchesToMapUnits(3)
+        sngFourInches = ftnInchesToMapUnits(4)
+        sngFiveInches = ftnInchesToMapUnits(5)
+        sngSixInches = ftnInchesToMapUnits(6)
+        sngTenInches = ftnInchesToMapUnits(10)
+        sngFifteenInches = ftnInchesToMapUnits(15)
+        sngTwentyFiveInches = ftnInchesToMapUnits(25)
+        sngFortyInches = ftnInchesToMapUnits(40)
+        sngSixtyFiveInches = ftnInchesToMapUnits(65)
+
+        ' In cells: the bot radius, then the clearances a path keeps from a wall.
+        sngBotRadius = sngBotDiameter / 2
+        sngBotRadiusSquared = (sngBotRadius / sngGridSize) ^ 2
+        sngTwoInchesGrid = sngTwoInches / sngGridSize
+        sngTenInchesGrid = sngTenInches / sngGridSize
+        intSafeDistanceFromWallSquared = CInt(((sngBotRadius + sngOneInch) / sngGridSize) ^ 2)
+        intSaferDistanceFromWallSquared = CInt(((sngBotRadius + sngThreeInches) / sngGridSize) ^ 2)
+        intTotallySafeDistanceFromWall = CInt(Math.Ceiling((sngBotRadius + sngSixInches) / sngGridSize))
+        intTotallySafeDistanceFromWallSquared = intTotallySafeDistanceFromWall * intTotallySafeDistanceFromWall
+        sngOneSigmaSquared = (sngOneSigma / sngGridSize) ^ 2
+
+        ReDim intSquareDistanceArray(intTotallySafeDistanceFromWall, intTotallySafeDistanceFromWall)
+        For intX As Integer = 0 To intTotallySafeDistanceFromWall
+            For intY As Integer = 0 To intTotallySafeDistanceFromWall
+                intSquareDistanceArray(intX, intY) = intX * intX + intY * intY
+            Next
+        Next
+
+        ' Index is tenths of a degree: 0 to 3600 inclusive gives 3601 entries (e.g. 45.5 degrees
+        ' is index 455).
+        For intCount As Integer = 0 To 3600
+            sngSineLookupTable(intCount) = CSng(Math.Sin(ftnDegreeToRadian(intCount / 10)))
+            sngCoSineLookupTable(intCount) = CSng(Math.Cos(ftnDegreeToRadian(intCount / 10)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Time to reach full speed is t = v / a, and the distance covered is a·t²/2. With v = 50
+    ''' and a = 25: t = 2 and distance = 50 cm, before conversion to map units.
+    ''' </summary>
+    Public Sub subRecalculateBotSpeeds()
+        sngBotLinearVelocity = sngBotLinearVelocityPlanned
+        sngBotLinearAccelerationTime = sngBotLinearVelocity / sngBotLinearAcceleration
+        sngBotLinearAccelerationDistance = ftnCmToMapUnits(sngBotLinearAcceleration * sngBotLinearAccelerationTime * sngBotLinearAccelerationTime * 0.5)
+
+        ' XY moves use the same acceleration but are capped at 30.
+        sngBotLinearVelocityXY = Math.Min(sngBotLinearVelocity, 30)
+        sngBotLinearAccelerationTimeXY = sngBotLinearVelocityXY / sngBotLinearAcceleration
+        sngBotLinearAccelerationDistanceXY = ftnCmToMapUnits(sngBotLinearAcceleration * sngBotLinearAccelerationTimeXY * sngBotLinearAccelerationTimeXY * 0.5)
+
+        sngBotAngularAccelerationTime = sngBotAngularVelocity / sngBotAngularAcceleration
+        ' The angular distance stays in angular units and is not converted to map units.
+        sngBotAngularAccelerationDistance = sngBotAngularAcceleration * sngBotAngularAccelerationTime * sngBotAngularAccelerationTime * 0.5
     End Sub
 
     ''' <summary>
@@ -229,6 +362,12 @@ Public Module modUtilities
     ''' equal points, starts from 90. Example: (0,0) to (3,-3) gives 45.01, since 0.01 is added to
     ''' every result.
     ''' </summary>
+    Public Function ftnP1ToP2Angle(ByVal tmoP1 As typeMapOffset, ByVal tmcP2 As typeMapCoordinate) As Single
+        ' Same bearing from a point that lies between cells.
+        Dim sngAngle As Single = ftnRadianToDegree(Math.Atan2(tmoP1.Y - tmcP2.Y, tmcP2.X - tmoP1.X))
+        Return ftnConvertTo360(sngAngle + 0.01)
+    End Function
+
     Public Function ftnP1ToP2Angle(ByVal tmcP1 As typeMapCoordinate, ByVal tmcP2 As typeMapCoordinate) As Single
         Try
             If tmcP1.X = tmcP2.X Then
@@ -260,6 +399,13 @@ Public Module modUtilities
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnTurnAngle")
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Signed turn from the estimated heading toward the target pose's location, in -180 to 180.
+    ''' </summary>
+    Public Function ftnTurnAngleV2(ByVal tbpEstimatedPose As typeBotPose, ByVal tbpTargetPose As typeBotPose) As Single
+        Return ftnConvertTo180(ftnP1ToP2Angle(tbpEstimatedPose.Location, tbpTargetPose.Location) - tbpEstimatedPose.Orientation)
     End Function
 
     Public Function ftnAngleDifference(ByVal intAngle1 As Short, ByVal intAngle2 As Short) As Short
@@ -361,6 +507,19 @@ Public Module modUtilities
         Else
             Return False
         End If
+    End Function
+
+    Public Function ftnPosesEqual(ByVal tbpPose1 As typeBotPose, ByVal tbpPose2 As typeBotPose) As Boolean
+        Return ftnMapLocationsEqual(tbpPose1.Location, tbpPose2.Location) And tbpPose1.Orientation = tbpPose2.Orientation
+    End Function
+
+    Public Function ftnLocationOnMapEdge(ByVal tmcLocation As typeMapCoordinate) As Boolean
+        Return tmcLocation.X <= 0 Or tmcLocation.Y <= 0 Or tmcLocation.X >= intMapWidth - 1 Or tmcLocation.Y >= intMapHeight - 1
+    End Function
+
+    Public Function ftnConvertToPose(ByVal tmcLocation As typeMapCoordinate, ByVal intOrientation As Integer) As typeBotPose
+        ftnConvertToPose.Location = tmcLocation
+        ftnConvertToPose.Orientation = ftnConvertTo360(CShort(intOrientation))
     End Function
 
     Public Function ftnConvertToTMC(ByVal intX As Short, ByVal intY As Short) As typeMapCoordinate
@@ -521,14 +680,14 @@ Public Module modUtilities
     ''' </summary>
     Public Sub subCheckForPause()
         On Error Resume Next
-        If TorreRioClass.InvokeRequired And Not boolShutDown Then
+        If frmTorreRioTop.InvokeRequired And Not boolShutDown Then
             Dim d As New DelegateSubMainThread(AddressOf subCheckForPause)
-            TorreRioClass.Invoke(d)
+            frmTorreRioTop.Invoke(d)
             Threading.Thread.Sleep(50)
         Else
             While boolPause And Not boolStop
                 strStatusDriving = " PAUSED"
-                TorreRioClass.subUpdateStatusLine()
+                frmTorreRioTop.subUpdateStatusLine()
                 Application.DoEvents()
                 Threading.Thread.Sleep(250)
             End While
@@ -663,7 +822,7 @@ Public Module modUtilities
     End Function
 
     Public Sub subDoEventsIfMainThread()
-        If Not TorreRioClass.InvokeRequired Then Application.DoEvents()
+        If Not frmTorreRioTop.InvokeRequired Then Application.DoEvents()
     End Sub
 
     ''' <summary>
@@ -672,9 +831,9 @@ Public Module modUtilities
     ''' </summary>
     Public Sub subDoEventsOnMainThread()
         On Error Resume Next
-        If TorreRioClass.InvokeRequired And Not boolShutDown Then
+        If frmTorreRioTop.InvokeRequired And Not boolShutDown Then
             Dim d As New DelegateSubMainThread(AddressOf subDoEventsOnMainThread)
-            TorreRioClass.Invoke(d)
+            frmTorreRioTop.Invoke(d)
             Threading.Thread.Sleep(50)
         Else
             Application.DoEvents()
