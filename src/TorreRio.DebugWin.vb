@@ -11,7 +11,7 @@ Public Class frmDebug
         On Error Resume Next
         Me.Visible = False
         boolViewDebug = False
-        frmTorreRioTop.subRedraw(tbpBotPose)
+        frmTorreRioTop.subGuiUpdate()
         ' Close raises FormClosing, so the hide and redraw steps run a second time.
         Me.Close()
 
@@ -20,7 +20,7 @@ Public Class frmDebug
         On Error Resume Next
         Me.Visible = False
         boolViewDebug = False
-        frmTorreRioTop.subRedraw(tbpBotPose)
+        frmTorreRioTop.subGuiUpdate()
 
     End Sub
     Private Sub Got_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Paint
@@ -111,7 +111,7 @@ Public Class frmDebug
         End If
     End Sub
     Private Sub frmDebug_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Call frmTorreRioTop.subRedraw(tbpBotPose)
+        Call frmTorreRioTop.subGuiUpdate()
     End Sub
     Sub subWriteMoveStartLogFile(ByVal strCommand As String, ByVal tbpTargetPose As typeBotPose)
         Dim strHeading As String

@@ -134,7 +134,7 @@ Public Class frmCompass
                 If boolSlam Then
                     tbpBotPose.Orientation = shtOrientation
                     tbpBotPose.OrientationUncertainty = 16
-                    frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                    frmTorreRioTop.subUpdateStatusLine()
                     subDrawBot(tbpBotPose)
 
                 ElseIf Not boolDrivingToDestination And _
@@ -145,7 +145,7 @@ Public Class frmCompass
                         tbpBotPose.OrientationUncertainty = 30
                         tbpBotPose.Orientation = shtOrientation
 
-                        frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                        frmTorreRioTop.subUpdateStatusLine()
                         subDrawBot(tbpBotPose)
 
                     ElseIf tbpBotPose.OrientationUncertainty >= 16 And _
@@ -153,7 +153,7 @@ Public Class frmCompass
                         tbpBotPose.OrientationUncertainty = 16
                         tbpBotPose.Orientation = shtOrientation
 
-                        frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                        frmTorreRioTop.subUpdateStatusLine()
                         subDrawBot(tbpBotPose)
 
                     End If

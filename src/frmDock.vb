@@ -90,7 +90,7 @@ Public Class frmDock
         DialogResult = Windows.Forms.DialogResult.OK
         ' Hiding the form before the redraw keeps the dialog out of the refreshed view.
         Me.Visible = False
-        frmTorreRioTop.subRedraw(tbpBotPose)
+        frmTorreRioTop.subGuiUpdate()
         Me.Close()
     End Sub
     '   *****   Cancel_Button_Click   **************************************************************************************************     Cancel_Button_Click
@@ -105,7 +105,7 @@ Public Class frmDock
     Private Sub Exit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.FormClosing
         ' This handles FormClosing, so it runs on every close, including after OK and Cancel.
         Me.Visible = False
-        frmTorreRioTop.subRedraw(tbpBotPose)
+        frmTorreRioTop.subGuiUpdate()
     End Sub
 #End Region
 
@@ -173,7 +173,7 @@ Public Class frmDock
                 frmTorreRioTop.mnuDock.Checked = False
                 ftnSendCommand("play phraseA 'Docking Failed.'")
             End If
-            frmTorreRioTop.subRedraw(tbpBotPose)
+            frmTorreRioTop.subGuiUpdate()
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subDock")
         End Try

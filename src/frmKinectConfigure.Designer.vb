@@ -1,6 +1,6 @@
 Namespace TorreRio
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class frmKinectConfigure
+Partial Class classScanner
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -23,7 +23,7 @@ Partial Class frmKinectConfigure
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmKinectConfigure))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(classScanner))
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
         Me.updnOffsetY = New System.Windows.Forms.NumericUpDown()
@@ -336,7 +336,7 @@ Partial Class frmKinectConfigure
         Me.mnuDefaultElevation.Size = New System.Drawing.Size(163, 22)
         Me.mnuDefaultElevation.Text = "Default Elevation"
         '
-        'frmKinectConfigure
+        'classScanner
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
@@ -363,7 +363,7 @@ Partial Class frmKinectConfigure
         Me.Controls.Add(Me.OK_Button)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.MainMenuStrip = Me.MenuStrip1
-        Me.Name = "frmKinectConfigure"
+        Me.Name = "classScanner"
         Me.ShowInTaskbar = False
         Me.Text = "Kinect Configuration"
         CType(Me.updnOffsetY, System.ComponentModel.ISupportInitialize).EndInit()

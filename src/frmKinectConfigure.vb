@@ -2,7 +2,7 @@ Option Explicit On
 Option Strict On
 
 Namespace TorreRio
-Public Class frmKinectConfigure
+Public Class classScanner
 
     Private Sub frmKinectConfigure_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         On Error Resume Next
@@ -63,11 +63,11 @@ Public Class frmKinectConfigure
                 frmRangeFinder.subGetRangerReadings()
                 ' Waits at most one second for fresh vectors, then draws whatever is there.
                 evntVectorsAreFresh.WaitOne(1000)
-                frmTorreRioTop.subRedraw(tbpBotPose)
+                frmTorreRioTop.subGuiUpdate()
                 subDrawScanVectors(tbpBotPose, True)
             End While
             If Not Me.Visible Then Me.chkContinuous.Checked = False
-            frmTorreRioTop.subRedraw(tbpBotPose)
+            frmTorreRioTop.subGuiUpdate()
         End If
     End Sub
 
@@ -96,7 +96,7 @@ Public Class frmKinectConfigure
         tbpBotPose = tbpSavedPose
         tlmLandMarkArray = tlmSavedLandMarks
         strStatusDriving = ""
-        Call frmTorreRioTop.subRedraw(tbpBotPose)
+        Call frmTorreRioTop.subGuiUpdate()
         Me.Close()
     End Sub
 
@@ -108,7 +108,7 @@ Public Class frmKinectConfigure
         Me.Visible = False
         On Error Resume Next
         strStatusDriving = ""
-        Call frmTorreRioTop.subRedraw(tbpBotPose)
+        Call frmTorreRioTop.subGuiUpdate()
         subCalculateKinectBeamAngles()
         subCalculateKinectCoefficients()
         Me.Close()
@@ -118,12 +118,12 @@ Public Class frmKinectConfigure
         GC.Collect()
     End Sub
 
-    Public Sub subUpdateStatusLabel1(ByVal strNewText As String, ByVal colText As Color)
+    Public Sub subUpdateScannerStatusLabel(ByVal strNewText As String, ByVal colText As Color)
         On Error Resume Next
 
         ' Skipped during shutdown so no Invoke is attempted on a closing form.
         If Me.InvokeRequired And Not boolShutDown Then
-            Dim d As New DelegateUpdateLabel(AddressOf subUpdateStatusLabel1)
+            Dim d As New DelegateUpdateLabel(AddressOf subUpdateScannerStatusLabel)
 
             Me.Invoke(d, New Object() {strNewText, colText})
             System.Windows.Forms.Application.DoEvents()

@@ -34,7 +34,7 @@ Partial Public Class frmTorreRioTop
         ' The path is drawn once per drive. The flag is cleared when driving stops, so the next
         ' drive draws its path again. Starting a drive also leaves destination-placing mode.
         If boolDrivingToDestination And Not (boolPathDisplayed) Then
-            subDrawPath(tmcDestination)
+            subShowPath(tmcDestination)
             boolPlaceDestination = False
             boolPathDisplayed = True
         ElseIf Not boolDrivingToDestination Then
@@ -295,7 +295,7 @@ Partial Public Class frmTorreRioTop
             Application.DoEvents()
             ' The path is drawn again after the refreshes above so the repaint does not leave it
             ' missing.
-            If boolDrivingToDestination Then subDrawPath(tmcDestination)
+            If boolDrivingToDestination Then subShowPath(tmcDestination)
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in subResizeMap :  " & ex.ToString)

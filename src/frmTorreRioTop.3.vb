@@ -238,6 +238,8 @@ Partial Public Class frmTorreRioTop
                 End Using
                 intMapHeight = bmpMap.Height
                 intMapWidth = bmpMap.Width
+                ReDim boolOccupiedCell(intParticles, intMapWidth, intMapHeight)
+                ReDim intPathArray(intMapWidth, intMapHeight)
                 subResizeMap()
 
                 ' The old picture is disposed before it is replaced. myMap gets its own clone, so
@@ -251,6 +253,7 @@ Partial Public Class frmTorreRioTop
                 ' initialised last, from the arrays built from the new map.
                 subRecalculateVariables()
                 subConvertMapToArrays(intBestParticle)
+                subConvertMapToArray()
                 subInitParticles(tbpBotPose)
                 strMapFileName = strFileName
                 Refresh()

@@ -139,14 +139,14 @@ Partial Public Class frmTorreRioTop
                 frmDebug.subWriteLogs(" subConvertMapToArrays  Time = " & ftnElapsedTimeS() / 100)
                 tmiMoveInfo.timeMoveCommandSent = Now
                 For i = 1 To 1000
-                    subGeneratePathArray()
+                    subGeneratePathMatrix()
                 Next
                 frmDebug.subWriteLogs(" subGeneratePathArray  Time = " & ftnElapsedTimeS() / 1000)
 
                 tmiMoveInfo.timeMoveCommandSent = Now
                 For i = 1 To 100
                     Dim tmcTemp As typeMapCoordinate = ftnConvertToTMC(150, 65)
-                    ftnFindPathToDestination(tmcTemp, tbpBotPose.Location)
+                    ftnGeneratePathCosts(tmcTemp, tbpBotPose.Location)
                 Next
                 frmDebug.subWriteLogs(" ftnFindPathToDestination Time = " & ftnElapsedTimeS() / 100)
 

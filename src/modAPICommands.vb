@@ -56,7 +56,7 @@ Module modAPICommands
             ElseIf strSplit(0) = "set" And strSplit(1) = "diameter" And Val(strSplit(2)) > 0 Then
                 sngBotDiameter = CSng(Val(strSplit(2)))
                 sngBotRadius = sngBotDiameter / 2
-                frmTorreRioTop.subAPI_Redraw()
+                frmTorreRioTop.subGuiUpdate()
                 subConvertMapToArray()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "ltime" And Val(strSplit(2)) > 0 Then
@@ -95,7 +95,7 @@ Module modAPICommands
                 If Val(CDbl(strSplit(5)) >= 0) Then tbpBotPose.LocationUncertainty.Y = CShort(Int(Val(strSplit(5))))
                 If Val(CDbl(strSplit(6)) >= 0) Then tbpBotPose.Orientation = CShort(Int(Val(strSplit(6))))
                 If Val(CDbl(strSplit(7)) >= 0) Then tbpBotPose.OrientationUncertainty = CShort(Int(Val(strSplit(7))))
-                frmTorreRioTop.subAPI_Redraw()
+                frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "ranger" Then
                 If Val(strSplit(2)) >= 0 And Val(strSplit(2)) <= UBound(trfRangeFinders) And Val(strSplit(3)) >= 0 Then
@@ -120,7 +120,7 @@ Module modAPICommands
                 If boolSlam = True Then
                     tbpBotPose.Orientation = intApiOrientation
                     tbpBotPose.OrientationUncertainty = intApiUncertainty
-                    If boolBotIsMoving = False And frmTorreRioTop.updnOrientation.Focused = False Then frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                    If boolBotIsMoving = False And frmTorreRioTop.updnOrientation.Focused = False Then frmTorreRioTop.subUpdateStatusLine()
                     subDrawBot(tbpBotPose)
                 End If
                 If boolDrivingToDestination = False Then
@@ -128,7 +128,7 @@ Module modAPICommands
                         If intApiUncertainty <= tbpBotPose.OrientationUncertainty Then
                             tbpBotPose.OrientationUncertainty = intApiUncertainty
                             tbpBotPose.Orientation = intApiOrientation
-                            If boolBotIsMoving = False And frmTorreRioTop.updnOrientation.Focused = False Then frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                            If boolBotIsMoving = False And frmTorreRioTop.updnOrientation.Focused = False Then frmTorreRioTop.subUpdateStatusLine()
                         End If
                     End If
                 End If
@@ -139,7 +139,7 @@ Module modAPICommands
                 If boolSlam = True Then
                     tbpBotPose.Orientation = intApiOrientation
                     tbpBotPose.OrientationUncertainty = Min(intApiUncertainty, tbpBotPose.OrientationUncertainty)
-                    If boolBotIsMoving = False Then frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                    If boolBotIsMoving = False Then frmTorreRioTop.subUpdateStatusLine()
                     subDrawBot(tbpBotPose)
                 End If
                 If boolDrivingToDestination = False Then
@@ -154,7 +154,7 @@ Module modAPICommands
             ElseIf strSplit(0) = "set" And strSplit(1) = "laptop_battery" Then
                 If Val(CDbl(strSplit(2)) >= 0) Then
                     sngLaptopBatteryPercent = CSng(Int(Val(strSplit(2)) * 100))
-                    frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                    frmTorreRioTop.subUpdateStatusLine()
                 End If
                 strAPIMessage = "OK"
             ElseIf strSplit(1) = "destination" Then
@@ -172,7 +172,7 @@ Module modAPICommands
                     frmDebug.subWriteLogs(Color.Black, "  ")
                     frmDebug.subWriteLogs(Color.Black, "  ")
                 End If
-                frmTorreRioTop.subAPI_Redraw()
+                frmTorreRioTop.subGuiUpdate()
                 subDriveToDestination_Top(tmcDestination)
                 strAPIMessage = "OK"
 
@@ -190,7 +190,7 @@ Module modAPICommands
                 tbpBotPose = ftnBotStop(tbpBotPose)
                 boolPoseConfirmedAfterCollision = False
                 boolDock = False
-                frmTorreRioTop.subAPI_Redraw()
+                frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "bumper" Then
                 Select Case strSplit(1)
@@ -202,11 +202,11 @@ Module modAPICommands
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "load" And strSplit(1) = "settings" And Dir(strSplit(2)) <> "" Then
                 LoadSettings(strSplit(2))
-                frmTorreRioTop.subAPI_Redraw()
+                frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "load" And strSplit(1) = "map" And Dir(strSplit(2)) <> "" Then
                 frmTorreRioTop.subOpenMap(strSplit(2))
-                frmTorreRioTop.subAPI_Redraw()
+                frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "save" And strSplit(1) = "settings" Then
                 frmTorreRioTop.mnuSaveSettings_Click(tlmLandMarkArray, Nothing)

@@ -55,18 +55,38 @@ Module modBotMovementControl
     ' represent the entrance points for three types of move.  All execute their commands through the
     ' ftnExecuteMove() function
 
+    ''' <summary>
+    ''' intPower is the percent of motor power that holds the stopped bot, intPowerStopped when it
+    ''' is not given.
+    ''' </summary>
     Public Function ftnBotStop( _
-            ByVal tbpEstimatedPose As modPublicDeclarations.typeBotPose) _
+            ByVal tbpEstimatedPose As modPublicDeclarations.typeBotPose, _
+            Optional ByVal intPower As Integer = -1) _
             As modPublicDeclarations.typeBotPose
         Try
             strStatusDriving = intDrivingSequenceNumber & " : Stop: "
             frmTorreRioTop.subUpdateStatusLine()
             ftnBotStop = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPoseGlobal)
-            ftnBotStop = ftnExecuteMove(tbpEstimatedPose, "stop", tbpEstimatedPose)
+            ftnBotStop = ftnExecuteMove(tbpEstimatedPose, "stop " & If(intPower < 0, intPowerStopped, intPower), tbpEstimatedPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Drawing.Color.Green, " EXCEPTION in ftnBotStop")
         End Try
     End Function ' ftnBotStop
+
+    ''' <summary>
+    ''' Moves straight by sngDistance inches, backwards when it is negative.
+    ''' </summary>
+    Public Function ftnBotFwdDistance(ByVal tbpEstimatedPose As typeBotPose, ByVal sngDistance As Single) As typeBotPose
+        Dim tbpTargetPose As typeBotPose = tbpEstimatedPose
+        tbpTargetPose.Location = ftnLocationFromEstimatedPose(tbpEstimatedPose, 0, ftnInchesToMapUnits(sngDistance))
+        Return ftnBotFwd(tbpEstimatedPose, tbpTargetPose)
+    End Function
+
+    Public Function ftnBotTurnToOrientation(ByVal tbpEstimatedPose As typeBotPose, ByVal sngOrientation As Single) As typeBotPose
+        Dim tbpTargetPose As typeBotPose = tbpEstimatedPose
+        tbpTargetPose.Orientation = ftnConvertTo360(sngOrientation)
+        Return ftnBotTurn(tbpEstimatedPose, False, tbpTargetPose)
+    End Function
 
     Public Function ftnBotFwd( _
             ByVal tbpEstimatedPose As modPublicDeclarations.typeBotPose, _
@@ -216,7 +236,7 @@ Module modBotMovementControl
             ' boolOccupiedCell returns occupancy, so bolTailClear is True when the cell one bot
             ' radius behind the bot is occupied. The side scan below runs only when that cell is
             ' free.
-            bolTailClear = boolOccupiedCell(tmcWall.X, tmcWall.Y)
+            bolTailClear = boolOccupiedCell(intBestParticle, tmcWall.X, tmcWall.Y)
             If Not bolTailClear Then
                 'Tail is clear, check if turn direction would cause the side of the bot to hit obstructions
                 Dim sngDist As Single
@@ -226,9 +246,9 @@ Module modBotMovementControl
                 ' the distance reaches the radius plus six inches.
                 Do Until bolObstacleFoundForward Or bolObstacleFoundBackward Or sngDist >= (sngBotRadius + sngSixInches)
                     tmcWall = ftnLocationFromEstimatedPose(tbpEstimatedPose, 90, sngDist)
-                    bolObstacleFoundForward = boolOccupiedCell(tmcWall.X, tmcWall.Y)
+                    bolObstacleFoundForward = boolOccupiedCell(intBestParticle, tmcWall.X, tmcWall.Y)
                     tmcWall = ftnLocationFromEstimatedPose(tbpEstimatedPose, -90, sngDist)
-                    bolObstacleFoundBackward = boolOccupiedCell(tmcWall.X, tmcWall.Y)
+                    bolObstacleFoundBackward = boolOccupiedCell(intBestParticle, tmcWall.X, tmcWall.Y)
                     sngDist = sngDist + sngTwoInches
                 Loop
 
@@ -277,7 +297,7 @@ Module modBotMovementControl
                 If boolStop Or strTypeOfMove = "stop" Then
                     boolCourseCorrected = True
                     ftnExecuteMove = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPose)
-                    strArduinoResponse = ftnSendCommand("stop")
+                    strArduinoResponse = ftnSendCommand(If(strCommand.StartsWith("stop"), strCommand, "stop " & intPowerStopped))
                     boolBotIsMoving = False
                     frmDebug.WritePose(CStr(ftnElapsedTime()) & "       Pose Derived From Dead Reckoning", ftnExecuteMove)
 
@@ -312,6 +332,10 @@ Module modBotMovementControl
                         strTypeOfMove = "XY" Or _
                         (strTypeOfMove = "Turn" And Not boolStop)) Then
                     tbpTargetPoseGlobal = tbpTargetPose
+                    ' The bot interfaces read the move they are to make from the planned move.
+                    tomTypeOfMovePlanned = If(strTypeOfMove = "Turn", TypeOfMove.TURN, If(strTypeOfMove = "Fwd", TypeOfMove.FWD, TypeOfMove.CURVE))
+                    tbpStartingPosePlanned = tbpEstimatedPose
+                    tbpTargetPosePlanned = tbpTargetPose
 
                     'Prevent execute Drive from happening twice
                     boolMoving = boolBotIsMoving

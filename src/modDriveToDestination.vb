@@ -57,14 +57,29 @@ Module modDriveToDestination
                 frmTorreRioTop.StatusDriving.ForeColor = Color.Black
                 strStatusDriving = intDrivingSequenceNumber & " : Finished Driving "
             End If
-            frmTorreRioTop.subRedraw(tbpBotPose)
+            frmTorreRioTop.subGuiUpdate()
             boolDrivingToDestination = False
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subDriveToDestination_Top")
         End Try
     End Sub
 
-   
+    ''' <summary>
+    ''' Drives from tbpEstimatedPose to tmcDestination; True when the bot ends there.
+    ''' </summary>
+    Function ftnDriveToDestinationTop(ByVal tbpEstimatedPose As typeBotPose, ByVal tmcDestination As typeMapCoordinate) As Boolean
+        tbpBotPose = tbpEstimatedPose
+        subDriveToDestination_Top(tmcDestination)
+        Return ftnDistanceBetweenLocations(tbpBotPose.Location, tmcDestination) <= sngBotDiameter * 0.33333
+    End Function
+
+    ''' <summary>
+    ''' Thread entry for the destination the user chose on the map, tmcDestination.
+    ''' </summary>
+    Function ftnDriveToUserChosenDestination() As Boolean
+        Return ftnDriveToDestinationTop(tbpBotPose, tmcDestination)
+    End Function
+
     '==========================================================================================
     Sub subDriveToDestinationLoop(ByVal tmcDestination As typeMapCoordinate)
         Try
@@ -75,7 +90,7 @@ Module modDriveToDestination
             While ftnDistanceBetweenLocations(tbpBotPose.Location, tmcDestination) > sngBotDiameter * 0.33333 And boolStop = False And boolKeepGoing = True And Not (boolSlam = True And (byteSlamRawMapArray(tmcDestination.X, tmcDestination.Y) <> 127 Or boolSlamCollision = True))
                 If boolDebugDrive = True Then frmDebug.subWriteLogs(Color.Red, "          <<<<<  subDriveToDestinationLoop  START     ftnElapsedTime() = " & ftnElapsedTime())
                 subCheckForPause()
-                frmTorreRioTop.subRedraw(tbpBotPose)
+                frmTorreRioTop.subGuiUpdate()
                 If Not frmTorreRioTop.InvokeRequired Then frmTorreRioTop.StatusDriving.ForeColor = Color.Black
                 ' The pose before the move, handed to ftnPostMovement together with the result.
                 tbpActualStartingPose = tbpBotPose

@@ -33,9 +33,17 @@ Module modIF_BotTop
         ' command threw.
         boolSend_Complete = False
         Try
-            ' In simulation only "play" gets through, so every other command returns "" without
-            ' touching the bot, but speech still works.
-            If Not boolSimulatedMovement Or strParsedText(0) = "play" Then
+            ' Speech is handled below for every bot. Other commands go to the selected bot's own
+            ' interface: the Hero, the GBot, or the ER1's motor board when the ER1 is not reached
+            ' over TCP. In simulation only "play" gets through, so every other command returns ""
+            ' without touching the bot, but speech still works.
+            If strParsedText(0) <> "play" And boolHeroSelected Then
+                strReturn = ftnHeroCommand(strCommand)
+            ElseIf strParsedText(0) <> "play" And boolGBotSelected Then
+                strReturn = ftnGBot_Command(strCommand)
+            ElseIf strParsedText(0) <> "play" And boolER1Selected And Not classER1Client.Connected Then
+                strReturn = ftnER1_Command(strCommand)
+            ElseIf Not boolSimulatedMovement Or strParsedText(0) = "play" Then
                 Select Case strParsedText(0)
 
                     Case "move"
@@ -354,7 +362,7 @@ Module modIF_BotTop
             ' BatteryLifePercent is a fraction, and it is scaled to 0..100 here.
             sngLaptopBatteryPercent = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
 
-            Call frmTorreRioTop.subUpdateAllText(tbpBotPose)
+            Call frmTorreRioTop.subUpdateStatusLine()
 
         Catch oEx As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnGetBattery")
@@ -496,7 +504,7 @@ Module modIF_BotTop
         frmDebug.subWriteLogs(Color.Red, "  ")
 
         If Not boolSlam Then
-            Call frmTorreRioTop.subRedraw(tbpBotPose)
+            Call frmTorreRioTop.subGuiUpdate()
         End If
 
         '*** Stop ER1 by PING timeout

@@ -559,7 +559,7 @@ Module modIF_ER1_AClient
     ''' </summary>
     Public Sub subUpdateMapDuringMove()
         tbpBotPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, 0, tbpTargetPoseGlobal)
-        frmTorreRioTop.subRedraw(tbpBotPose)
+        frmTorreRioTop.subGuiUpdate()
     End Sub
 
 

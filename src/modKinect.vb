@@ -83,7 +83,7 @@ Module modKinect
             boolKinectConnected = (K_Sensor.Status = KinectStatus.Connected)
 
             If boolKinectConnected Then
-                frmKinectConfigure.subUpdateStatusLabel1("Operating.", Color.Green)
+                classScanner.subUpdateScannerStatusLabel("Operating.", Color.Green)
             End If
 
         End Sub 'subConnectSensor
@@ -97,37 +97,37 @@ Module modKinect
             ' The status read above cannot evaluate when K_Sensor is Nothing, so the flag is set
             ' explicitly here.
             If K_Sensor Is Nothing Then
-                frmKinectConfigure.subUpdateStatusLabel1("No available Kinect!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("No available Kinect!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf K_Sensor.Status = KinectStatus.Disconnected Then
-                frmKinectConfigure.subUpdateStatusLabel1("No available Kinect!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("No available Kinect!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf K_Sensor.Status = KinectStatus.NotPowered Then
-                frmKinectConfigure.subUpdateStatusLabel1("Kinect not powered!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("Kinect not powered!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf K_Sensor.Status = KinectStatus.Error Then
-                frmKinectConfigure.subUpdateStatusLabel1("Kinect error detected!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("Kinect error detected!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf K_Sensor.Status = KinectStatus.InsufficientBandwidth Then
-                frmKinectConfigure.subUpdateStatusLabel1("Kinect insufficient bandwidth!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("Kinect insufficient bandwidth!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf K_Sensor.Status = KinectStatus.NotReady Then
-                frmKinectConfigure.subUpdateStatusLabel1("Kinect not ready!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("Kinect not ready!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf Not K_Sensor.IsRunning Then
-                frmKinectConfigure.subUpdateStatusLabel1("Kinect Not running!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("Kinect Not running!", Color.Red)
                 boolKinectConnected = False
 
             ElseIf Not boolKinectConnected Then
-                frmKinectConfigure.subUpdateStatusLabel1("Kinect unknown error!", Color.Red)
+                classScanner.subUpdateScannerStatusLabel("Kinect unknown error!", Color.Red)
             Else
-                frmKinectConfigure.subUpdateStatusLabel1("Operating.", Color.Green)
+                classScanner.subUpdateScannerStatusLabel("Operating.", Color.Green)
             End If
 
         End Sub
@@ -145,7 +145,7 @@ Module modKinect
 
                 'get in loop until initialization is complete - something is wrong if it does not initialize in a few seconds 
                 Do Until K_Sensor.Status <> KinectStatus.Initializing Or boolShutDown Or Now > timeUntilRetry
-                    frmKinectConfigure.subUpdateStatusLabel1("Kinect Initializing!", Color.Red)
+                    classScanner.subUpdateScannerStatusLabel("Kinect Initializing!", Color.Red)
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(50)
                 Loop
@@ -169,7 +169,7 @@ Module modKinect
                 Do Until K_Sensor.IsRunning Or boolShutDown Or Now > timeUntilRetry
                     ' Start is retried every 50 ms until the sensor reports running.
                     K_Sensor.Start()
-                    frmKinectConfigure.subUpdateStatusLabel1("Kinect Starting!", Color.Red)
+                    classScanner.subUpdateScannerStatusLabel("Kinect Starting!", Color.Red)
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(50)
                 Loop
@@ -198,7 +198,7 @@ Module modKinect
                 Dim timeUntilRetry As Date = Now.AddMilliseconds(5000)
                 Do Until Not K_Sensor.IsRunning Or boolShutDown Or Now > timeUntilRetry Or K_Sensor Is Nothing
                     K_Sensor.Stop()
-                    frmKinectConfigure.subUpdateStatusLabel1("Stopping!", Color.Red)
+                    classScanner.subUpdateScannerStatusLabel("Stopping!", Color.Red)
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(50)
                 Loop
@@ -206,7 +206,7 @@ Module modKinect
 
                 ftnKinectStop = Not K_Sensor.IsRunning  'return stop status
 
-                If Not K_Sensor.IsRunning Then frmKinectConfigure.subUpdateStatusLabel1("Kinect Stoped!", Color.Red)
+                If Not K_Sensor.IsRunning Then classScanner.subUpdateScannerStatusLabel("Kinect Stoped!", Color.Red)
 
             End If
         End Function 'ftnKinectStop

@@ -91,7 +91,7 @@ Module modLocalize2Dscan
                 End If
                 If Not boolBotIsMoving Then
                     strStatusDriving = strStatusSaved & " 2D=" & FormatNumber(sngRMS_Error, 2) & "; "
-                    frmTorreRioTop.subRedraw(tbpLocalizedPose)
+                    frmTorreRioTop.subGuiUpdate()
                     If boolGood2DLocalization Then subDrawScanVectors(tbpScanPose, True)
                     frmDebug.WritePose(modLocalizeDeadReckoning.ftnElapsedTime() & "       Pose Derived From 2D Scan Data  ", tbpScanPose)
                     If boolGood2DLocalization Then

@@ -48,7 +48,7 @@ Module modLocalizeChecks
 
     If (ftnLocationWithinPose( _
                 tmcPossibleLocation, tbpReferencePose) = True _
-        And boolOccupiedCell(tmcPossibleLocation.X, tmcPossibleLocation.Y) = False _
+        And boolOccupiedCell(intBestParticle, tmcPossibleLocation.X, tmcPossibleLocation.Y) = False _
         And ftnLocationWithinLMValidRegion(tmcPossibleLocation, tlmLandMark) = True) Then
       Return True
     Else

@@ -51,7 +51,8 @@ Module modLocalizeDeadReckoning
   ''' and uncertainty grows in proportion to the distance travelled.
   ''' </summary>
   Public Function ftnFwdDR(ByVal tbpStartingPose As typeBotPose, _
-                           ByVal sngDistanceFromStart As Single) As typeBotPose
+                           ByVal sngDistanceFromStart As Single, _
+                           Optional ByVal boolCalculateUncertainties As Boolean = True) As typeBotPose
     ' This routine calculates the approximate current location and orientation of the bot based on the 
     ' assumed starting location and orientation of the bot and the distance it has moved forward in
     ' the current orientation.  It also computes the added uncertainty for the location and orientation.
@@ -91,6 +92,11 @@ Module modLocalizeDeadReckoning
       tbpCurrentPose.OrientationUncertainty = _
         CShort(tbpStartingPose.OrientationUncertainty _
                + System.Math.Abs(ftnMapUnitsToInches(sngDistanceFromStart) / (sngBotMovementAccuracy * 20)))
+      ' When uncertainties are not requested, the start pose's uncertainties are kept.
+      If Not boolCalculateUncertainties Then
+        tbpCurrentPose.LocationUncertainty = tbpStartingPose.LocationUncertainty
+        tbpCurrentPose.OrientationUncertainty = tbpStartingPose.OrientationUncertainty
+      End If
 
     Catch ex As Exception
       frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnFwdDR")
@@ -281,7 +287,8 @@ Module modLocalizeDeadReckoning
   ''' Changes only the heading and uncertainties. Location stays at the start pose's location.
   ''' </summary>
   Public Function ftnTurnDR(ByVal tbpStartingPose As typeBotPose, _
-                            ByVal sngTurnAngle As Single) As typeBotPose
+                            ByVal sngTurnAngle As Single, _
+                            Optional ByVal boolCalculateUncertainties As Boolean = True) As typeBotPose
     ' This computes the current pose of the bot for a turn
     ' based upon measured data and an assumed starting location
     '
@@ -318,6 +325,10 @@ Module modLocalizeDeadReckoning
       ' one move.
       tbpCurrentPose.LocationUncertainty.X = CSng(tbpCurrentPose.LocationUncertainty.X + sngMapUnitsUncertainty)
       tbpCurrentPose.LocationUncertainty.Y = CSng(tbpCurrentPose.LocationUncertainty.Y + sngMapUnitsUncertainty)
+      If Not boolCalculateUncertainties Then
+        tbpCurrentPose.LocationUncertainty = tbpStartingPose.LocationUncertainty
+        tbpCurrentPose.OrientationUncertainty = tbpStartingPose.OrientationUncertainty
+      End If
 
     Catch ex As Exception
 
@@ -327,10 +338,83 @@ Module modLocalizeDeadReckoning
 
     Return tbpCurrentPose
   End Function
+
   ''' <summary>
-  ''' Seconds since timeMoveCommandSent, minus sngStartOfMoveDelay milliseconds. Example: 1700 ms
-  ''' minus 200 gives 1.5 s.
+  ''' Pose after sngDistanceFromStart map units along the arc from the start pose to the target
+  ''' pose's location (subDeriveCurveVariables). The arc is never followed past the target.
   ''' </summary>
+  Public Function ftnCurve_DR(ByVal tbpStartingPose As typeBotPose, ByVal sngDistanceFromStart As Single, _
+                              ByVal tbpTargetPose As typeBotPose, ByVal boolCalculateUncertainties As Boolean) As typeBotPose
+    Dim sngRadius, sngCentralAngle, sngArcLength As Single
+    Dim boolClockwise As Boolean
+    Dim tmcCenterOfRotation As typeMapCoordinate
+    subDeriveCurveVariables(tbpStartingPose, tbpTargetPose, sngRadius, boolClockwise, tmcCenterOfRotation, sngCentralAngle, sngArcLength)
+    ' A radius past 500 is a straight line.
+    If sngRadius > 500 Or sngArcLength = 0 Then Return ftnFwdDR(tbpStartingPose, sngDistanceFromStart, boolCalculateUncertainties)
+    Dim sngTurned As Single = sngCentralAngle * Math.Min(Math.Abs(sngDistanceFromStart), sngArcLength) / sngArcLength
+    If boolClockwise Then sngTurned = -sngTurned
+    ' The bot keeps its place on the circle: its bearing from the centre turns with its heading.
+    Dim sngBearing As Single = ftnDegreeToRadian(ftnP1ToP2Angle(tmcCenterOfRotation, tbpStartingPose.Location) + sngTurned)
+    ftnCurve_DR = ftnTurnDR(tbpStartingPose, sngTurned, boolCalculateUncertainties)
+    ftnCurve_DR.Location.X = CShort(tmcCenterOfRotation.X + sngRadius / sngGridSize * Math.Cos(sngBearing))
+    ftnCurve_DR.Location.Y = CShort(tmcCenterOfRotation.Y - sngRadius / sngGridSize * Math.Sin(sngBearing))
+    If boolCalculateUncertainties Then
+      ftnCurve_DR.LocationUncertainty = ftnFwdDR(tbpStartingPose, sngDistanceFromStart, True).LocationUncertainty
+    End If
+  End Function
+
+  ''' <summary>
+  ''' Degrees turned (TURN) or map units travelled (FWD, CURVE) sngElapsedTime seconds after a
+  ''' move from rest: a constant acceleration up to the bot's speed, then that speed, never past
+  ''' the commanded amount. A course correction starts already at speed. The sign is that of the
+  ''' commanded move.
+  ''' </summary>
+  Public Function ftnDistanceTravelled(ByVal tbpStartingPose As typeBotPose, ByVal tbpTargetPose As typeBotPose, ByVal sngElapsedTime As Single, _
+                                       ByVal tomTypeOfMove As TypeOfMove, ByVal boolCourseCorrection As Boolean) As Single
+    Dim sngCommanded, sngVelocity, sngAcceleration, sngTravelled As Single
+    If tomTypeOfMove = TypeOfMove.TURN Then
+      sngCommanded = ftnAngleDifference(CSng(tbpTargetPose.Orientation), CSng(tbpStartingPose.Orientation))
+      sngVelocity = sngBotAngularVelocity
+      sngAcceleration = sngBotAngularAcceleration
+    Else
+      sngCommanded = ftnDistanceCommanded(tbpStartingPose, tbpTargetPose)
+      If tomTypeOfMove = TypeOfMove.CURVE Then
+        Dim sngRadius, sngCentralAngle As Single, boolClockwise As Boolean, tmcCenterOfRotation As typeMapCoordinate
+        subDeriveCurveVariables(tbpStartingPose, tbpTargetPose, sngRadius, boolClockwise, tmcCenterOfRotation, sngCentralAngle, sngCommanded)
+      End If
+      sngVelocity = ftnCmToMapUnits(sngBotLinearVelocity)
+      sngAcceleration = ftnCmToMapUnits(sngBotLinearAcceleration)
+    End If
+    sngElapsedTime = Math.Max(sngElapsedTime, 0)
+    If boolCourseCorrection Then
+      sngTravelled = sngVelocity * sngElapsedTime
+    ElseIf sngElapsedTime < sngVelocity / sngAcceleration Then
+      sngTravelled = sngAcceleration * sngElapsedTime * sngElapsedTime / 2
+    Else
+      sngTravelled = sngVelocity * sngVelocity / (2 * sngAcceleration) + sngVelocity * (sngElapsedTime - sngVelocity / sngAcceleration)
+    End If
+    Return Math.Sign(sngCommanded) * Math.Min(sngTravelled, Math.Abs(sngCommanded))
+  End Function
+
+  ''' <summary>
+  ''' Dead reckoning of the move under way (tmiMoveInfo), from the given starting pose, for the
+  ''' time since the command was sent less the sensor delay. Outside a move the pose is returned.
+  ''' </summary>
+  Public Function ftnLocalizeUsingDeadReckoning(ByVal tbpStartingPose As typeBotPose, ByVal sngSensorDelay_seconds As Single, _
+                                                ByVal boolCalculateUncertainties As Boolean) As typeBotPose
+    Dim tmiMove As typeMoveInfo = ftnGetMoveInfo()
+    Dim sngTravelled As Single = ftnDistanceTravelled(tmiMove.tbpStartingPose, tmiMove.tbpTargetPose, ftnElapsedTimeS() - sngSensorDelay_seconds, tmiMove.tomTypeOfMove, tmiMove.boolCourseCorrection)
+    Select Case tmiMove.tomTypeOfMove
+      Case TypeOfMove.TURN
+        Return ftnTurnDR(tbpStartingPose, sngTravelled, boolCalculateUncertainties)
+      Case TypeOfMove.FWD
+        Return ftnFwdDR(tbpStartingPose, sngTravelled, boolCalculateUncertainties)
+      Case TypeOfMove.CURVE
+        Return ftnCurve_DR(tbpStartingPose, sngTravelled, tmiMove.tbpTargetPose, boolCalculateUncertainties)
+      Case Else
+        Return tbpStartingPose
+    End Select
+  End Function
   ''' <summary>
   ''' Seconds since the given time.
   ''' </summary>
@@ -338,6 +422,10 @@ Module modLocalizeDeadReckoning
     Return CSng(Now.Subtract(timeStart).TotalSeconds)
   End Function
 
+  ''' <summary>
+  ''' Seconds since timeMoveCommandSent, minus sngStartOfMoveDelay milliseconds. Example: 1700 ms
+  ''' minus 200 gives 1.5 s.
+  ''' </summary>
   Public Function ftnElapsedTime() As Single
     ' Compute the time from the start of the move to the current time (in seconds)
     ' Deducts the expected start up time versus the actual time required to get the bot started.

@@ -76,7 +76,7 @@ Module modLocalizeLost
           If boolStop = False Then
             ftnSendCommand("play phrase 'I give up'")
           End If
-          frmTorreRioTop.subUpdateAllText(ftnLostRecoveryTop)
+          frmTorreRioTop.subUpdateStatusLine()
         Else
           If boolStop = False Then
             ftnSendCommand("play phraseA 'Ok. I know where I am.'")
@@ -202,7 +202,7 @@ Module modLocalizeLost
 
         ' First draw the current estimated pose, predicted pose, 
         ' and target pose to the screen.
-        frmTorreRioTop.subRedraw(ftnLostRecovery)
+        frmTorreRioTop.subGuiUpdate()
 
         ' Now try to localize
         ftnLostRecovery = ftnLocalize_Top(ftnLostRecovery)
@@ -279,7 +279,7 @@ Module modLocalizeLost
 
             ftnRefineLocalization = ftnLocalize_Top(ftnRefineLocalization)
             frmDebug.subWritePoseIfVerbose(" ftnLostRecovery - Refinement :  Bot Pose after Localization", ftnRefineLocalization)
-            frmTorreRioTop.subRedraw(ftnRefineLocalization)
+            frmTorreRioTop.subGuiUpdate()
           End If
 
         Next

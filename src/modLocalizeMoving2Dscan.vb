@@ -29,7 +29,7 @@ Public Module modLocalizeMoving2Dscan
                     ' Scans only while a move is under way and the starting pose uncertainty is
                     ' below 400.
                     If boolBotIsMoving = True And boolEnableLocalizationWhileMoving = True _
-                        And boolCourseCorrection = False And boolStop = False And boolPause = False _
+                        And tmiMoveInfo.boolCourseCorrection = False And boolStop = False And boolPause = False _
                         And boolShutDown = False And modUtilities.ftnPoseUncertaintyFactor(tbpStartingPose) < 400 Then
                         'not sure whether this semaphore is working, waits while Kinect is writing to the shared array vectKinectPoints
                         'in the original application, the Kinect was using a ring buffer, set up in a different thread

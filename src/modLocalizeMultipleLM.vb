@@ -445,7 +445,7 @@ Module modLocalizeMultipleLM
 
                     ' This branch tests boolOccupiedCell where the signed branch reads
                     ' byteNavigationMap.
-                    If boolOccupiedCell(tmcTempBotLocation.X, tmcTempBotLocation.Y) = False Then
+                    If boolOccupiedCell(intBestParticle, tmcTempBotLocation.X, tmcTempBotLocation.Y) = False Then
 
                         'LOCATION UNCERTAINTY VISIT CHECKER
                         ' 80% of the time it is faster to not do these checks

@@ -66,6 +66,20 @@ Public Module modLocalizeOdometry
         Return tbpReturnPose
 
     End Function
+    ''' <summary>
+    ''' The pose the selected bot's interface reckons from its wheel odometry ("pose" answers "OK x
+    ''' y orientation"); the estimate when it gives none.
+    ''' </summary>
+    Public Function ftnLocalizeUsingOdometry(ByVal tbpEstimatedPose As typeBotPose) As typeBotPose
+        Dim strTokens() As String = ftnSendCommand("pose").Split(" "c)
+        ftnLocalizeUsingOdometry = tbpEstimatedPose
+        If UBound(strTokens) = 3 AndAlso strTokens(0) = "OK" Then
+            ftnLocalizeUsingOdometry.Location.X = CShort(Val(strTokens(1)))
+            ftnLocalizeUsingOdometry.Location.Y = CShort(Val(strTokens(2)))
+            ftnLocalizeUsingOdometry.Orientation = ftnConvertTo360(CShort(Val(strTokens(3))))
+        End If
+    End Function
+
     'GLOBAL VARIABLES
     Public tmcStartingOdometry As typeMapCoordinate
 

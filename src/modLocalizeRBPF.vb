@@ -145,7 +145,7 @@ Public Module modLocalizeRBPF
                 ' Pruning runs after the rebuild, so copied particles take fresh distance arrays
                 ' with them.
                 subPruneBadMaps()
-                If boolDrivingToDestination Then subGeneratePathArray()
+                If boolDrivingToDestination Then subGeneratePathMatrix()
             End If
             If boolDebugRBPF Then
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " ftnLocalizeRBPF_Top:  tmiMoveInfo.boolBotIsMoving " & tmiMoveInfo.boolBotIsMoving)

@@ -69,7 +69,7 @@ Module modLocalizeTop
 
                 ' The map is redrawn here only while not driving to a destination.
                 If boolDrivingToDestination = False Then
-                    frmTorreRioTop.subRedraw(ftnLocalize_Top)
+                    frmTorreRioTop.subGuiUpdate()
                 End If
             End If
 

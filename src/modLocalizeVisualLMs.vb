@@ -31,7 +31,7 @@ Module modLocalizeVisualLMs
             ' it to True.
             If boolGoodVisualDLocalization Then boolGoodVisualDLocalization = intValidRecognitions > 0
 
-            frmTorreRioTop.subRedraw(ftnLocalizeUsingVisualLMsTop)
+            frmTorreRioTop.subGuiUpdate()
         End If
     End Function
 

@@ -95,6 +95,25 @@ Module modMapDraw
 
 
     ''' <summary>
+    ''' Erases the bot at its old location, then draws it at the new pose.
+    ''' </summary>
+    Public Sub subDrawBot(ByVal tbpBotPose As typeBotPose, ByVal tmcOldBotLocation As typeMapCoordinate)
+        subEraseOldBotLocation(tmcOldBotLocation)
+        subDrawBot(tbpBotPose)
+    End Sub
+
+    ''' <summary>
+    ''' A 5-unit dot in the given colour, drawn like the purple one.
+    ''' </summary>
+    Public Sub subDrawSmallCircle(ByVal tmcMapLocation As typeMapCoordinate, ByVal colColor As Color)
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        tmcMapLocation = ftnCheckMapArrayLimits(tmcMapLocation)
+        Using g As Graphics = frmTorreRioTop.myMap.CreateGraphics, brsColor As New SolidBrush(colColor)
+            g.FillEllipse(brsColor, CInt((tmcMapLocation.X - 2.5) * sngZoom), CInt((tmcMapLocation.Y - 2.5) * sngZoom), CInt(5 * sngZoom), CInt(5 * sngZoom))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Paints a white disc of bot size over the old position. It runs only in the show-more view,
     ''' so in the reduced view old positions stay on screen.
     ''' </summary>

@@ -8,18 +8,18 @@ Module modNavigationArray
             Dim intY As Short
             Dim clrTemp As Color
             If boolSlam = False Then
-                ReDim byteNavigationMap(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
-                ReDim boolOccupiedCell(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
-                ReDim boolCompassIsSuspect(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
-                ReDim byteDistanceFromWallArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
-                For intX = 0 To frmTorreRioTop.imgMap.Width - 1
-                    For intY = 0 To frmTorreRioTop.imgMap.Height - 1
+                ReDim byteNavigationMap(intMapWidth, intMapHeight)
+                ReDim boolOccupiedCell(intParticles, intMapWidth, intMapHeight)
+                ReDim boolCompassIsSuspect(intMapWidth, intMapHeight)
+                ReDim byteDistanceFromWallArray(intMapWidth, intMapHeight)
+                For intX = 0 To intMapWidth - 1
+                    For intY = 0 To intMapHeight - 1
                         clrTemp = bmpMap.GetPixel(intX, intY)
                         ' Compass-suspect cells are flagged by exact colour. Any other colour
                         ' falls through to the green-channel cost.
                         boolCompassIsSuspect(intX, intY) = (clrTemp.R = 255) And (clrTemp.G = 216) And (clrTemp.B = 176)
 
-                        boolOccupiedCell(intX, intY) = (clrTemp.R = 0) And (clrTemp.G = 0) And (clrTemp.B = 0)
+                        boolOccupiedCell(intBestParticle, intX, intY) = (clrTemp.R = 0) And (clrTemp.G = 0) And (clrTemp.B = 0)
                         If boolCompassIsSuspect(intX, intY) Then
                             byteNavigationMap(intX, intY) = 0 ' Cell is Unknown/Unoccupied and can not be traveled to.
                         Else
@@ -34,15 +34,15 @@ Module modNavigationArray
             Else
                 ' The arrays are not ReDim'd here, so they must already cover the image size.
                 ' boolCompassIsSuspect is left as it was.
-                For intX = 0 To frmTorreRioTop.imgMap.Width - 1
-                    For intY = 0 To frmTorreRioTop.imgMap.Height - 1
+                For intX = 0 To intMapWidth - 1
+                    For intY = 0 To intMapHeight - 1
                         ' Raw values below 128 count as free, and the rest as occupied.
                         If byteSlamRawMapArray(intX, intY) < 128 Then
                             byteNavigationMap(intX, intY) = 0
-                            boolOccupiedCell(intX, intY) = False
+                            boolOccupiedCell(intBestParticle, intX, intY) = False
                         Else
                             byteNavigationMap(intX, intY) = 255
-                            boolOccupiedCell(intX, intY) = True
+                            boolOccupiedCell(intBestParticle, intX, intY) = True
                         End If
                     Next
                     subDoEventsIfMainThread()
@@ -75,22 +75,22 @@ Module modNavigationArray
             Dim intMinY As Short
             Dim intMaxY As Short
             ' Default all values to max pixel Distance
-            For typeUnknownLocation.X = 0 To frmTorreRioTop.imgMap.Width - 1
-                For typeUnknownLocation.Y = 0 To frmTorreRioTop.imgMap.Height - 1
+            For typeUnknownLocation.X = 0 To intMapWidth - 1
+                For typeUnknownLocation.Y = 0 To intMapHeight - 1
                     ' Cells beyond every edge window keep this "far" value.
                     byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = byteMaxPixelDistance
-                    If boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y) Then
+                    If boolOccupiedCell(intBestParticle, typeUnknownLocation.X, typeUnknownLocation.Y) Then
                         ' check to see if there is wall contact in each direction
-                        If (typeUnknownLocation.Y < frmTorreRioTop.imgMap.Height - 1) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y + 1)) Then
+                        If (typeUnknownLocation.Y < intMapHeight - 1) AndAlso (Not boolOccupiedCell(intBestParticle, typeUnknownLocation.X, typeUnknownLocation.Y + 1)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
-                        If (typeUnknownLocation.Y > 0) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X, typeUnknownLocation.Y - 1)) Then
+                        If (typeUnknownLocation.Y > 0) AndAlso (Not boolOccupiedCell(intBestParticle, typeUnknownLocation.X, typeUnknownLocation.Y - 1)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
-                        If (typeUnknownLocation.X < frmTorreRioTop.imgMap.Width - 1) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X + 1, typeUnknownLocation.Y)) Then
+                        If (typeUnknownLocation.X < intMapWidth - 1) AndAlso (Not boolOccupiedCell(intBestParticle, typeUnknownLocation.X + 1, typeUnknownLocation.Y)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
-                        If (typeUnknownLocation.X > 0) AndAlso (Not boolOccupiedCell(typeUnknownLocation.X - 1, typeUnknownLocation.Y)) Then
+                        If (typeUnknownLocation.X > 0) AndAlso (Not boolOccupiedCell(intBestParticle, typeUnknownLocation.X - 1, typeUnknownLocation.Y)) Then
                             byteDistanceFromWallArray(typeUnknownLocation.X, typeUnknownLocation.Y) = 0
                         End If
                     End If
@@ -98,8 +98,8 @@ Module modNavigationArray
             Next
             ' This runs only after the first pass has finished, so no edge cell is reset to the
             ' maximum after its window has been written.
-            For intX As Short = 0 To frmTorreRioTop.imgMap.Width - 1
-                For intY As Short = 0 To frmTorreRioTop.imgMap.Height - 1
+            For intX As Short = 0 To intMapWidth - 1
+                For intY As Short = 0 To intMapHeight - 1
                     typeUnknownLocation.X = intX
                     typeUnknownLocation.Y = intY
                     ' determin known status
@@ -145,13 +145,13 @@ Module modNavigationArray
 
             Dim typeCoordinate1 As typeMapCoordinate
             Dim typeTempCoordinate2 As typeMapCoordinate
-            For intX As Short = 0 To frmTorreRioTop.imgMap.Width - 1
-                For intY As Short = 0 To frmTorreRioTop.imgMap.Height - 1
+            For intX As Short = 0 To intMapWidth - 1
+                For intY As Short = 0 To intMapHeight - 1
                     typeCoordinate1.X = intX
                     typeCoordinate1.Y = intY
                     ' Only wall-edge cells, marked 0 by subGenerateDistanceFromWallArray, seed the
                     ' buffer. That is why the distance array must be built first.
-                    If boolOccupiedCell(intX, intY) AndAlso byteDistanceFromWallArray(intX, intY) = 0 Then
+                    If boolOccupiedCell(intBestParticle, intX, intY) AndAlso byteDistanceFromWallArray(intX, intY) = 0 Then
                         Dim intMinX As Short = intX - intBufferSpaceMaxSize
                         Dim intMaxX As Short = intX + intBufferSpaceMaxSize
                         Dim intMinY As Short = intY - intBufferSpaceMaxSize
@@ -161,7 +161,7 @@ Module modNavigationArray
                         For typeTempCoordinate2.X = intMinX To intMaxX
                             For typeTempCoordinate2.Y = intMinY To intMaxY
 
-                                If Not boolOccupiedCell(typeTempCoordinate2.X, typeTempCoordinate2.Y) Then
+                                If Not boolOccupiedCell(intBestParticle, typeTempCoordinate2.X, typeTempCoordinate2.Y) Then
                                     shortDistanceInUnits = ftnDistanceBetweenLocations(typeCoordinate1, typeTempCoordinate2)
                                     If shortDistanceInUnits <= shortBufferUnitsAloowed Then
                                         ' convert to inches

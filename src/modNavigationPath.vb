@@ -17,7 +17,7 @@ Module modNavigationPath
     Public Sub subGeneratePathMatrix()
         ' ReDim bounds are inclusive, so the array is Width + 1 by Height + 1 and the loops below
         ' reach both edges.
-        ReDim intPathArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+        ReDim intPathArray(intMapWidth, intMapHeight)
 
         strStatusDriving = intDrivingSequenceNumber & " : Generating Path Matrix "
         frmTorreRioTop.subUpdateStatusLine()
@@ -31,8 +31,8 @@ Module modNavigationPath
         If byteThreshold < 2 Then
             byteThreshold = 2
         End If
-        For intX As Short = 0 To frmTorreRioTop.imgMap.Width - 0
-            For intY As Short = 0 To frmTorreRioTop.imgMap.Height - 0
+        For intX As Short = 0 To intMapWidth - 0
+            For intY As Short = 0 To intMapHeight - 0
                 byteSpaceValue = byteNavigationMap(intX, intY)
                 ' Walls become UInt16.MaxValue and near-wall no-go values become 61439. Both are
                 ' above the spreading limit, so costs never enter them. Values from byteThreshold
@@ -98,7 +98,7 @@ Module modNavigationPath
                 ftnGeneratePathCosts = False
                 If boolSlam = False Then
                     strStatusDriving = intDrivingSequenceNumber & " : Invalid Destination." & " -"
-                    frmTorreRioTop.subUpdateAllText(tbpBotPose)
+                    frmTorreRioTop.subUpdateStatusLine()
                     ftnSendCommand("play phrase 'Error - Invalid Destination'")
                 End If
                 Exit Function

@@ -228,7 +228,7 @@ Public Module modPublicDeclarations
     Public intPowerStopped As Integer = 6
     '     cm
     Public sngBotWheelSeparation As Single = 38
-    Public sngSteeringBiasOffsetCorrection As Single = 0
+    Public sngSteeringBiasOffsetCorrection As Integer = 0
     Public sngBotLinearVelocityXY As Single = 20.0
     Public sngBotLinearAcceleration As Single = 70.0
     ''' <summary>
@@ -565,6 +565,12 @@ Public Module modPublicDeclarations
     Public intCompassOrientationUncertainty As Integer = 16
     Public intCompassOrientationOffset As Integer = 0
     Public boolCompassAttached As Boolean = False
+
+    '   Distance compensation (frmDistanceComp): distance travelled = x2 * d^2 + x1 * d + x0 for a
+    '   commanded distance d (modIF_Hero_Top.ftnFwdCorrectionFactor). 0, 1, 0 means no correction.
+    Public sngDistanceCorrectionCoeff_x0 As Single = 0
+    Public sngDistanceCorrectionCoeff_x1 As Single = 1
+    Public sngDistanceCorrectionCoeff_x2 As Single = 0
 
 End Module
 End Namespace

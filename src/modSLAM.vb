@@ -7,7 +7,7 @@ Module modSLAM
     ''' VB bounds are inclusive, so the array is one larger than the map in each direction. Values:
     ''' 0 free, 255 occupied, exactly 127 unexplored.
     ''' </summary>
-    Public byteSlamRawMapArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height) As Byte
+    Public byteSlamRawMapArray(intMapWidth, intMapHeight) As Byte
 
 
     Public Sub subSlamTop(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -216,15 +216,15 @@ Module modSLAM
         frmTorreRioTop.subUpdateStatusLine()
 
         ' ReDim clears these arrays and sizes them to the current map before they are refilled.
-        ReDim byteNavigationMap(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
-        ReDim boolOccupiedCell(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+        ReDim byteNavigationMap(intMapWidth, intMapHeight)
+        ReDim boolOccupiedCell(intParticles, intMapWidth, intMapHeight)
 
-        ReDim boolCompassIsSuspect(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
-        ReDim byteDistanceFromWallArray(frmTorreRioTop.imgMap.Width, frmTorreRioTop.imgMap.Height)
+        ReDim boolCompassIsSuspect(intMapWidth, intMapHeight)
+        ReDim byteDistanceFromWallArray(intMapWidth, intMapHeight)
 
         ' The Short loop counters require map dimensions below 32768.
-        For intXcoordinate As Short = 0 To frmTorreRioTop.imgMap.Width - 1
-            For intYcoordinate As Short = 0 To frmTorreRioTop.imgMap.Height - 1
+        For intXcoordinate As Short = 0 To intMapWidth - 1
+            For intYcoordinate As Short = 0 To intMapHeight - 1
 
                 ' Darker pixels mean more occupied. Example: G = 0 gives 255, G = 255 gives 0, G =
                 ' 128 gives 127 (unexplored).
@@ -659,9 +659,9 @@ Module modSLAM
 
         subConvertMapToArray()
 
-        For intXcoordinate = 0 To frmTorreRioTop.imgMap.Width - 1
+        For intXcoordinate = 0 To intMapWidth - 1
             subDoEventsIfMainThread()
-            For intYcoordinate = 0 To frmTorreRioTop.imgMap.Height - 1
+            For intYcoordinate = 0 To intMapHeight - 1
 
                 ' Free navigation cells are drawn as 255 and blocked ones as 0, matching the
                 ' inverted grey used in subUpdateSlamMap.
@@ -720,10 +720,10 @@ Module modSLAM
 
             ' The displayed map is replaced by the processed bitmap. The smooth and edge modes
             ' thereby overwrite bmpSlamMap itself.
-            frmTorreRioTop.imgMap = bmpSlamMap
+            bmpMap = bmpSlamMap
 
 
-            frmTorreRioTop.subRedraw(tbpBotPose)
+            frmTorreRioTop.subGuiUpdate()
 
         End If
 
@@ -769,8 +769,8 @@ Module modSLAM
 
         ' Look in the four closest quadrants, up, down, right and left.
         'Find the nearest location that qualifies
-        For intXoffset As Short = sngBotRadius To frmTorreRioTop.imgMap.Width
-            For intYoffset As Short = sngBotRadius To frmTorreRioTop.imgMap.Height
+        For intXoffset As Short = sngBotRadius To intMapWidth
+            For intYoffset As Short = sngBotRadius To intMapHeight
 
 
                 If boolFoundUnexplored = False Then

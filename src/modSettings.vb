@@ -48,8 +48,7 @@ Public Module modSettings
                 ' both sides mapped the same way, or saved files will load into the wrong setting.
                 .xml_sngVideoDelay = sngStartOfMoveDelay
                 .xml_sngGridSize = sngGridSize
-                ' Units are taken from the menu text, not from strUnits.
-                .xml_strUnits = frmTorreRioTop.mnuMapUnits.Text
+                .xml_strUnits = strUnits
                 .xml_tbpBotPose = tbpBotPose
                 .xml_trfRangeFinders = trfRangeFinders
                 .xml_intRangeCorrectionFactor = intRangeCorrectionFactor
@@ -63,13 +62,12 @@ Public Module modSettings
                 .xml_boolVerboseLogFile = boolVerboseLogFile
                 .xml_boolEnableYRotation = boolEnableYRotation
                 .xml_boolSimulatedMovement = boolSimulatedMovement
-                ' These five options are saved from the menu Checked state rather than from their
-                ' flags. A flag changed without its menu item is not persisted.
-                .xml_mnuEnableLocalRCC = frmTorreRioTop.mnuEnableLocalRCC.Checked
-                .xml_mnuEnableGotAGlyph = frmTorreRioTop.mnuEnableGotAGlyph.Checked
-                .xml_mnuEnableAVM = frmTorreRioTop.mnuEnableAVM.Checked
-                .xml_mnuEnableLocalRR = frmTorreRioTop.mnuEnableLocalRR.Checked
-                .xml_mnuEnableBotRCC = frmTorreRioTop.mnuEnableBotRCC.Checked
+                ' These five keep the xml_mnu element names of the older window's menu items.
+                .xml_mnuEnableLocalRCC = boolEnableLocalRCC
+                .xml_mnuEnableGotAGlyph = boolEnableGotAGlyph
+                .xml_mnuEnableAVM = boolEnableAVM
+                .xml_mnuEnableLocalRR = boolEnableLocalRR
+                .xml_mnuEnableBotRCC = boolEnableBotRCC
                 .xml_boolViewLM = boolViewLM
                 .xml_boolViewDebug = boolViewDebug
                 .xml_boolEnableLocalizationWhileMoving = boolEnableLocalizationWhileMoving
@@ -84,12 +82,28 @@ Public Module modSettings
                 .xml_boolEnableRangerAveraging = boolEnableRangerAveraging
                 .xml_boolRoboRealmBotSelected = boolRoboRealmBotSelected
                 .xml_boolAllowRoboRealmToControlBot = boolAllowRoboRealmToControlBot
+                ' Set by the menus of frmTorreRioTop and the camera and landmark setup forms.
+                .xml_boolHeroSelected = boolHeroSelected
+                .xml_boolGBotSelected = boolGBotSelected
+                .xml_strBotComName = strBotComName
+                .xml_intPowerMoving = intPowerMoving
+                .xml_intPowerStopped = intPowerStopped
+                .xml_sngBotWheelSeparation = sngBotWheelSeparation
+                .xml_sngBotLinearVelocityMax = sngBotLinearVelocityMax
+                .xml_sngSteeringBiasOffsetCorrection = sngSteeringBiasOffsetCorrection
+                .xml_strApiPassword = strApiPassword
+                .xml_boolEnableVideo = boolEnableVideo
+                .xml_boolEnableFaceRecognition = boolEnableFaceRecognition
+                .xml_intVideoSource = intVideoSource
+                .xml_sngCameraOffsetDegrees = sngCameraOffsetDegrees
+                .xml_boolEnableRcc = boolEnableRcc
+                .xml_boolEnableArm = frmArm.boolEnableArm
             End With
             ' SaveSettingsXml uses On Error Resume Next, so a failed write does not reach the
             ' Catch below, and the redraw still runs.
             selectSettings.SaveSettingsXml(strFileName)
 
-            frmTorreRioTop.subRedraw(tbpBotPose)
+            frmTorreRioTop.subGuiUpdate()
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in SaveSettings")
         End Try
@@ -199,9 +213,6 @@ Public Module modSettings
                 sngGridSize = 1
             End If
 
-            ' Units are kept both as the menu text and as strUnits. SaveSettings reads the menu
-            ' text, so the menu is what gets persisted.
-            frmTorreRioTop.mnuMapUnits.Text = selectSettings.xml_strUnits
             strUnits = selectSettings.xml_strUnits
             ' This depends on sngBotRadius, so it must run after the radius is derived above. If
             ' the radius converts to 9 inches, the result is 32 - 9 - 0.5 = 22.5 before it is
@@ -224,16 +235,9 @@ Public Module modSettings
             tlm2DScanLandMarkArray = selectSettings.xml_RangeLandMark
 
             boolPCVoice = selectSettings.xml_boolPCVoice
-            frmTorreRioTop.mnuPCVoice.Checked = boolPCVoice
-
             boolVoiceCommandEnable = selectSettings.xml_boolVoiceCommandEnable
-            frmTorreRioTop.mnuVoiceCommandEnable.Checked = boolVoiceCommandEnable
-
             boolShowMore = selectSettings.xml_boolShowMore
-            frmTorreRioTop.mnuShowDebugGraphics.Checked = boolShowMore
-
             boolVerboseLogFile = selectSettings.xml_boolVerboseLogFile
-            frmTorreRioTop.mnuVerboseLogFile.Checked = boolVerboseLogFile
             ' This only switches the debug flags on. A False value leaves each flag as it was, it
             ' does not clear it.
             If boolVerboseLogFile = True Then
@@ -251,41 +255,21 @@ Public Module modSettings
             End If
 
             boolEnableYRotation = selectSettings.xml_boolEnableYRotation
-            frmTorreRioTop.mnuEnableYRotation.Checked = boolEnableYRotation
-
             boolSimulatedMovement = selectSettings.xml_boolSimulatedMovement
             frmTorreRioTop.mnuSimulatedMovement.Checked = boolSimulatedMovement
 
-            ' For these menu options the menu item is set first, and the flag is then read back
-            ' from it. The menu state therefore decides the flag, matching SaveSettings, which
-            ' saves the menu Checked state.
-            frmTorreRioTop.mnuEnableLocalRCC.Checked = selectSettings.xml_mnuEnableLocalRCC
-            boolEnableLocalRCC = frmTorreRioTop.mnuEnableLocalRCC.Checked
+            boolEnableLocalRCC = selectSettings.xml_mnuEnableLocalRCC
+            boolEnableGotAGlyph = selectSettings.xml_mnuEnableGotAGlyph
+            boolEnableAVM = selectSettings.xml_mnuEnableAVM
+            boolEnableLocalRR = selectSettings.xml_mnuEnableLocalRR
+            boolEnableBotRCC = selectSettings.xml_mnuEnableBotRCC
 
-            frmTorreRioTop.mnuEnableGotAGlyph.Checked = selectSettings.xml_mnuEnableGotAGlyph
-            frmTorreRioTop.mnuEnableAVM.Checked = selectSettings.xml_mnuEnableAVM
-
-            boolEnableGotAGlyph = frmTorreRioTop.mnuEnableGotAGlyph.Checked
-            boolEnableAVM = frmTorreRioTop.mnuEnableAVM.Checked
-
-            frmTorreRioTop.mnuEnableLocalRR.Checked = selectSettings.xml_mnuEnableLocalRR
-            boolEnableLocalRR = frmTorreRioTop.mnuEnableLocalRR.Checked
-
-            frmTorreRioTop.mnuEnableBotRCC.Checked = selectSettings.xml_mnuEnableBotRCC
-            boolEnableBotRCC = frmTorreRioTop.mnuEnableBotRCC.Checked
-
-            ' These two flags have no menu item updated here.
             boolViewLM = selectSettings.xml_boolViewLM
             boolViewDebug = selectSettings.xml_boolViewDebug
 
             boolEnableLocalizationWhileMoving = selectSettings.xml_boolEnableLocalizationWhileMoving
-            frmTorreRioTop.mnuEnableLocalizationWhileMoving.Checked = boolEnableLocalizationWhileMoving
-
             boolEnableMidCourseCorrection = selectSettings.xml_boolEnableMidCourseCorrection
-            frmTorreRioTop.mnuMidCourseCorrection.Checked = boolEnableMidCourseCorrection
-
             boolEnableXY_Motion = selectSettings.xml_boolEnableXY_Motion
-            frmTorreRioTop.mnuXYMotion.Checked = boolEnableXY_Motion
 
             boolMute = selectSettings.xml_boolMute
             frmTorreRioTop.mnuMute.Checked = boolMute
@@ -294,23 +278,36 @@ Public Module modSettings
             frmTorreRioTop.mnuLogFileEnable.Checked = boolLogFileEnable
 
             boolER1Selected = selectSettings.xml_boolER1Selected
-            frmTorreRioTop.mnuER1Selected.Checked = boolER1Selected
+            boolHeroSelected = selectSettings.xml_boolHeroSelected
+            boolGBotSelected = selectSettings.xml_boolGBotSelected
+            strBotComName = selectSettings.xml_strBotComName
 
             boolEnableBumperSwitches_ER1 = selectSettings.xml_boolEnableBumperSwitches_ER1
             frmTorreRioTop.mnuEnableBumperSwitches.Checked = boolEnableBumperSwitches_ER1
 
             boolEnableEvolutionIR_ER1 = selectSettings.xml_boolEnableEvolutionIR_ER1
-            frmTorreRioTop.mnuEnableEvolutionIRs.Checked = boolEnableEvolutionIR_ER1
             ' The threshold is restored without a matching control.
             intEvolution_IR_Threshold = selectSettings.xml_intEvolution_IR_Threshold
 
             boolEnableRangerAveraging = selectSettings.xml_boolEnableRangerAveraging
-            frmTorreRioTop.mnuEnableRangerAveraging.Checked = boolEnableRangerAveraging
 
             boolRoboRealmBotSelected = selectSettings.xml_boolRoboRealmBotSelected
-            frmTorreRioTop.mnuRoboRealmBotSelected.Checked = boolRoboRealmBotSelected
             boolAllowRoboRealmToControlBot = selectSettings.xml_boolAllowRoboRealmToControlBot
-            frmTorreRioTop.mnuAllowRoboRealmToControlBot.Checked = boolAllowRoboRealmToControlBot
+
+            intPowerMoving = selectSettings.xml_intPowerMoving
+            intPowerStopped = selectSettings.xml_intPowerStopped
+            sngBotWheelSeparation = selectSettings.xml_sngBotWheelSeparation
+            ' As in the Velocity menu, the planned velocity starts equal to the maximum.
+            sngBotLinearVelocityMax = selectSettings.xml_sngBotLinearVelocityMax
+            sngBotLinearVelocityPlanned = sngBotLinearVelocityMax
+            sngSteeringBiasOffsetCorrection = selectSettings.xml_sngSteeringBiasOffsetCorrection
+            strApiPassword = selectSettings.xml_strApiPassword
+            boolEnableVideo = selectSettings.xml_boolEnableVideo
+            boolEnableFaceRecognition = selectSettings.xml_boolEnableFaceRecognition
+            intVideoSource = selectSettings.xml_intVideoSource
+            sngCameraOffsetDegrees = selectSettings.xml_sngCameraOffsetDegrees
+            boolEnableRcc = selectSettings.xml_boolEnableRcc
+            frmArm.boolEnableArm = selectSettings.xml_boolEnableArm
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in LoadSettings")
         End Try
@@ -470,7 +467,22 @@ Public Module modSettings
                        ByVal _xml_intEvolution_IR_Threshold As Integer, _
                        ByVal _xml_boolEnableRangerAveraging As Boolean, _
                        ByVal _xml_boolRoboRealmBotSelected As Boolean, _
-                       ByVal _xml_boolAllowRoboRealmToControlBot As Boolean)
+                       ByVal _xml_boolAllowRoboRealmToControlBot As Boolean, _
+                       ByVal _xml_boolHeroSelected As Boolean, _
+                       ByVal _xml_boolGBotSelected As Boolean, _
+                       ByVal _xml_strBotComName As String, _
+                       ByVal _xml_intPowerMoving As Integer, _
+                       ByVal _xml_intPowerStopped As Integer, _
+                       ByVal _xml_sngBotWheelSeparation As Single, _
+                       ByVal _xml_sngBotLinearVelocityMax As Single, _
+                       ByVal _xml_sngSteeringBiasOffsetCorrection As Single, _
+                       ByVal _xml_strApiPassword As String, _
+                       ByVal _xml_boolEnableVideo As Boolean, _
+                       ByVal _xml_boolEnableFaceRecognition As Boolean, _
+                       ByVal _xml_intVideoSource As Integer, _
+                       ByVal _xml_sngCameraOffsetDegrees As Single, _
+                       ByVal _xml_boolEnableRcc As Boolean, _
+                       ByVal _xml_boolEnableArm As Boolean)
 
             Try
                 tmcDock = Me.xml_tmcDock
@@ -514,7 +526,7 @@ Public Module modSettings
                 sngZoom = xml_sngZoom
                 sngStartOfMoveDelay = xml_sngVideoDelay
                 sngGridSize = xml_sngGridSize
-                frmTorreRioTop.mnuMapUnits.Text = xml_strUnits
+                strUnits = xml_strUnits
                 tbpBotPose.Location = xml_tbpBotPose.Location
                 tbpBotPose.LocationUncertainty = xml_tbpBotPose.LocationUncertainty
                 tbpBotPose.Orientation = xml_tbpBotPose.Orientation
@@ -540,14 +552,10 @@ Public Module modSettings
                 boolEnableYRotation = xml_boolEnableYRotation
                 boolSimulatedMovement = xml_boolSimulatedMovement
 
-                frmTorreRioTop.mnuEnableLocalRCC.Checked = xml_mnuEnableLocalRCC
                 boolEnableLocalRCC = xml_mnuEnableLocalRCC
-                frmTorreRioTop.mnuEnableGotAGlyph.Checked = xml_mnuEnableGotAGlyph
                 boolEnableGotAGlyph = xml_mnuEnableGotAGlyph
                 boolEnableAVM = xml_mnuEnableAVM
-                frmTorreRioTop.mnuEnableLocalRR.Checked = xml_mnuEnableLocalRR
                 boolEnableLocalRR = xml_mnuEnableLocalRR
-                frmTorreRioTop.mnuEnableBotRCC.Checked = xml_mnuEnableBotRCC
                 boolEnableBotRCC = xml_mnuEnableBotRCC
 
                 boolViewLM = xml_boolViewLM
@@ -566,6 +574,22 @@ Public Module modSettings
                 boolEnableRangerAveraging = xml_boolEnableRangerAveraging
                 boolRoboRealmBotSelected = xml_boolRoboRealmBotSelected
                 boolAllowRoboRealmToControlBot = xml_boolAllowRoboRealmToControlBot
+                boolHeroSelected = xml_boolHeroSelected
+                boolGBotSelected = xml_boolGBotSelected
+                strBotComName = xml_strBotComName
+                intPowerMoving = xml_intPowerMoving
+                intPowerStopped = xml_intPowerStopped
+                sngBotWheelSeparation = xml_sngBotWheelSeparation
+                sngBotLinearVelocityMax = xml_sngBotLinearVelocityMax
+                sngBotLinearVelocityPlanned = xml_sngBotLinearVelocityMax
+                sngSteeringBiasOffsetCorrection = xml_sngSteeringBiasOffsetCorrection
+                strApiPassword = xml_strApiPassword
+                boolEnableVideo = xml_boolEnableVideo
+                boolEnableFaceRecognition = xml_boolEnableFaceRecognition
+                intVideoSource = xml_intVideoSource
+                sngCameraOffsetDegrees = xml_sngCameraOffsetDegrees
+                boolEnableRcc = xml_boolEnableRcc
+                frmArm.boolEnableArm = xml_boolEnableArm
             Catch ex As Exception
                 frmDebug.subWriteLogs(Color.Green, " EXCEPTION in New")
             End Try
@@ -1158,6 +1182,23 @@ Public Module modSettings
                 _xml_boolAllowRoboRealmToControlBot = Value
             End Set
         End Property
+        ' Auto-implemented: each keeps its own hidden _xml_ field, and the element name is the
+        ' property name as above.
+        Public Property xml_boolHeroSelected As Boolean
+        Public Property xml_boolGBotSelected As Boolean
+        Public Property xml_strBotComName As String
+        Public Property xml_intPowerMoving As Integer
+        Public Property xml_intPowerStopped As Integer
+        Public Property xml_sngBotWheelSeparation As Single
+        Public Property xml_sngBotLinearVelocityMax As Single
+        Public Property xml_sngSteeringBiasOffsetCorrection As Single
+        Public Property xml_strApiPassword As String
+        Public Property xml_boolEnableVideo As Boolean
+        Public Property xml_boolEnableFaceRecognition As Boolean
+        Public Property xml_intVideoSource As Integer
+        Public Property xml_sngCameraOffsetDegrees As Single
+        Public Property xml_boolEnableRcc As Boolean
+        Public Property xml_boolEnableArm As Boolean
 
 #End Region
     End Class

@@ -176,7 +176,7 @@ Module modSpeechResponse
 
             ' The map is redrawn after every command-prefixed input, including speech-only
             ' replies.
-            Call frmTorreRioTop.subRedraw(tbpBotPose)
+            Call frmTorreRioTop.subGuiUpdate()
 
         ElseIf UBound(Words) >= 2 And InStr(strVoiceCommand, "distance") <> 0 Then
             ' "distance 30 40" sets X from 30 cm and Y from 40 cm. This branch runs only when the

@@ -96,26 +96,28 @@ Public Module modThreadControl
     Private WithEvents classNewAddImageToQueue As classAddImageToQueue
     Private WithEvents classNewKinect As classKinect
 
-    Public Sub subCheckForAPITimeout()
+    Public Sub subCheckForAPITimeout1()
         subDoEventsIfMainThread()
         If classAPI1Server.Connected And Not boolAPIActivity1 Then
             intApiUncertainty = 9999
-            subAPITimeout()
+            modIF_Api1_Server.subAPITimeout()
             frmDebug.subWriteLogs(Color.DarkGray, " $$$$$$$$######################################## API 1 TIMEOUT = ")
-            frmTorreRioTop.subUpdateAllText(tbpBotPose)
+            frmTorreRioTop.subUpdateStatusLine()
             subDoEventsIfMainThread()
         End If
-        If classAPI2Server.Connected And Not boolAPIActivity2 Then
-            ' If both connections time out in the same check, subAPITimeout runs twice.
-            intApiUncertainty = 9999
-            subAPITimeout()
-            frmDebug.subWriteLogs(Color.DarkGray, " $$$$$$$$######################################## API 2 TIMEOUT = ")
-            frmTorreRioTop.subUpdateAllText(tbpBotPose)
-            subDoEventsIfMainThread()
-        End If
-        ' Clearing both flags after every check means a connection times out when no command
+        ' Clearing the flag after every check means a connection times out when no command
         ' arrives between two consecutive calls.
         boolAPIActivity1 = False
+    End Sub
+
+    Public Sub subCheckForAPITimeout2()
+        If classAPI2Server.Connected And Not boolAPIActivity2 Then
+            intApiUncertainty = 9999
+            modIF_Api2_Server.subAPITimeout()
+            frmDebug.subWriteLogs(Color.DarkGray, " $$$$$$$$######################################## API 2 TIMEOUT = ")
+            frmTorreRioTop.subUpdateStatusLine()
+            subDoEventsIfMainThread()
+        End If
         boolAPIActivity2 = False
     End Sub
 End Module
