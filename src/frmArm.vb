@@ -132,6 +132,10 @@ Partial Public Class frmArm
     ''' used in the arm coordinate frame.
     ''' </summary>
     Public intShoulderBaseY_mm As Integer = 50, intShoulderBaseZ_mm As Integer = 355
+    ' Camera position from the wrist (mm) and its tilt (degrees)
+    Public intCameraY_mm As Integer = 0, intCameraZ_mm As Integer = 0, intCameraTiltAngle As Integer = 0
+    ' Held while one caller talks to the servo bus (subGetArmAccess)
+    Private boolArmInterfaceBusy As Boolean = False
     '
     'Calculate arm weakness
     Private Const constArmLength_mm As Integer = 175 + 67 + 140

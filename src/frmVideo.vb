@@ -471,6 +471,13 @@ Public Class frmVideo
     End Sub
 
 
+    ''' <summary>
+    ''' Loads the trained faces again, so faces trained since are recognized.
+    ''' </summary>
+    Public Sub retrain()
+        boolTrained = ftnFaceRecognitionLoad()
+    End Sub
+
     Private Sub mnuIdentify_Click(sender As Object, e As EventArgs) Handles mnuIdentify.Click
         Try
             ' This opens the same relative TrainedFaces folder whose unidentified files are

@@ -67,7 +67,6 @@ Module modAPICommands
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "units" And (strSplit(2) = "inch" Or strSplit(2) = "cm") Then
                 strUnits = strSplit(2)
-                CType(frmTorreRioTop.mnuMapUnits, ToolStripControlHost).Text = strUnits
                 subRecalculateVariables()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "offset" And Val(strSplit(2)) > 0 Then

@@ -238,6 +238,18 @@ Module modIF_BotTop
         Return strReturn
     End Function
 
+    ''' <summary>
+    ''' The bot stands free at start, so bumper switches that read as pressed then are not wired
+    ''' and are switched off.
+    ''' </summary>
+    Public Sub subDetectBumperSwitchEnable()
+        Dim strBumper As String = ftnSendCommand("bumper")
+        If boolEnableBumperSwitches_ER1 And strBumper <> "" And strBumper <> "7" Then
+            boolEnableBumperSwitches_ER1 = False
+            frmDebug.subWriteLogs(" subDetectBumperSwitchEnable: bumper switches read " & strBumper & " at rest and are disabled")
+        End If
+    End Sub
+
     Private Function ftnGetBumper(ByVal strParsedText() As String, ByVal strCommand As String) As String
         '*** Get state of bumper switches
         Dim strReturn As String = ""

@@ -216,6 +216,17 @@ Module modIF_RoboRealm_AClient
         End If
     End Function
 
+    ''' <summary>
+    ''' Values of RoboRealm's "move" variable.
+    ''' </summary>
+    Public Enum EnuCommand
+        [stop]
+        forward
+        reverse
+        turnright
+        turnleft
+    End Enum
+
     Public Class classRoboRealmClient
         Public Shared evntConnectDone As New Threading.ManualResetEvent(False)
         Public Shared Connected As Boolean = False

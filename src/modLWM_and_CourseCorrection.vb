@@ -5,6 +5,27 @@ Public Module modLWM_and_CourseCorrection
 
     Public strDebug As String = ""
 
+    ''' <summary>
+    ''' True while classCourseCorrection's loop runs.
+    ''' </summary>
+    Private boolCourseCorrectionRunning As Boolean = False
+    Private clsCourseCorrection As New classCourseCorrection
+
+    ''' <summary>
+    ''' Called on the scanner thread after every scan (classGetScanVectors.evntVectorsReceived). The
+    ''' correction itself is classCourseCorrection's loop on its own thread, started by
+    ''' subStartThreads, which takes its scans through evntVectorsAreFresh. A scan that finds the
+    ''' loop ended (an exception) starts it again; it ends at boolShutDown.
+    ''' </summary>
+    Public Sub subCourseCorrection_Top()
+        If Not boolCourseCorrectionRunning And Not boolShutDown Then
+            boolCourseCorrectionRunning = True
+            Dim thrCourseCorrection As New Thread(AddressOf clsCourseCorrection.subCourseCorrection_Top)
+            thrCourseCorrection.IsBackground = True
+            thrCourseCorrection.Start()
+        End If
+    End Sub
+
     Public Class classCourseCorrection
 
         Private intStartPoseCorrection As Int16 = 0
@@ -15,6 +36,7 @@ Public Module modLWM_and_CourseCorrection
         '*********************************************************************************
         Public Sub subCourseCorrection_Top()
 
+            boolCourseCorrectionRunning = True
             Try
                 Dim tbpScanPose As typeBotPose
                 Dim tbpDeadReckoningPose As typeBotPose
@@ -202,9 +224,10 @@ Public Module modLWM_and_CourseCorrection
 
             Catch ex As Exception
                 ' The Try encloses the outer loop, so any exception ends course correction until
-                ' this sub is called again.
+                ' the next scan starts it again (modLWM_and_CourseCorrection.subCourseCorrection_Top).
                 frmDebug.subWriteLogs(Color.Red, " EXCEPTION in subCourseCorrection_Top")
             End Try
+            boolCourseCorrectionRunning = False
         End Sub
 
         ''' <summary>

@@ -220,6 +220,128 @@ Module modLocalize2Dscan
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnPoseFrom2DScan")
         End Try
     End Function
+
+    ''' <summary>
+    ''' Thresholds for the particle-map match error of ftnPoseFrom2DScan: the mean, over the beams
+    ''' that end on known cells, of intDistanceFromWallSquaredArray at the beam's end, a squared
+    ''' distance in cells. Under sngLowError (2 cells) a scan may be written into the particle's map,
+    ''' under sngOkError (3 cells) the matched pose is taken, and from sngUnacceptableError (5 cells,
+    ''' one sigma at a one-inch grid) on the localization counts as failed.
+    ''' </summary>
+    Public Const sngLowError As Single = 4
+    Public Const sngOkError As Single = 9
+    Public Const sngUnacceptableError As Single = 25
+
+    ''' <summary>
+    ''' Localizes from a fresh scan against one particle's map. The Hero sweeps its sonar; the URG
+    ''' and Kinect loops signal evntVectorsAreFresh after each scan, and the wait takes the next one.
+    ''' A match under sngOkError gives the matched pose; otherwise the estimate comes back unchanged.
+    ''' </summary>
+    Function ftnLocalizeFrom2DScanTop(ByVal tbpEstimatedPose As typeBotPose, ByVal intParticleNumber As Integer, ByRef boolGood2DLocalization As Boolean, ByRef sngError As Single) As typeBotPose
+        ftnLocalizeFrom2DScanTop = tbpEstimatedPose
+        boolGood2DLocalization = False
+        sngError = sngUnacceptableError
+        Try
+            Dim boolScanIsFresh As Boolean
+            If boolHeroSelected Then
+                boolScanIsFresh = ftnGetHeroScanVectors()
+            ElseIf ftnScannerConnected() Then
+                evntVectorsAreFresh.Reset()
+                boolScanIsFresh = evntVectorsAreFresh.WaitOne(3000)
+            End If
+            If boolScanIsFresh Then
+                Dim tbpScanPose As typeBotPose = ftnPoseFrom2DScan(tbpEstimatedPose, intParticleNumber, sngError)
+                boolGood2DLocalization = (sngError < sngOkError)
+                If boolGood2DLocalization Then ftnLocalizeFrom2DScanTop = tbpScanPose
+            End If
+            If boolDebugLocalize2D Then frmDebug.WritePose(ftnElapsedTimeS() & " ftnLocalizeFrom2DScanTop: fresh " & boolScanIsFresh & ", error " & FormatNumber(sngError, 2), ftnLocalizeFrom2DScanTop)
+        Catch ex As Exception
+            frmDebug.subWriteLogs(" EXCEPTION in ftnLocalizeFrom2DScanTop :  " & ex.ToString)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Scan match against one particle's map: a two-cell, two-degree search over the pose
+    ''' uncertainty, then a one-cell, one-degree search two steps around the best. The error (see
+    ''' sngLowError) is returned ByRef. A match under sngOkError narrows the uncertainty to four
+    ''' cells and four degrees; otherwise the incoming uncertainty is kept.
+    ''' </summary>
+    Function ftnPoseFrom2DScan(ByVal tbpEstimatedPose As typeBotPose, ByVal intParticleNumber As Integer, ByRef sngError As Single) As typeBotPose
+        Try
+            ftnPoseFrom2DScan = ftnPoseWithLowestParticleError(tbpEstimatedPose, intParticleNumber, sngError, 2)
+            ftnPoseFrom2DScan.LocationUncertainty = ftnConvertToTMC(2, 2)
+            ftnPoseFrom2DScan.OrientationUncertainty = 2
+            ftnPoseFrom2DScan = ftnPoseWithLowestParticleError(ftnPoseFrom2DScan, intParticleNumber, sngError, 1)
+            If sngError < sngOkError Then
+                ftnPoseFrom2DScan.LocationUncertainty.X = Math.Min(tbpEstimatedPose.LocationUncertainty.X, 4)
+                ftnPoseFrom2DScan.LocationUncertainty.Y = Math.Min(tbpEstimatedPose.LocationUncertainty.Y, 4)
+                ftnPoseFrom2DScan.OrientationUncertainty = Math.Min(tbpEstimatedPose.OrientationUncertainty, 4)
+            Else
+                ftnPoseFrom2DScan.LocationUncertainty = tbpEstimatedPose.LocationUncertainty
+                ftnPoseFrom2DScan.OrientationUncertainty = tbpEstimatedPose.OrientationUncertainty
+            End If
+        Catch ex As Exception
+            ftnPoseFrom2DScan = tbpEstimatedPose
+            sngError = sngUnacceptableError
+            frmDebug.subWriteLogs(" EXCEPTION in ftnPoseFrom2DScan :  " & ex.ToString)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Tries every pose in the uncertainty window at intStep cells and degrees. Beams are traced as
+    ''' subConvertScanToMapOccupencyOdds writes them (sensor offset rotated by the pose, range in
+    ''' cells). Beams with no return, or ending off the map, in grey space or on unknown cells (odds
+    ''' 16), are left out; under a quarter of the sampled beams left gives the largest error.
+    ''' </summary>
+    Function ftnPoseWithLowestParticleError(ByVal tbpEstimatedPose As typeBotPose, ByVal intParticleNumber As Integer, ByRef sngErrorBest As Single, ByVal intStep As Integer) As typeBotPose
+        ftnPoseWithLowestParticleError = tbpEstimatedPose
+        sngErrorBest = intTotallySafeDistanceFromWallSquared
+        Dim intBeamStepLocal As Integer = intBeamStep * Math.Max(1, 4 \ intBeamStep)
+        Dim intBeams(639), intEndX(639), intEndY(639) As Integer
+        Dim intBeamCount As Integer = 0
+        For intBeam As Integer = 0 To 639 Step intBeamStepLocal
+            If trvScanVectors(intBeam).sngRange > Math.Max(sngBotRadius, intScanVectorsMinRangeInches) And trvScanVectors(intBeam).sngRange < intScanVectorsMaxRangeInches Then
+                intBeams(intBeamCount) = intBeam
+                intBeamCount += 1
+            End If
+        Next
+        If intBeamCount = 0 Then Return tbpEstimatedPose
+        For intOrientation As Integer = tbpEstimatedPose.Orientation - tbpEstimatedPose.OrientationUncertainty To tbpEstimatedPose.Orientation + tbpEstimatedPose.OrientationUncertainty Step intStep
+            If boolStop Then Exit For
+            Dim sngCos As Single = Math.Cos(intOrientation * 0.017453)
+            Dim sngSin As Single = Math.Sin(intOrientation * 0.017453)
+            Dim intOffsetX As Integer = Math.Round(tmcScanVectorOffset.X * sngCos - tmcScanVectorOffset.Y * sngSin)
+            Dim intOffsetY As Integer = -Math.Round(tmcScanVectorOffset.Y * sngCos + tmcScanVectorOffset.X * sngSin)
+            For intIndex As Integer = 0 To intBeamCount - 1
+                Dim sngAngle As Single = (trvScanVectors(intBeams(intIndex)).sngAngle + intOrientation) * 0.017453
+                intEndX(intIndex) = intOffsetX + Math.Round(trvScanVectors(intBeams(intIndex)).sngRange * Math.Cos(sngAngle))
+                intEndY(intIndex) = intOffsetY + Math.Round(trvScanVectors(intBeams(intIndex)).sngRange * -Math.Sin(sngAngle))
+            Next
+            For intX As Integer = Math.Max(tbpEstimatedPose.Location.X - tbpEstimatedPose.LocationUncertainty.X, 0) To Math.Min(tbpEstimatedPose.Location.X + tbpEstimatedPose.LocationUncertainty.X, intMapWidth - 1) Step intStep
+                For intY As Integer = Math.Max(tbpEstimatedPose.Location.Y - tbpEstimatedPose.LocationUncertainty.Y, 0) To Math.Min(tbpEstimatedPose.Location.Y + tbpEstimatedPose.LocationUncertainty.Y, intMapHeight - 1) Step intStep
+                    If Not boolOccupiedCell(intParticleNumber, intX, intY) Then
+                        Dim lngErrorSum As Long = 0
+                        Dim intValidBeams As Integer = 0
+                        For intIndex As Integer = 0 To intBeamCount - 1
+                            Dim intCellX As Integer = intX + intEndX(intIndex)
+                            Dim intCellY As Integer = intY + intEndY(intIndex)
+                            If intCellX >= 0 And intCellY >= 0 And intCellX < intMapWidth And intCellY < intMapHeight Then
+                                If Not boolGreySpace(intCellX, intCellY) And byteParticleMapOccupencyOdds(intParticleNumber, intCellX, intCellY) <> 16 Then
+                                    lngErrorSum += intDistanceFromWallSquaredArray(intParticleNumber, intCellX, intCellY)
+                                    intValidBeams += 1
+                                End If
+                            End If
+                        Next
+                        If intValidBeams * 4 >= intBeamCount AndAlso lngErrorSum / intValidBeams < sngErrorBest Then
+                            sngErrorBest = lngErrorSum / intValidBeams
+                            ftnPoseWithLowestParticleError.Location = ftnConvertToTMC(intX, intY)
+                            ftnPoseWithLowestParticleError.Orientation = ftnConvertTo360(intOrientation)
+                        End If
+                    End If
+                Next
+            Next
+        Next
+    End Function
     Function ftnPoseWithLowestAvgRangeError(tbpEstimatedPose As typeBotPose, ByRef sngRMS_ErrorBest As Single, intLocationStep As Short, intOrientationStep As Short) As typeBotPose
         ' Nested in ftn2dLocalize. This is where the heavy lifting happens, comparing the current scan vs. the map to find how many inches the current
         'scan is off from the best possible scan. The smaller the best number, the better.

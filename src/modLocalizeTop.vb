@@ -83,6 +83,40 @@ Module modLocalizeTop
     End Function
 
     ''' <summary>
+    ''' With SLAM on, the particle filter gives the pose (its best particle); otherwise a fresh scan
+    ''' is matched against the given particle's map. boolGoodLocalization is returned ByRef. Simulated
+    ''' movement and shutdown return the pose unchanged and not good.
+    ''' </summary>
+    Function ftnLocalizeTop(ByVal tbpEstimatedPose As typeBotPose, ByVal intParticleNumber As Integer, ByRef boolGoodLocalization As Boolean) As typeBotPose
+        ftnLocalizeTop = tbpEstimatedPose
+        boolGoodLocalization = False
+        If boolSimulatedMovement Or boolShutDown Then Exit Function
+        boolLocalizationInProgress = True
+        Try
+            Dim sngError As Single
+            If boolSlam Then
+                ftnLocalizeTop = ftnLocalizeRBPF_Top(tbpEstimatedPose, boolGoodLocalization, sngError)
+            Else
+                ftnLocalizeTop = ftnLocalizeFrom2DScanTop(tbpEstimatedPose, intParticleNumber, boolGoodLocalization, sngError)
+            End If
+            frmDebug.WritePose(ftnElapsedTimeS() & " ftnLocalizeTop: error " & FormatNumber(sngError, 2) & ", good " & boolGoodLocalization, ftnLocalizeTop)
+        Catch ex As Exception
+            frmDebug.subWriteLogs(" EXCEPTION in ftnLocalizeTop :  " & ex.ToString)
+        End Try
+        boolLocalizationInProgress = False
+    End Function
+
+    ''' <summary>
+    ''' Thread entry for Tools > Localize: localizes tbpBotPose on the best particle's map. The GUI
+    ''' timer redraws it.
+    ''' </summary>
+    Sub subLocalizeTop()
+        Dim boolGoodLocalization As Boolean
+        tbpBotPose = ftnLocalizeTop(tbpBotPose, intBestParticle, boolGoodLocalization)
+        strStatusDriving = If(boolGoodLocalization, "Localized", "Localization failed")
+    End Sub
+
+    ''' <summary>
     ''' Returns the reference pose unchanged; no accelerometer data is read here.
     ''' </summary>
     Function ftnAccelerometerCheck(ByVal tbpReferencePose As typeBotPose) As typeBotPose

@@ -176,7 +176,11 @@ Module modLocalizeVisualLMs
         End Try
     End Function
 
-    Public Function ftnDecodeRecognitionString(ByVal strImageRecognized As String) As typeImageRecognized
+    ''' <summary>
+    ''' Token 4 of the line is pixel Y. With boolMapUnits False (the arm's objects) the range stays
+    ''' in cm from the camera; sngRange carries the same value as Range.
+    ''' </summary>
+    Public Function ftnDecodeRecognitionString(ByVal strImageRecognized As String, Optional ByVal boolMapUnits As Boolean = True) As typeImageRecognized
         ftnDecodeRecognitionString.Name = "Null"
         Try
             ' The padding adds spare space-separated tokens to the last line, so a short
@@ -201,6 +205,7 @@ Module modLocalizeVisualLMs
                             Else
                                 ftnDecodeRecognitionString.intPixelX = 0
                             End If
+                            ftnDecodeRecognitionString.intPixelY = Int(Math.Max(Val(strParse3(4)), 0))
                             If InStr(strParse3(5), "object") <> 0 Then strParse3(5) = strParse3(5).Replace("object", "  ")
                             If (Val(strParse3(5)) >= 0) And (InStr(strParse3(5), "object") = 0) Then
                                 ftnDecodeRecognitionString.Range = Val(strParse3(5))
@@ -209,7 +214,7 @@ Module modLocalizeVisualLMs
                             End If
                             ' The cm-to-map conversion and camera offset apply even when the range
                             ' was clamped to 0, so a missing range becomes sngCameraOffset.
-                            ftnDecodeRecognitionString.Range = ftnCmToMapUnits(ftnDecodeRecognitionString.Range) + sngCameraOffset
+                            If boolMapUnits Then ftnDecodeRecognitionString.Range = ftnCmToMapUnits(ftnDecodeRecognitionString.Range) + sngCameraOffset
                         Else
                             ftnDecodeRecognitionString.Name = "Null"
                         End If
@@ -255,6 +260,7 @@ Module modLocalizeVisualLMs
                 End Select
                 ftnDecodeRecognitionString.Range *= sngScale
             End If
+            ftnDecodeRecognitionString.sngRange = ftnDecodeRecognitionString.Range
         Catch exError As Exception
             frmDebug.subWriteLogs(System.Drawing.Color.Green, " EXCEPTION in ftnDecodeRecognitionString")
         End Try

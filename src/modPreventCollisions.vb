@@ -134,6 +134,41 @@ Module modPreventCollisions
 
     End Class
 
+    ''' <summary>
+    ''' Called on the scanner thread after every scan (classGetScanVectors.evntVectorsReceived), so
+    ''' it reads the scan just taken and never waits. While a forward or curve move is under way, a
+    ''' beam end inside the bot's width that lies nearer than the target, and within forty inches
+    ''' scaled by velocity over 50, stops the bot. Bumpers are then checked by ftnCheckForCollision.
+    ''' </summary>
+    Public Sub subCollisionPredictAndDetect()
+        Try
+            Dim tmiMove As typeMoveInfo = ftnGetMoveInfo()
+            If Not tmiMove.boolBotIsMoving Or boolSimulatedMovement Or boolStop Then Exit Sub
+            If tmiMove.tomTypeOfMove = TypeOfMove.FWD Or tmiMove.tomTypeOfMove = TypeOfMove.CURVE Then
+                Dim sngDistanceToTarget As Single = ftnDistanceBetweenLocations(tbpBotPose.Location, tmiMove.tbpTargetPose.Location)
+                Dim sngNearest As Single = 9999
+                For intBeam As Integer = 0 To 639 Step intBeamStep
+                    Dim sngRange As Single = trvScanVectors(intBeam).sngRange
+                    Dim sngAngle As Single = ftnDegreeToRadian(trvScanVectors(intBeam).sngAngle)
+                    ' Forward and sideways from the bot centre; the sensor offset is X forward, Y
+                    ' to the side of positive beam angles.
+                    If sngRange > intScanVectorsMinRangeInches And sngRange < intScanVectorsMaxRangeInches And
+                            Math.Abs(tmcScanVectorOffset.Y + sngRange * Math.Sin(sngAngle)) < sngBotRadius Then
+                        sngNearest = Math.Min(sngNearest, tmcScanVectorOffset.X + sngRange * Math.Cos(sngAngle) - sngBotRadius)
+                    End If
+                Next
+                If sngNearest < sngDistanceToTarget And sngNearest < sngfortyInches * sngBotLinearVelocity / 50 Then
+                    boolCollisionPredicted = True
+                    tbpBotPose = ftnBotStop(tbpBotPose, intPowerStopped)
+                    boolCollisionPredicted = False
+                    frmDebug.subWriteLogs(ftnElapsedTimeS() & " /// Collision Predicted: obstacle " & FormatNumber(sngNearest, 1) & " ahead, target " & FormatNumber(sngDistanceToTarget, 1))
+                End If
+            End If
+            If Not boolCollisionDetected Then boolCollisionDetected = ftnCheckForCollision()
+        Catch ex As Exception
+            frmDebug.subWriteLogs(" EXCEPTION in subCollisionPredictAndDetect :  " & ex.ToString)
+        End Try
+    End Sub
 
 End Module
 End Namespace

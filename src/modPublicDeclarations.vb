@@ -36,6 +36,16 @@ Public Module modPublicDeclarations
     ''' </summary>
     Public tfcFaceCoordinate(8) As typeFaceCoordinate
 
+    ''' <summary>
+    ''' A face found in a frame: its centre, its height plus width, and the trained name.
+    ''' </summary>
+    Public Structure typeFaceClassifier
+        Dim X As Integer
+        Dim Y As Integer
+        Dim intSize As Integer
+        Dim strFaceName As String
+    End Structure
+
     Public Structure typeBotPose
         Dim Location As typeMapCoordinate
         Dim LocationUncertainty As typeMapCoordinate
@@ -323,6 +333,8 @@ Public Module modPublicDeclarations
     Public boolEnableGotAGlyph As Boolean = True
     Public boolEnableAVM As Boolean = False
     Public boolEnableRcc As Boolean = False
+    '   The Robot Control Center program ftnStartRcc starts
+    Public strRccProgram As String = "er1"
     Public booRccConnected As Boolean = False
     Public boolEnableCourseCorrection As Boolean = True
     Public boolEnableRBPF As Boolean = False

@@ -12,6 +12,20 @@ Module modRccClient
     Private boolErrorDetected As Boolean = False
 
     ''' <summary>
+    ''' Starts the Robot Control Center, the program strRccProgram names, unless an "er1" process
+    ''' runs already. True when it runs.
+    ''' </summary>
+    Public Function ftnStartRcc() As Boolean
+        Try
+            If Process.GetProcessesByName("er1").Length = 0 Then Process.Start(strRccProgram)
+            Return True
+        Catch ex As Exception
+            frmDebug.subWriteLogs(" EXCEPTION in ftnStartRcc :  " & ex.ToString)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Returns "" when not connected or shutting down. An empty strResponse sends the command
     ''' without waiting and also returns "".
     ''' </summary>

@@ -55,6 +55,7 @@ Module modScanVectors
                                 Next
                                 boolBeamsSetToMax = False
 
+                                evntVectorsAreFresh.Set()
                                 RaiseEvent evntVectorsReceived()
                             End If
                         End Using
@@ -136,6 +137,7 @@ Module modScanVectors
 
                                 Next
                                 boolBeamsSetToMax = False
+                                evntVectorsAreFresh.Set()
                                 RaiseEvent evntVectorsReceived()
 
                             Else
@@ -268,6 +270,21 @@ Module modScanVectors
         End Function
     End Class
 
+
+    ''' <summary>
+    ''' True while a scanner is there: the URG, the Kinect, or the Hero's sonar sweep.
+    ''' </summary>
+    Public Function ftnScannerConnected() As Boolean
+        Return boolURGConnected Or boolKinectConnected Or boolHeroSelected
+    End Function
+
+    ''' <summary>
+    ''' True while one of the scan loops delivers scans: the URG with its laser on or the Kinect,
+    ''' no Hero (it stops the loops), and no max-range fill left by a failed scan.
+    ''' </summary>
+    Public Function ftnScannerEnabled() As Boolean
+        Return (boolURGConnected And boolUrgLaserOn Or boolKinectConnected) And Not boolHeroSelected And Not boolBeamsSetToMax
+    End Function
 
     Public Sub subCalculateScanBeamAngles()
         Try

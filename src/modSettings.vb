@@ -86,6 +86,7 @@ Public Module modSettings
                 .xml_boolHeroSelected = boolHeroSelected
                 .xml_boolGBotSelected = boolGBotSelected
                 .xml_strBotComName = strBotComName
+                .xml_strRccProgram = strRccProgram
                 .xml_intPowerMoving = intPowerMoving
                 .xml_intPowerStopped = intPowerStopped
                 .xml_sngBotWheelSeparation = sngBotWheelSeparation
@@ -281,6 +282,7 @@ Public Module modSettings
             boolHeroSelected = selectSettings.xml_boolHeroSelected
             boolGBotSelected = selectSettings.xml_boolGBotSelected
             strBotComName = selectSettings.xml_strBotComName
+            If selectSettings.xml_strRccProgram <> "" Then strRccProgram = selectSettings.xml_strRccProgram
 
             boolEnableBumperSwitches_ER1 = selectSettings.xml_boolEnableBumperSwitches_ER1
             frmTorreRioTop.mnuEnableBumperSwitches.Checked = boolEnableBumperSwitches_ER1
@@ -1187,6 +1189,7 @@ Public Module modSettings
         Public Property xml_boolHeroSelected As Boolean
         Public Property xml_boolGBotSelected As Boolean
         Public Property xml_strBotComName As String
+        Public Property xml_strRccProgram As String
         Public Property xml_intPowerMoving As Integer
         Public Property xml_intPowerStopped As Integer
         Public Property xml_sngBotWheelSeparation As Single

@@ -56,9 +56,9 @@ Module modSpeechRecognition
     Public Sub subSpeechEnableChange()
 
         On Error Resume Next
-        ' Recognition follows the menu check, started in multiple mode so it keeps listening after
+        ' Recognition follows boolVoiceCommandEnable, started in multiple mode so it keeps listening after
         ' each result.
-        If frmTorreRioTop.mnuVoiceCommandEnable.Checked = True Then
+        If boolVoiceCommandEnable = True Then
             reco.RecognizeAsync(RecognizeMode.Multiple)
         Else
             reco.RecognizeAsyncStop()

@@ -120,5 +120,41 @@ Public Module modThreadControl
         End If
         boolAPIActivity2 = False
     End Sub
+
+    ''' <summary>
+    ''' Starts the background loops once settings and the map are loaded. Each loop ends by itself
+    ''' once boolShutDown is set; as background threads they also end with the program. The
+    ''' WithEvents variables are set first, so their Handles clauses bind.
+    ''' </summary>
+    Public Sub subStartThreads()
+        classNewER1Client = New classER1Client
+        ftnStartThread(AddressOf classNewER1Client.subMain)
+        classNewAPI1Server = New classAPI1Server
+        ftnStartThread(AddressOf classAPI1Server.subMain)
+        classNewAPI2Server = New classAPI2Server
+        ftnStartThread(AddressOf classAPI2Server.subMain)
+        classNewLocalRccClient = New classLRCCClient
+        ftnStartThread(AddressOf classNewLocalRccClient.subMain)
+        ftnStartThread(AddressOf (New classRccClient).subMain)
+        classNewGotAGlyphClient = New classGotAGlyphClient
+        ftnStartThread(AddressOf classNewGotAGlyphClient.subMain)
+        classNewRoboRealmClient = New classRoboRealmClient
+        ftnStartThread(AddressOf classNewRoboRealmClient.MainRoboRealm)
+        classNewAddImageToQueue = New classAddImageToQueue
+        ftnStartThread(AddressOf classNewAddImageToQueue.subGetMoreRecognizedImages)
+        classNewLocalizeMovingVisual = New classLocalizeMovingVisual
+        LocalizeMovingVisualMainThread = ftnStartThread(AddressOf classNewLocalizeMovingVisual.subLocalizeWhileMovingVisual_Top)
+        evntCourseCorrection = New classCourseCorrection
+        CourseCorrectionThread = ftnStartThread(AddressOf evntCourseCorrection.subCourseCorrection_Top)
+        classNewObstacleMoving = New classObstacleMoving
+        ftnStartThread(AddressOf classNewObstacleMoving.subPreventCollisions)
+        ftnStartThread(AddressOf (New classBackground).subBackgroundMonitor)
+    End Sub
+
+    Private Function ftnStartThread(ByVal thsLoop As Threading.ThreadStart) As Threading.Thread
+        ftnStartThread = New Threading.Thread(thsLoop)
+        ftnStartThread.IsBackground = True
+        ftnStartThread.Start()
+    End Function
 End Module
 End Namespace

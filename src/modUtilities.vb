@@ -70,6 +70,10 @@ Public Module modUtilities
         Return sngAngle
     End Function
 
+    Public Function ftnConvertTo180(ByVal dblAngle As Double) As Double
+        Return ftnConvertTo180(CSng(dblAngle))
+    End Function
+
     ''' <summary>
     ''' Distance in map units is the cell distance scaled by sngGridSize. Example: (0,0) to (3,4)
     ''' with a grid size of 2 gives 10.
@@ -725,11 +729,15 @@ Public Module modUtilities
         End Try
     End Function
 
+    Public Function ftnFirstPointOnLine(ByVal intStartX As Integer, ByVal intStartY As Integer, ByVal intEndX As Integer, ByVal intEndY As Integer) As typeMapCoordinate
+        Return ftnFirstPointOnLine(ftnConvertToTMC(intStartX, intStartY), ftnConvertToTMC(intEndX, intEndY))
+    End Function
+
     ''' <summary>
     ''' Only the starting point is read. tmcEndPoint is ignored; direction and error term come from
     ''' the module state left by ftnFirstPointOnLine and earlier steps.
     ''' </summary>
-    Public Function ftnNextPointOnLine(ByVal tmcStartingPoint As typeMapCoordinate, ByVal tmcEndPoint As typeMapCoordinate) As typeMapCoordinate
+    Public Function ftnNextPointOnLine(ByVal tmcStartingPoint As typeMapCoordinate, Optional ByVal tmcEndPoint As typeMapCoordinate = Nothing) As typeMapCoordinate
         Try
             ftnNextPointOnLine = tmcStartingPoint
             e2 = 2 * Err
@@ -763,13 +771,13 @@ Public Module modUtilities
             If Not boolEndPointModel Then
                 tmcDestination = tmcCheckLocation
                 tmcCheckLocation = ftnFirstPointOnLine(tmcVectorOrigin, tmcDestination)
-                While Not ftnMapLocationsEqual(tmcCheckLocation, tmcDestination) And Not boolOccupiedCell(tmcCheckLocation.X, tmcCheckLocation.Y)
+                While Not ftnMapLocationsEqual(tmcCheckLocation, tmcDestination) And Not boolOccupiedCell(intBestParticle, tmcCheckLocation.X, tmcCheckLocation.Y)
                     tmcCheckLocation = ftnNextPointOnLine(tmcCheckLocation, tmcDestination)
                     tmcCheckLocation = ftnCheckMapArrayLimits(tmcCheckLocation)
                 End While
                 ' Without an occupied cell on the path, the end-point value from above is kept.
                 ' Example: a wall met 30 units out with a range of 36 gives an error of 6.
-                If boolOccupiedCell(tmcCheckLocation.X, tmcCheckLocation.Y) Then
+                If boolOccupiedCell(intBestParticle, tmcCheckLocation.X, tmcCheckLocation.Y) Then
                     ftnRangeVectorVsWallError = Math.Min(Math.Round(Math.Abs(ftnDistanceBetweenLocations(tmcVectorOrigin, tmcCheckLocation) - trvVector.sngRange)), sngOneDotFiveSigma)
                 End If
             End If
