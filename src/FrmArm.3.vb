@@ -252,8 +252,9 @@ Partial Public Class frmArm
             picObject.Image = imageObject
             frmLM_Image.picLM_Large.Image = imageObject
             ' This skips the textbox while it has focus, so the text the user is typing is not
-            ' overwritten.
-            If Not textboxName.Focused Then textboxName.Text = taoObjectArray(Convert.ToInt32(UpDnObject.Value)).strName
+            ' overwritten, and when it already holds the name, since this also handles its
+            ' TextChanged.
+            If Not textboxName.Focused And textboxName.Text <> taoObjectArray(Convert.ToInt32(UpDnObject.Value)).strName Then textboxName.Text = taoObjectArray(Convert.ToInt32(UpDnObject.Value)).strName
             ' NumericUpDown rejects values outside its Minimum and Maximum. The exception is
             ' logged, and the fields after it are left unchanged.
             updnX.Value = taoObjectArray(Convert.ToInt32(UpDnObject.Value)).tmcLocation.X

@@ -92,6 +92,9 @@ Partial Public Class frmTorreRioTop
                 End If
             End If
 
+            ' The trig tables are built before anything that uses them.
+            subGenerateTrigTable()
+
             LoadSettings("TorreRio_Settings.xml")
 
             ' make sure   face recognition is disabled

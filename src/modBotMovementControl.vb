@@ -73,6 +73,11 @@ Module modBotMovementControl
         End Try
     End Function ' ftnBotStop
 
+    Public Function ftnBotStop(ByVal tbpEstimatedPose As typeBotPose, ByVal tbpTargetPose As typeBotPose) As typeBotPose
+        tbpTargetPoseGlobal = tbpTargetPose
+        Return ftnBotStop(tbpEstimatedPose)
+    End Function
+
     ''' <summary>
     ''' Moves straight by sngDistance inches, backwards when it is negative.
     ''' </summary>

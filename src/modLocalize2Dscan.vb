@@ -290,8 +290,9 @@ Module modLocalize2Dscan
     ''' <summary>
     ''' Tries every pose in the uncertainty window at intStep cells and degrees. Beams are traced as
     ''' subConvertScanToMapOccupencyOdds writes them (sensor offset rotated by the pose, range in
-    ''' cells). Beams with no return, or ending off the map, in grey space or on unknown cells (odds
-    ''' 16), are left out; under a quarter of the sampled beams left gives the largest error.
+    ''' cells). Beams with no return, or ending off the map, in grey space or, in SLAM, on unknown
+    ''' cells (odds 16), are left out; under a quarter of the sampled beams left gives the largest
+    ''' error.
     ''' </summary>
     Function ftnPoseWithLowestParticleError(ByVal tbpEstimatedPose As typeBotPose, ByVal intParticleNumber As Integer, ByRef sngErrorBest As Single, ByVal intStep As Integer) As typeBotPose
         ftnPoseWithLowestParticleError = tbpEstimatedPose
@@ -326,7 +327,7 @@ Module modLocalize2Dscan
                             Dim intCellX As Integer = intX + intEndX(intIndex)
                             Dim intCellY As Integer = intY + intEndY(intIndex)
                             If intCellX >= 0 And intCellY >= 0 And intCellX < intMapWidth And intCellY < intMapHeight Then
-                                If Not boolGreySpace(intCellX, intCellY) And byteParticleMapOccupencyOdds(intParticleNumber, intCellX, intCellY) <> 16 Then
+                                If Not boolGreySpace(intCellX, intCellY) AndAlso Not (boolSlam AndAlso byteParticleMapOccupencyOdds(intParticleNumber, intCellX, intCellY) = 16) Then
                                     lngErrorSum += intDistanceFromWallSquaredArray(intParticleNumber, intCellX, intCellY)
                                     intValidBeams += 1
                                 End If
@@ -672,10 +673,10 @@ Module modLocalize2Dscan
             Dim intStepSize, intOriginIndex As Short
             Dim intLowIndex, intHighIndex As Short
 
-            intStepSize = 128 \ intNumberOfBeams
+            intStepSize = Math.Max(1, 128 \ intNumberOfBeams)
             intOriginIndex = 2 * intStepSize
             For intLowIndex = 0 To 127 Step intStepSize
-                sngScanVector(intLowIndex) = trvScanVectorsCopy(intLowIndex).sngRange
+                sngScanVector(intLowIndex) = trvScanVectors(intLowIndex).sngRange
             Next
             ' The leading zeros are filled from later samples in this order so each fill can use
             ' the one just filled.

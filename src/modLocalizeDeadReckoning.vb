@@ -47,6 +47,18 @@ Module modLocalizeDeadReckoning
   End Function
 
   ''' <summary>
+  ''' The same reckoning with the move's own time, starting pose and type of move named: the
+  ''' callers pass timeMoveCommandSent, tbpStartingPose and strTypeOfMove, which the reckoning
+  ''' above reads itself.
+  ''' </summary>
+  Public Function ftnLocalizeUsingDeadReckoning(ByVal tbpEstimatedPose As typeBotPose, ByVal sngSensorDelay_seconds As Single, _
+                                                ByVal timeMoveSent As Date, ByVal tbpMoveStartingPose As typeBotPose, _
+                                                ByVal tbpTargetPose As typeBotPose, ByVal strMoveType As String, _
+                                                ByVal boolCalculateUncertainties As Boolean) As typeBotPose
+    Return ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, sngSensorDelay_seconds, tbpTargetPose)
+  End Function
+
+  ''' <summary>
   ''' Straight-line dead reckoning from the start pose. Displacement is rounded to whole map cells,
   ''' and uncertainty grows in proportion to the distance travelled.
   ''' </summary>

@@ -216,6 +216,7 @@ Module modSLAM
         frmTorreRioTop.subUpdateStatusLine()
 
         ' ReDim clears these arrays and sizes them to the current map before they are refilled.
+        ReDim byteSlamRawMapArray(intMapWidth, intMapHeight)
         ReDim byteNavigationMap(intMapWidth, intMapHeight)
         ReDim boolOccupiedCell(intParticles, intMapWidth, intMapHeight)
 

@@ -149,6 +149,8 @@ Public Module modThreadControl
         classNewObstacleMoving = New classObstacleMoving
         ftnStartThread(AddressOf classNewObstacleMoving.subPreventCollisions)
         ftnStartThread(AddressOf (New classBackground).subBackgroundMonitor)
+        ftnStartThread(AddressOf classGetScanVectors.subGetKinectScanVectors)
+        ftnStartThread(AddressOf classGetScanVectors.subGetURGScanVectors)
     End Sub
 
     Private Function ftnStartThread(ByVal thsLoop As Threading.ThreadStart) As Threading.Thread

@@ -245,13 +245,24 @@ Public Module modUtilities
                 intSquareDistanceArray(intX, intY) = intX * intX + intY * intY
             Next
         Next
+    End Sub
 
-        ' Index is tenths of a degree: 0 to 3600 inclusive gives 3601 entries (e.g. 45.5 degrees
-        ' is index 455).
-        For intCount As Integer = 0 To 3600
+    ''' <summary>
+    ''' Fills the sine and cosine tables so angles can be looked up at 0.1 degree steps instead of
+    ''' calling Math.Sin and Math.Cos each time.
+    ''' </summary>
+    Public Sub subGenerateTrigTable()
+        Dim intCount As Int16
+
+        ' Index is tenths of a degree: 0 to 3600 inclusive gives 3601 entries, so both tables need
+        ' at least that many elements (e.g. 45.5 degrees is index 455).
+        For intCount = 0 To 3600
+            ' VB's "/" returns a Double, so 455 / 10 stays 45.5; integer division would drop the
+            ' tenths.
             sngSineLookupTable(intCount) = CSng(Math.Sin(ftnDegreeToRadian(intCount / 10)))
             sngCoSineLookupTable(intCount) = CSng(Math.Cos(ftnDegreeToRadian(intCount / 10)))
         Next
+
     End Sub
 
     ''' <summary>
