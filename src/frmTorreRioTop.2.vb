@@ -88,7 +88,7 @@ Partial Public Class frmTorreRioTop
         Dim stbStatusLine As System.Text.StringBuilder
 
         'Laptop Battery Voltage 
-        sngTemp = Int(SystemInformation.PowerStatus.BatteryLifePercent * 100)
+        sngTemp = ftnLaptopBatteryPercent()
         If sngTemp <> 999 Then
             strStatusLaptopVoltage = "Laptop: " & sngTemp.ToString & "%"
         End If

@@ -195,7 +195,7 @@ Partial Public Class frmTorreRioTop
 
 
                 ' BatteryLifePercent is a fraction, so 0.837 becomes 83 after truncation.
-                sngNewVoltage = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
+                sngNewVoltage = ftnLaptopBatteryPercent()
 
                 ftnSendCommand("battery")
 
@@ -215,9 +215,9 @@ Partial Public Class frmTorreRioTop
 
                 ' Docking starts only when the robot or PC battery is below its trigger, the PC is
                 ' not charging, nothing is moving and movement is not simulated.
-                If boolDock = True And (sngBotBatteryVoltage > sngDockTriggerBot * 1.05 And (sngNewVoltage > (intDockTriggerPC * 1.1) Or SystemInformation.PowerStatus.BatteryChargeStatus = BatteryChargeStatus.Charging)) Then
+                If boolDock = True And (sngBotBatteryVoltage > sngDockTriggerBot * 1.05 And (sngNewVoltage > (intDockTriggerPC * 1.1) Or ftnLaptopCharging())) Then
                     boolDock = False
-                ElseIf boolDock = False And (sngBotBatteryVoltage < sngDockTriggerBot Or (sngNewVoltage < intDockTriggerPC And Not (SystemInformation.PowerStatus.BatteryChargeStatus = BatteryChargeStatus.Charging))) AndAlso tmiMoveInfo.boolBotIsMoving = False AndAlso (sngBotBatteryVoltage < sngDockTriggerBot Or sngNewVoltage < intDockTriggerPC) AndAlso Not (SystemInformation.PowerStatus.BatteryChargeStatus = BatteryChargeStatus.Charging) AndAlso boolSimulatedMovement = False Then
+                ElseIf boolDock = False And (sngBotBatteryVoltage < sngDockTriggerBot Or (sngNewVoltage < intDockTriggerPC And Not (ftnLaptopCharging()))) AndAlso tmiMoveInfo.boolBotIsMoving = False AndAlso (sngBotBatteryVoltage < sngDockTriggerBot Or sngNewVoltage < intDockTriggerPC) AndAlso Not (ftnLaptopCharging()) AndAlso boolSimulatedMovement = False Then
 
                     ' This mess is the sequence of if commands executed to get to this point: IF boolDock =False AND (sngBotBatteryVoltage < sngDockTriggerBot OR sngNewVoltage < intDockTriggerPC) 
 

@@ -372,7 +372,7 @@ Module modIF_BotTop
             If ftnGetBattery = "   ??   " Then Call ftnSendCommand("play phrase 'No power'")
 
             ' BatteryLifePercent is a fraction, and it is scaled to 0..100 here.
-            sngLaptopBatteryPercent = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
+            sngLaptopBatteryPercent = ftnLaptopBatteryPercent()
 
             Call frmTorreRioTop.subUpdateStatusLine()
 

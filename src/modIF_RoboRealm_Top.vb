@@ -318,7 +318,7 @@ Module modIF_RoboRealm_Top
             End If
 
             ' BatteryLifePercent is a fraction, so it is scaled by 100 and truncated by Int.
-            sngLaptopBatteryPercent = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
+            sngLaptopBatteryPercent = ftnLaptopBatteryPercent()
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnGetBattery " & ex.ToString) ''this would happen if the return value from Roborealm was empty and we cannot transform it to a number

@@ -160,6 +160,26 @@ Public Module modUtilities
     End Sub
 
     ''' <summary>
+    ''' The laptop's battery in percent; 999, the value that stands for unknown, where Windows
+    ''' Forms cannot read the power status (Mono on Linux).
+    ''' </summary>
+    Public Function ftnLaptopBatteryPercent() As Single
+        Try
+            Return Int(SystemInformation.PowerStatus.BatteryLifePercent * 100)
+        Catch ex As NotImplementedException
+            Return 999
+        End Try
+    End Function
+
+    Public Function ftnLaptopCharging() As Boolean
+        Try
+            Return SystemInformation.PowerStatus.BatteryChargeStatus = BatteryChargeStatus.Charging
+        Catch ex As NotImplementedException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Seconds since the move command under way was sent.
     ''' </summary>
     Public Function ftnElapsedTimeS() As Single
