@@ -317,8 +317,11 @@ Partial Public Class frmTorreRioTop
         Try
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
-                ' The map bitmap is disposed only when the component container exists.
-                bmpMap.Dispose()
+                ' The map bitmap is disposed only when the component container exists. It is
+                ' then gone, so a window made after this one (a default instance reached during
+                ' shutdown) draws no map, and a second Dispose finds nothing to free.
+                bmpMap?.Dispose()
+                bmpMap = Nothing
             End If
         Finally
             MyBase.Dispose(disposing)

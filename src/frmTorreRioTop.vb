@@ -276,7 +276,9 @@ Partial Public Class frmTorreRioTop
             ' The destination marker follows the mouse only while placement is active and the
             ' button is held.
             If boolPlaceDestination And boolMouseDown Then subDrawDestination(tmcDestination)
-            timerGUI.Enabled = True
+            ' Not restarted once the program is shutting down: the exit may have run during
+            ' this tick.
+            timerGUI.Enabled = Not boolShutDown
         End If
     End Sub
 
