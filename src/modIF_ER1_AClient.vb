@@ -175,9 +175,10 @@ Module modIF_ER1_AClient
                     If ar Is Nothing = False Then
                         client_Received = CType(ar.AsyncState, Socket)
                         If client_Received Is Nothing = False Then
-                            ' Complete the connection.
+                            ' Complete the connection. A refused connect throws here, and the
+                            ' error makes subMain try again on a new socket.
+                            client_Received.EndConnect(ar)
                             If client_Received.Connected = True And boolShutDown = False Then
-                                client_Received.EndConnect(ar)
                                 evntConnectDone.Set()
                             End If
                             Connected = client_Received.Connected
@@ -227,6 +228,9 @@ Module modIF_ER1_AClient
                     ' Read data from the remote device.
                     Dim iTotalBytesRead As Integer
                     iTotalBytesRead = client.EndReceive(ar)
+                    ' No bytes means the RCC closed the connection; the error makes subMain
+                    ' reconnect.
+                    If iTotalBytesRead = 0 Then boolErrorDetected = True
                     ' strER1ReceiveMessage is cleared on every chunk, so it only ever holds the
                     ' latest chunk; the reader must take it before the next read completes.
                     strER1ReceiveMessage = ""
@@ -528,9 +532,10 @@ Module modIF_ER1_AClient
             End If
             evntER1DataReceived.Reset()
             strDataReceived = strER1ReceiveMessage
-            ' Releases the receive callback held waiting for this hand-off.
-            evntER1ClientDataPassed.Set()
+            ' Taken before the receive callback held waiting for this hand-off is released, so
+            ' the callback's next reply is not cleared here.
             strER1ReceiveMessage = ""
+            evntER1ClientDataPassed.Set()
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnGetER1Response")
         End Try
