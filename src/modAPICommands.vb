@@ -40,7 +40,7 @@ Module modAPICommands
 
             ElseIf strSplit(0) = "login" Then
                 strAPIPasswordReceived = strSplit(1)
-                If strAPIPasswordReceived = strPassword Then
+                If strAPIPasswordReceived = strApiPassword Then
                     strAPIMessage = "LOGIN ACCEPTED" & vbCrLf & "OK"
                     boolLoggedIn = True
                 Else
@@ -199,11 +199,12 @@ Module modAPICommands
                     Case "rear" : byteCollisionCode_API = 3
                 End Select
                 strAPIMessage = "OK"
-            ElseIf strSplit(0) = "load" And strSplit(1) = "settings" And Dir(strSplit(2)) <> "" Then
+            ' A missing file name is the padding "*", which Dir would take as a pattern and match.
+            ElseIf strSplit(0) = "load" And strSplit(1) = "settings" And IO.File.Exists(strSplit(2)) Then
                 LoadSettings(strSplit(2))
                 frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"
-            ElseIf strSplit(0) = "load" And strSplit(1) = "map" And Dir(strSplit(2)) <> "" Then
+            ElseIf strSplit(0) = "load" And strSplit(1) = "map" And IO.File.Exists(strSplit(2)) Then
                 frmTorreRioTop.subOpenMap(strSplit(2))
                 frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"

@@ -79,6 +79,8 @@ Module modIF_Api1_Server
                     i = 0
                     If openSocket.Poll(100000, SelectMode.SelectRead) Then
                         i = openSocket.Receive(bytes, bytes.Length, 0)
+                        ' Readable with nothing to read: the caller has left.
+                        If i = 0 Then Exit While
                     End If
                     If i > 0 Then
                         data += Encoding.ASCII.GetString(bytes, 0, i)
@@ -93,6 +95,8 @@ Module modIF_Api1_Server
                     End If
                 End While
                 openSocket.Disconnect(Not boolShutDown)
+                ' The next pass binds a new listening socket to the same port.
+                listeningSocket.Close()
                 Thread.Sleep(500)
                 Connected = openSocket.Connected
             End While

@@ -29,10 +29,11 @@ Public Module modThreadControl
     Public Sub APICommandReceived()
         On Error Resume Next
         ' Invoke runs this again on the UI thread and blocks the caller until it returns. Once
-        ' boolShutDown is set, neither branch does anything.
-        If frmTorreRioTop.myMap.InvokeRequired And Not boolShutDown Then
+        ' boolShutDown is set, neither branch does anything. The server's thread has a hidden copy
+        ' of frmTorreRioTop of its own: the shown window is found among the open forms.
+        If Application.OpenForms("frmTorreRioTop").InvokeRequired And Not boolShutDown Then
             Dim d As New DelegateevntAPI(AddressOf APICommandReceived)
-            frmTorreRioTop.Invoke(d)
+            Application.OpenForms("frmTorreRioTop").Invoke(d)
         Else
             If Not boolShutDown Then
                 ' Marks the connection as active before parsing, so a failing parse still counts
@@ -51,9 +52,9 @@ Public Module modThreadControl
     End Sub
     Public Sub API2CommandReceived()
         On Error Resume Next
-        If frmTorreRioTop.InvokeRequired And Not boolShutDown Then
+        If Application.OpenForms("frmTorreRioTop").InvokeRequired And Not boolShutDown Then
             Dim d As New DelegateevntAPI2(AddressOf API2CommandReceived)
-            frmTorreRioTop.Invoke(d)
+            Application.OpenForms("frmTorreRioTop").Invoke(d)
         Else
             If Not boolShutDown Then
                 boolAPIActivity2 = True
