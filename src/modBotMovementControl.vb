@@ -67,6 +67,7 @@ Module modBotMovementControl
             strStatusDriving = intDrivingSequenceNumber & " : Stop: "
             frmTorreRioTop.subUpdateStatusLine()
             ftnBotStop = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPoseGlobal)
+            strTypeOfMove = "stop"
             ftnBotStop = ftnExecuteMove(tbpEstimatedPose, "stop " & If(intPower < 0, intPowerStopped, intPower), tbpEstimatedPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Drawing.Color.Green, " EXCEPTION in ftnBotStop")
