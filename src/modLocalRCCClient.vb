@@ -216,6 +216,8 @@ Module modLocalRccClient
 
                 Dim Socket As Socket = so.workSocket
                 read = Socket.EndReceive(ar)
+                ' No bytes means the RCC closed the connection; the error makes subMain reconnect.
+                If read = 0 Then boolErrorDetected = True
 
                 If Connected And Not boolErrorDetected And read > 0 And Not boolShutDown And Not Socket Is Nothing Then
                     ' A chunk is kept only while the pending text plus this read stays below the

@@ -280,6 +280,9 @@ Module modRccClient
                     Dim state As typeSocketClass = CType(ar.AsyncState, typeSocketClass)
                     Dim client As Net.Sockets.Socket = state.workSocket
                     Dim bytesRead As Integer = client.EndReceive(ar)
+                    ' No bytes means the RCC closed the connection; the error makes subMain
+                    ' reconnect.
+                    If bytesRead = 0 Then boolErrorDetected = True
                     If Connected = True And boolErrorDetected = False And bytesRead > 0 And boolShutDown = False And Not client Is Nothing Then
                         If state.sbReceivedData.Length < UBound(state.byteReceiveBuffer) - bytesRead Then
                             state.sbReceivedData.Append(System.Text.ASCIIEncoding.ASCII.GetString(state.byteReceiveBuffer, 0, bytesRead) & " ")
