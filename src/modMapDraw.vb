@@ -40,7 +40,7 @@ Module modMapDraw
         Dim intOrientationEndY As Integer
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.myMap.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
 
         ' A location of exactly (0,0) is treated as unset, so no bot is drawn for it.
@@ -106,7 +106,7 @@ Module modMapDraw
     ''' A 5-unit dot in the given colour, drawn like the purple one.
     ''' </summary>
     Public Sub subDrawSmallCircle(ByVal tmcMapLocation As typeMapCoordinate, ByVal colColor As Color)
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
         tmcMapLocation = ftnCheckMapArrayLimits(tmcMapLocation)
         Using g As Graphics = frmTorreRioTop.myMap.CreateGraphics, brsColor As New SolidBrush(colColor)
             g.FillEllipse(brsColor, CInt((tmcMapLocation.X - 2.5) * sngZoom), CInt((tmcMapLocation.Y - 2.5) * sngZoom), CInt(5 * sngZoom), CInt(5 * sngZoom))
@@ -126,7 +126,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         'only draws in white if showmore is true.
         If boolShowMore = True Then
@@ -159,7 +159,7 @@ Module modMapDraw
         Dim intPixelX As Integer
         Dim intPixelY As Integer
 
-        If boolShowMore And Not frmTorreRioTop.InvokeRequired Then
+        If boolShowMore And Not ftnNotOnMainThread() Then
             ' The lines are half the zoomed bot diameter long, which is one bot radius.
             sngZoomedDiameter = CSng(0.5 * sngBotDiameter * sngZoom / sngGridSize)
 
@@ -216,7 +216,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
 
         ' This is the same zoomed diameter as in subDrawBot, only with the operations in a
@@ -253,7 +253,7 @@ Module modMapDraw
         'on its own.
 
         'only draw showmore info
-        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
+        If boolShowMore = True And Not ftnNotOnMainThread() Then
 
             Dim tmcLocation As typeMapCoordinate
 
@@ -288,7 +288,7 @@ Module modMapDraw
         Dim tmcMapLocation As typeMapCoordinate
 
         'only draw showmore info
-        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
+        If boolShowMore = True And Not ftnNotOnMainThread() Then
 
             tmcMapLocation = ftnLocationFromLocation(tmcStartLocation, trvVector.sngAngle, trvVector.sngRange)
             ' Only the dot routine holds the end point inside the map; the line runs to the raw
@@ -316,7 +316,7 @@ Module modMapDraw
         Dim tmcMapLocation As typeMapCoordinate
 
         'only draw showmore info
-        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
+        If boolShowMore = True And Not ftnNotOnMainThread() Then
 
             tmcMapLocation = ftnLocationFromLocation(tmcStartLocation, sngOrientation, sngRange)
             If boolGreen Then
@@ -338,7 +338,7 @@ Module modMapDraw
     Public Sub subDrawBotToLM(ByVal tmcLM As typeMapCoordinate, ByVal colColor As Color)
         'This sub plots a green line if the object is far away or a gray line in the case of a lm detection
 
-        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
+        If boolShowMore = True And Not ftnNotOnMainThread() Then
             'make sure locations don't cause the array to crash
             tmcLM = ftnCheckMapArrayLimits(tmcLM)
 
@@ -381,7 +381,7 @@ Module modMapDraw
         Dim sngValidX, sngValidY, sngValidWidth, sngValidHeight As Single
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         sngX = CSng(frmLandMarkEdit.UpDnLocX.Value)
         sngY = CSng(frmLandMarkEdit.UpDnLocY.Value)
@@ -417,7 +417,7 @@ Module modMapDraw
     ''' </summary>
     Public Sub subDrawMapPixel(ByVal intPixelX As Short, ByVal intPixelY As Short, ByVal colPixel As Color)
 
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         If colPixel = Color.Red Then
             ' The dot is one zoom step wide and its box starts one cell up and left of the
@@ -455,7 +455,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
 
         Dim boolComplete As Boolean = False
@@ -501,7 +501,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         Dim intRadius As Integer 'the radius of the bot in pixels
 
@@ -538,7 +538,7 @@ Module modMapDraw
 
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -582,14 +582,14 @@ Module modMapDraw
 
         ' When called off the interface thread during shutdown, or with show-more off, this
         ' routine does nothing.
-        If frmTorreRioTop.InvokeRequired And boolShutDown = False And boolShowMore = True Then
+        If ftnNotOnMainThread() And boolShutDown = False And boolShowMore = True Then
             delDrawSmallRedCircle = New DelegateDrawSmallBlueCircle(AddressOf subDrawSmallRedCircle)
             ' Invoke waits until the drawing is done. The worker then pauses 50 ms, which limits
             ' how fast worker threads can post dots.
             frmTorreRioTop.Invoke(delDrawSmallRedCircle, New Object() {tmcMapLocation})
             System.Threading.Thread.Sleep(50)
 
-        ElseIf boolShowMore = True And frmTorreRioTop.InvokeRequired = False Then
+        ElseIf boolShowMore = True And ftnNotOnMainThread() = False Then
 
             Dim intX As Integer
             Dim intY As Integer
@@ -632,7 +632,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -675,7 +675,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If ftnNotOnMainThread() Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -718,13 +718,13 @@ Module modMapDraw
         'This procedure draws a small round blue circle inidcating a detected object within the given pixel
         Dim delDrawSmallBlueCircle As DelegateDrawSmallBlueCircle
 
-        If frmTorreRioTop.InvokeRequired And boolShutDown = False And boolShowMore = True Then
+        If ftnNotOnMainThread() And boolShutDown = False And boolShowMore = True Then
             delDrawSmallBlueCircle = New DelegateDrawSmallBlueCircle(AddressOf subDrawSmallBlueCircle)
             frmTorreRioTop.Invoke(delDrawSmallBlueCircle, New Object() {tmcMapLocation})
 
             System.Threading.Thread.Sleep(50)
 
-        ElseIf boolShowMore = True And frmTorreRioTop.InvokeRequired = False Then
+        ElseIf boolShowMore = True And ftnNotOnMainThread() = False Then
 
 
             Dim intX As Integer
@@ -768,7 +768,7 @@ Module modMapDraw
         Dim sngDiameter As Single 'the diameter of the bumper dot
         Dim tmcLocation As typeMapCoordinate
 
-        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
+        If boolShowMore = True And Not ftnNotOnMainThread() Then
 
             ' draws a small dot to represent the bumper switch being hit
             sngDiameter = sngBotDiameter / sngGridSize / 4 * sngZoom

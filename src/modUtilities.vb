@@ -861,8 +861,17 @@ Public Module modUtilities
     End Function
 
     Public Sub subDoEventsIfMainThread()
-        If Not frmTorreRioTop.InvokeRequired Then Application.DoEvents()
+        If Not ftnNotOnMainThread() Then Application.DoEvents()
     End Sub
+
+    ''' <summary>
+    ''' True on any thread but the main window's. There frmTorreRioTop is a hidden window of that
+    ''' thread's own, whose InvokeRequired is False, and drawing or pumping messages for it beside
+    ''' the main window corrupts the drawing library under Mono.
+    ''' </summary>
+    Public Function ftnNotOnMainThread() As Boolean
+        Return Threading.Thread.CurrentThread.Name <> "threadTorreRioTop"
+    End Function
 
     ''' <summary>
     ''' From a worker thread this runs itself on the UI thread through a blocking Invoke, then
