@@ -172,8 +172,6 @@ Public Class frmLandmarkConfiguration
 
     Private Sub mnuVidSelectComboBox_Click(sender As Object, e As EventArgs) Handles mnuVidSelectComboBox.Click
         Try
-            ' subPopulateCameraList appends devices without clearing them, so the list is emptied
-            ' first to avoid duplicates.
             mnuVidSelectComboBox.Items.Clear()
             subPopulateCameraList()
         Catch ex As Exception
@@ -224,6 +222,8 @@ Public Class frmLandmarkConfiguration
         Try
             Dim CaptureDevices() As DirectShowLib.DsDevice = DirectShowLib.DsDevice.GetDevicesOfCat(DirectShowLib.FilterCategory.VideoInputDevice)
             Dim Counter As Integer = 0
+            ' The load handler also runs when a caller shows the form, so the list is refilled, not added to.
+            mnuVidSelectComboBox.Items.Clear()
             For Each Device As DirectShowLib.DsDevice In CaptureDevices
                 ' Devices are added in enumeration order, so SelectedIndex equals the device
                 ' number kept in intVideoSource.

@@ -285,7 +285,7 @@ Module modFaceRecognition
             If boolRECORD And faces.Length > 0 Then ' Save in the buffer list until number of faces specified on screen is reached
                 resultImages.Add(imageResult)
                 subSpeak("play phrase click")
-                ftnSaveTrainingData(resultImages(0).ToBitmap)
+                ftnSaveTrainingData(imageResult.ToBitmap)
                 subWait_ms(500) ' wait until picture is written so that OpenCV doesn't collide with GDI+
                 ' Clearing the flag tells the wait loop in subTrainWebcam that a face was taken.
                 boolRECORD = False
@@ -439,7 +439,7 @@ Module modFaceRecognition
                     intNumOfFacesToAquire = intNumOfFacesToAquire - 1
                 End If
 
-                boolRECORD = intNumOfFacesToAquire > 0 And Now >= datTimeout
+                boolRECORD = intNumOfFacesToAquire > 0 And Now < datTimeout
             Loop
             ' Cleared so that later frames stop recording when the wait ends for any other reason.
             boolRECORD = False
