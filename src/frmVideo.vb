@@ -38,8 +38,10 @@ Public Class frmVideo
 
                 Call subPopulateCameraList()
 
-                If mnuVidSelectComboBox.Items(intVideoSource) Is Nothing Then
+                ' A saved camera that is gone falls back to the first; its sizes are listed then.
+                If intVideoSource >= mnuVidSelectComboBox.Items.Count Then
                     intVideoSource = 0
+                    Call subPopulateCameraList()
                 End If
 
                 If mnuVidSelectComboBox.Items(intVideoSource) IsNot Nothing Then
@@ -72,8 +74,8 @@ Public Class frmVideo
             End If
 
         Catch ex As Exception
-            ' This is also reached when intVideoSource is past the end of the device list, because
-            ' indexing Items out of range throws.
+            ' This is also reached when there is no camera, because indexing Items out of range
+            ' throws.
             message_bar1.Text = "Please select a camera"
             frmDebug.subWriteLogs(" EXCEPTION in subVideoStart :  " & ex.ToString)
         End Try

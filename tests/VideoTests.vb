@@ -46,10 +46,31 @@ Public Class VideoTests
             End Sub)
     End Sub
 
-    Private Shared Function ftnMirrored(strFile As String) As Bitmap
-        Dim bmpFrame As New Bitmap(strFile)
-        bmpFrame.RotateFlip(RotateFlipType.RotateNoneFlipX)
+    ' A 4:3 camera frame (160x120) with a face of VideoFaces in the middle, mirrored if asked.
+    Private Shared Function ftnFrame(strFace As String, Optional boolMirrored As Boolean = False) As Bitmap
+        Dim bmpFrame As New Bitmap(160, 120)
+        Using bmpFace As New Bitmap(ftnFace(strFace)), g As Graphics = Graphics.FromImage(bmpFrame)
+            If boolMirrored Then bmpFace.RotateFlip(RotateFlipType.RotateNoneFlipX)
+            g.Clear(Color.Gray)
+            g.DrawImage(bmpFace, 20, 0, 120, 120)
+        End Using
         Return bmpFrame
+    End Function
+
+    ' Pixels of the shown frame in exactly this colour.
+    Private Shared Function ftnShownPixels(frm As frmVideo, colColor As Color) As Integer
+        Return AppFixture.ftnOnUi(
+            Function()
+                Dim bmpShown As Bitmap = CType(frm.picVideo.Image, Bitmap)
+                Dim intCount As Integer = 0
+                If bmpShown Is Nothing Then Return 0
+                For intX As Integer = 0 To bmpShown.Width - 1 Step 2
+                    For intY As Integer = 0 To bmpShown.Height - 1 Step 2
+                        If bmpShown.GetPixel(intX, intY).ToArgb() = colColor.ToArgb() Then intCount += 1
+                    Next
+                Next
+                Return intCount
+            End Function)
     End Function
 
     Private Shared Function ftnTrainedFiles(strPattern As String) As String()
@@ -88,6 +109,9 @@ Public Class VideoTests
                 frmDialog = AppFixture.ftnOnUi(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Text = strTitle AndAlso f.Visible))
                 Return frmDialog IsNot Nothing
             End Function, 20), "no dialog " & strTitle)
+        ' Mono's file dialog makes thumbnails of the folder's images on a thread of its own, and
+        ' closing it while that thread is at work never returns: the user waits for them too.
+        If TypeOf frmDialog.Controls(0) Is ToolBar Then Thread.Sleep(3000)
         frmDialog.Invoke(New Action(
             Sub()
                 Dim lstControls As List(Of Control) = frmDialog.Controls.Cast(Of Control).ToList()
@@ -155,8 +179,12 @@ Public Class VideoTests
         Try
             ' The stand-in camera offers the sizes of its frames.
             subCamera(ftnFilled(Color.Red), New Bitmap(ftnFilled(Color.Blue), 80, 40))
+            ' The camera saved in the settings is gone: the one there is used.
+            intVideoSource = 1
             subVideoOn()
+            Assert.Equal(0, intVideoSource)
             Dim frm As frmVideo = ftnVideo()
+            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnOnUi(Function() frm.picVideo.Image IsNot Nothing), 10))
             ' Camera > device: the one stand-in camera, listed once.
             Assert.Equal({"[0, Image folder camera]"}, AppFixture.ftnOnUi(Function() frm.mnuVidSelectComboBox.Items.Cast(Of Object).Select(Function(o) o.ToString).ToArray()))
             ' Camera > resolution: the frames come at the size chosen.
@@ -204,11 +232,141 @@ Public Class VideoTests
             End Try
         Finally
             subVideoOff()
+            intVideoSource = 0
             ticCameraResolution = ticResolution
             sngCameraFOV = sngFOV
             sngCameraOffsetDegrees = sngOffset
         End Try
     End Sub
+
+    <Fact>
+    Public Sub FaceRecognitionBoxesAndNamesTrainedFacesAndKeepsUnknownOnesAsUnidentified()
+        Try
+            subClearTrained()
+            subCamera(ftnFrame("astro.jpg"))
+            subVideoOn()
+            Dim frm As frmVideo = ftnVideo()
+            ' Face Recognition > Enable: the face is boxed in red, and kept, as nobody knows it, as unidentified.
+            AppFixture.subOnUi(Sub() frm.mnuEnableFaceRecognition.PerformClick())
+            Assert.True(boolEnableFaceRecognition)
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnTrainedFiles("face_unidentified_*.jpg").Length >= 2, 20))
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnShownPixels(frm, Color.Red) > 100, 10))
+            ' The user names those faces in the trained faces folder, and someone else comes before the camera.
+            Dim strSeen() As String = AppFixture.ftnOnUi(
+                Function()
+                    Dim strFiles() As String = ftnTrainedFiles("face_unidentified_*.jpg")
+                    subCamera(ftnFrame("messi.jpg"))
+                    Return strFiles
+                End Function)
+            For intFile As Integer = 0 To strSeen.Length - 1
+                File.Move(strSeen(intFile), Path.Combine(strTrained, "face_eileen_" & intFile & ".jpg"))
+            Next
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnTrainedFiles("face_unidentified_*.jpg").Length >= 2, 20))
+            ' Once the training is loaded again, the named face is named and the other stays unidentified.
+            AppFixture.subOnUi(Sub() frm.retrain())
+            Assert.True(boolTrained)
+            Assert.Contains("Speech:  I see unidentified", ftnWhoIsSeen())
+            subCamera(ftnFrame("astro.jpg"))
+            Assert.Contains("Speech:  I see eileen", ftnWhoIsSeen())
+            Assert.True(ftnShownPixels(frm, Color.LightGreen) > 0)
+
+            ' Recognition off: the loop that keeps unknown faces ends once it has a name to wait for.
+            Dim intEnds As Integer = ftnCount(AppFixture.ftnLog(), "subTrainWebcam :  END")
+            strPersonName = ""
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnCount(AppFixture.ftnLog(), "subTrainWebcam :  END") > intEnds, 20))
+            AppFixture.subOnUi(Sub() frm.mnuEnableFaceRecognition.PerformClick())
+            Assert.False(boolEnableFaceRecognition)
+            Thread.Sleep(1500)
+            ' Closing the video forgets the unidentified faces.
+            AppFixture.subOnUi(Sub() frmTop.mnuVideo.PerformClick())
+            Assert.Empty(ftnTrainedFiles("face_unidentified_*.jpg"))
+            Assert.NotEmpty(ftnTrainedFiles("face_eileen_*.jpg"))
+        Finally
+            boolEnableFaceRecognition = False
+            subVideoOff()
+            subClearTrained()
+            boolTrained = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FacesTrainedFromAPhotoAndTheWebcamAreRecognized()
+        Try
+            subClearTrained()
+            subCamera(ftnFrame("astro.jpg"))
+            subVideoOn()
+            Dim frm As frmVideo = ftnVideo()
+            AppFixture.subOnUi(Sub() frmTop.mnuFaceRecognition.PerformClick())
+            Assert.True(boolEnableFaceRecognition)
+            ' Train Photo: a name, then an image file; its face is saved and listed in TrainedLabels.xml.
+            Dim evtDone As ManualResetEvent = ftnClickLater(frm.mnuTrainPhoto)
+            subAnswer("Name", "Eileen")
+            subAnswer("Select a Photo", ftnFace("astro.jpg"))
+            Assert.True(evtDone.WaitOne(20000))
+            Dim strPhoto As String = Path.GetFileName(Assert.Single(ftnTrainedFiles("face_eileen_*.jpg")))
+            Assert.Equal(New Size(100, 100), Image.FromFile(Path.Combine(strTrained, strPhoto)).Size)
+            ' Train Webcam: ten faces from the camera's frames, each one saved as it was seen.
+            subCamera(ftnFrame("messi.jpg"), ftnFrame("messi.jpg", True))
+            evtDone = ftnClickLater(frm.mnuTrainWebcam)
+            subAnswer("Name", "Lionel")
+            Assert.True(evtDone.WaitOne(40000))
+            Dim strWebcam() As String = ftnTrainedFiles("face_lionel_*.jpg")
+            Assert.Equal(10, strWebcam.Length)
+            Assert.True(strWebcam.Select(Function(f) Convert.ToBase64String(File.ReadAllBytes(f))).Distinct().Count() > 1)
+            Dim xmlLabels As New Xml.XmlDocument()
+            xmlLabels.Load(Path.Combine(strTrained, "TrainedLabels.xml"))
+            Dim strEntries() As String = xmlLabels.SelectNodes("/Faces_For_Training/FACE").Cast(Of Xml.XmlNode).Select(Function(n) n("NAME").InnerText & " " & n("FILE").InnerText).ToArray()
+            Assert.Equal(11, strEntries.Length)
+            Assert.Contains("eileen " & strPhoto, strEntries)
+            Assert.All(strWebcam, Sub(f) Assert.Contains("lionel " & Path.GetFileName(f), strEntries))
+            ' Identify opens the trained faces folder (Mono's Process.Start takes the backslash of .\TrainedFaces as an escape).
+            File.Delete("programs_started.txt")
+            AppFixture.subOnUi(Sub() frm.mnuIdentify.PerformClick())
+            Assert.True(AppFixture.ftnWaitFor(Function() File.Exists("programs_started.txt") AndAlso File.ReadAllText("programs_started.txt").StartsWith("explorer.exe ") AndAlso File.ReadAllText("programs_started.txt").Contains("TrainedFaces"), 10))
+            ' Once the training is loaded again, both are recognized.
+            AppFixture.subOnUi(Sub() frm.retrain())
+            Assert.Contains("Speech:  I see lionel", ftnWhoIsSeen())
+            subCamera(ftnFrame("astro.jpg"))
+            Assert.Contains("Speech:  I see eileen", ftnWhoIsSeen())
+        Finally
+            If boolEnableFaceRecognition Then AppFixture.subOnUi(Sub() frmTop.mnuFaceRecognition.PerformClick())
+            subVideoOff()
+            subClearTrained()
+            boolTrained = False
+            strPersonName = ""
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TakePhotoSavesTheShownFrameUnderPhotos()
+        Dim strPhotos As String = Path.Combine(Application.StartupPath, "Photos")
+        Dim strBefore() As String = If(Directory.Exists(strPhotos), Directory.GetFiles(strPhotos), New String() {})
+        Try
+            subCamera(ftnFilled(Color.Green))
+            subVideoOn()
+            boolApiTakePhoto = True
+            Assert.True(AppFixture.ftnWaitFor(Function() Not boolApiTakePhoto, 10))
+            Dim strPhoto As String = Assert.Single(Directory.GetFiles(strPhotos).Except(strBefore))
+            Assert.Matches("Photo_\d+\.bmp$", strPhoto)
+            Using bmpPhoto As New Bitmap(strPhoto)
+                Assert.Equal(New Size(ticCameraResolution.X, ticCameraResolution.Y), bmpPhoto.Size)
+                Assert.Equal(Color.Green.ToArgb(), bmpPhoto.GetPixel(5, 5).ToArgb())
+            End Using
+            Assert.Contains("TakePhoto :  " & Path.GetFileName(strPhoto), AppFixture.ftnLog())
+        Finally
+            boolApiTakePhoto = False
+            subVideoOff()
+            If Directory.Exists(strPhotos) Then
+                For Each strFile As String In Directory.GetFiles(strPhotos).Except(strBefore)
+                    File.Delete(strFile)
+                Next
+            End If
+        End Try
+    End Sub
+
+    Private Shared Function ftnCount(strText As String, strPart As String) As Integer
+        Return (strText.Length - strText.Replace(strPart, "").Length) \ strPart.Length
+    End Function
 
     Private Shared Function ftnFilled(colColor As Color) As Bitmap
         Dim bmpFrame As New Bitmap(64, 48)
