@@ -222,7 +222,8 @@ Public Class frmLandmarkConfiguration
         Try
             Dim CaptureDevices() As DirectShowLib.DsDevice = DirectShowLib.DsDevice.GetDevicesOfCat(DirectShowLib.FilterCategory.VideoInputDevice)
             Dim Counter As Integer = 0
-            ' The load handler also runs when a caller shows the form, so the list is refilled, not added to.
+            ' The load handler also runs when a caller shows the form, so the list is refilled,
+            ' not added to.
             mnuVidSelectComboBox.Items.Clear()
             For Each Device As DirectShowLib.DsDevice In CaptureDevices
                 ' Devices are added in enumeration order, so SelectedIndex equals the device

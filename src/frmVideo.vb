@@ -181,7 +181,8 @@ Public Class frmVideo
             ' Find all available video devices
             arrVidDevices = DsDevice.GetDevicesOfCat(FilterCategory.VideoInputDevice)
             intCamNumber = 0
-            ' The load handler also runs when a caller shows the form, so the list is refilled, not added to.
+            ' The load handler also runs when a caller shows the form, so the list is refilled,
+            ' not added to.
             mnuVidSelectComboBox.Items.Clear()
             For Each d As DsDevice In arrVidDevices
                 ' An entry's position in this list is the index later passed to New Capture. The
@@ -265,7 +266,8 @@ Public Class frmVideo
 
                     'Process Face Recognition
                     If (boolEnableFaceRecognition And Not (frame Is Nothing) And Not tmiMoveInfo.boolBotIsMoving And Not boolLocalizationInProgress) Then Call subFaceRecognition(frame)
-                    ' Shown after recognition, which hands back the frame with the faces boxed and named.
+                    ' Shown after recognition, which hands back the frame with the faces boxed and
+                    ' named.
                     bmpFrameGrab = frame.ToBitmap()
                     picVideo.Image = bmpFrameGrab
                     Me.Refresh()

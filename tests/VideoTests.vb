@@ -27,20 +27,15 @@ Public Class VideoTests
         Return Path.GetFullPath("../../../VideoFaces/" & strName)
     End Function
 
-    ' The camera's folder holds these frames only (files or bitmaps); set on the program's thread,
-    ' so no frame is half taken when the folder changes.
-    Private Shared Sub subCamera(ParamArray objFrames() As Object)
+    ' The camera's folder holds these frames only; set on the program's thread, so no frame is
+    ' half taken when the folder changes.
+    Private Shared Sub subCamera(ParamArray bmpFrames() As Bitmap)
         AppFixture.subOnUi(
             Sub()
                 If Directory.Exists(strCamera) Then Directory.Delete(strCamera, True)
                 Directory.CreateDirectory(strCamera)
-                For intFrame As Integer = 0 To objFrames.Length - 1
-                    Dim strFile As String = Path.Combine(strCamera, "frame" & intFrame & ".png")
-                    If TypeOf objFrames(intFrame) Is Bitmap Then
-                        CType(objFrames(intFrame), Bitmap).Save(strFile, Imaging.ImageFormat.Png)
-                    Else
-                        File.Copy(CStr(objFrames(intFrame)), Path.ChangeExtension(strFile, ".jpg"))
-                    End If
+                For intFrame As Integer = 0 To bmpFrames.Length - 1
+                    bmpFrames(intFrame).Save(Path.Combine(strCamera, "frame" & intFrame & ".png"), Imaging.ImageFormat.Png)
                 Next
                 Emgu.CV.Capture.CameraFolder = strCamera
             End Sub)
@@ -133,7 +128,7 @@ Public Class VideoTests
         Return evtDone
     End Function
 
-    ' What the program says it sees (subWhoAmI) once a few frames of the camera have been recognized.
+    ' What the program says it sees (subWhoAmI) once a few frames of the camera are recognized.
     Private Shared Function ftnWhoIsSeen() As String
         Thread.Sleep(1500)
         Dim intLogStart As Integer = AppFixture.ftnLog().Length
@@ -201,7 +196,8 @@ Public Class VideoTests
             Assert.Equal(80S, ticCameraResolution.X)
             Assert.Equal(40S, ticCameraResolution.Y)
             Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnOnUi(Function() frm.picVideo.Image IsNot Nothing AndAlso frm.picVideo.Image.Size = New Size(80, 40)), 10))
-            ' Camera > FOV takes the diagonal angle and keeps the horizontal one: 50 at 80x40 is 50 * 80 / sqrt(80^2 + 40^2).
+            ' Camera > FOV takes the diagonal angle and keeps the horizontal one:
+            ' 50 at 80x40 is 50 * 80 / sqrt(80^2 + 40^2).
             Dim evtDone As ManualResetEvent = ftnClickLater(frm.mnuFOV)
             subAnswer("Camera FOV", "50")
             Assert.True(evtDone.WaitOne(10000))
@@ -215,7 +211,8 @@ Public Class VideoTests
             AppFixture.subOnUi(Sub() frm.mnuCamera1.HideDropDown())
             Assert.Equal(-7.5F, sngCameraOffsetDegrees)
 
-            ' Configure > Landmarks has the same camera menus: the camera listed once, its sizes, the FOV.
+            ' Configure > Landmarks has the same camera menus: the camera listed once, its sizes,
+            ' the FOV.
             AppFixture.subOnUi(Sub() frmTop.mnuLandmarkSetup.PerformClick())
             Dim frmLM As frmLandmarkConfiguration = AppFixture.ftnOnUi(Function() My.MyProject.Forms.frmLandmarkConfiguration)
             Try
@@ -246,12 +243,14 @@ Public Class VideoTests
             subCamera(ftnFrame("astro.jpg"))
             subVideoOn()
             Dim frm As frmVideo = ftnVideo()
-            ' Face Recognition > Enable: the face is boxed in red, and kept, as nobody knows it, as unidentified.
+            ' Face Recognition > Enable: the face is boxed in red, and kept, as nobody knows it, as
+            ' unidentified.
             AppFixture.subOnUi(Sub() frm.mnuEnableFaceRecognition.PerformClick())
             Assert.True(boolEnableFaceRecognition)
             Assert.True(AppFixture.ftnWaitFor(Function() ftnTrainedFiles("face_unidentified_*.jpg").Length >= 2, 20))
             Assert.True(AppFixture.ftnWaitFor(Function() ftnShownPixels(frm, Color.Red) > 100, 10))
-            ' The user names those faces in the trained faces folder, and someone else comes before the camera.
+            ' The user names those faces in the trained faces folder, and someone else comes before
+            ' the camera.
             Dim strSeen() As String = AppFixture.ftnOnUi(
                 Function()
                     Dim strFiles() As String = ftnTrainedFiles("face_unidentified_*.jpg")
@@ -262,7 +261,8 @@ Public Class VideoTests
                 File.Move(strSeen(intFile), Path.Combine(strTrained, "face_eileen_" & intFile & ".jpg"))
             Next
             Assert.True(AppFixture.ftnWaitFor(Function() ftnTrainedFiles("face_unidentified_*.jpg").Length >= 2, 20))
-            ' Once the training is loaded again, the named face is named and the other stays unidentified.
+            ' Once the training is loaded again, the named face is named and the other stays
+            ' unidentified.
             AppFixture.subOnUi(Sub() frm.retrain())
             Assert.True(boolTrained)
             Assert.Contains("Speech:  I see unidentified", ftnWhoIsSeen())
@@ -298,13 +298,16 @@ Public Class VideoTests
             Dim frm As frmVideo = ftnVideo()
             AppFixture.subOnUi(Sub() frmTop.mnuFaceRecognition.PerformClick())
             Assert.True(boolEnableFaceRecognition)
-            ' Train Photo: a name, then an image file; its face is saved and listed in TrainedLabels.xml.
+            ' Train Photo: a name, then an image file; its face is saved and listed in
+            ' TrainedLabels.xml.
             Dim evtDone As ManualResetEvent = ftnClickLater(frm.mnuTrainPhoto)
             subAnswer("Name", "Eileen")
             subAnswer("Select a Photo", ftnFace("astro.jpg"))
             Assert.True(evtDone.WaitOne(20000))
             Dim strPhoto As String = Path.GetFileName(Assert.Single(ftnTrainedFiles("face_eileen_*.jpg")))
-            Assert.Equal(New Size(100, 100), Image.FromFile(Path.Combine(strTrained, strPhoto)).Size)
+            Using bmpFace As New Bitmap(Path.Combine(strTrained, strPhoto))
+                Assert.Equal(New Size(100, 100), bmpFace.Size)
+            End Using
             ' Train Webcam: ten faces from the camera's frames, each one saved as it was seen.
             subCamera(ftnFrame("messi.jpg"), ftnFrame("messi.jpg", True))
             evtDone = ftnClickLater(frm.mnuTrainWebcam)
@@ -319,10 +322,12 @@ Public Class VideoTests
             Assert.Equal(11, strEntries.Length)
             Assert.Contains("eileen " & strPhoto, strEntries)
             Assert.All(strWebcam, Sub(f) Assert.Contains("lionel " & Path.GetFileName(f), strEntries))
-            ' Identify opens the trained faces folder (Mono's Process.Start takes the backslash of .\TrainedFaces as an escape).
+            ' Identify opens the trained faces folder (Mono's Process.Start takes the backslash of
+            ' .\TrainedFaces as an escape).
             File.Delete("programs_started.txt")
             AppFixture.subOnUi(Sub() frm.mnuIdentify.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() File.Exists("programs_started.txt") AndAlso File.ReadAllText("programs_started.txt").StartsWith("explorer.exe ") AndAlso File.ReadAllText("programs_started.txt").Contains("TrainedFaces"), 10))
+            Assert.True(AppFixture.ftnWaitFor(Function() File.Exists("programs_started.txt"), 10))
+            Assert.Matches("^explorer\.exe \.\\?TrainedFaces", File.ReadAllText("programs_started.txt"))
             ' Once the training is loaded again, both are recognized.
             AppFixture.subOnUi(Sub() frm.retrain())
             Assert.Contains("Speech:  I see lionel", ftnWhoIsSeen())
