@@ -109,7 +109,9 @@ Public Class classScanner
         On Error Resume Next
         strStatusDriving = ""
         Call frmTorreRioTop.subGuiUpdate()
-        subCalculateKinectBeamAngles()
+        ' The scanner loop's 640 beams keep the angles it was set up with (the 128-beam layout of
+        ' subCalculateKinectBeamAngles would overwrite the first 128 of them).
+        subCalculateScanBeamAngles()
         subCalculateKinectCoefficients()
         Me.Close()
     End Sub
@@ -170,6 +172,15 @@ Public Class classScanner
         CType(Me.mnuComboBoxBeams, ToolStripControlHost).Text = CStr(intNumberOfBeamsDefault)
     End Sub
 
+
+    ''' <summary>
+    ''' The Continuous box of the scanner form the user has open. Default form instances are per
+    ''' thread, so the scanner loops ask here: their own classScanner would be a hidden copy.
+    ''' </summary>
+    Public Shared Function ftnContinuousChecked() As Boolean
+        Dim frmOpen As classScanner = TryCast(Application.OpenForms("classScanner"), classScanner)
+        Return frmOpen IsNot Nothing AndAlso frmOpen.chkContinuous.Checked
+    End Function
 
     Public Delegate Sub DelegateUpdateLabel(ByVal strNewText As String, ByVal colText As Color)
 

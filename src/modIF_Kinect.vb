@@ -75,6 +75,8 @@ Module modIF_Kinect
             If boolKinectDriversInstalled = True Then
 
                 ftnKinectStop()
+                ' With no sensor in the list (unplugged) the one stopped above is let go too.
+                If KinectSensor.KinectSensors.Count = 0 Then K_Sensor = Nothing
 
                 For Each potentialSensor In KinectSensor.KinectSensors
                     ' This adds 200 ms for every sensor enumerated.

@@ -112,20 +112,15 @@ Module modLocalize2Dscan
             ' Drawing happens only on the UI thread, only when stopped, and only with boolShowMore
             ' set.
             If boolShowMore And Not boolBotIsMoving And Not frmTorreRioTop.InvokeRequired Then
-                ' The Kinect fan spans 58.5 degrees over 128 beams (about 0.457 degrees each),
-                ' starting 29.25 degrees from the heading. At heading 90, beam 0 is drawn at
-                ' 119.25 and beam 64 at 90.
-                Dim sngLeadAngle As Single = CSng((29.25) + tbpPose.Orientation)
-                Dim sngAngleIncrement As Single = 58.5 / 128
                 If boolKinectConnected Then
                     Dim tmcCurrentLocation As typeMapCoordinate = ftnLocationFromEstimatedPose(tbpPose, tmcScanVectorOffset)
                     Dim incrementSinceBeamHitTheWall As Short
-                    ' The draw step is 128 \ default with a minimum of 2. A default of 64 gives
-                    ' every 2nd beam and a default of 16 every 8th. Beams with zero range are not
-                    ' drawn.
-                    incrementSinceBeamHitTheWall = Math.Max(CShort(128 \ intNumberOfBeamsDefault), 2)
-                    For intBeamIndex As Short = 0 To 127 Step incrementSinceBeamHitTheWall
-                        If trvScanVectors(intBeamIndex).sngRange > 0 Then subDrawVector(tmcCurrentLocation, trvScanVectors(intBeamIndex).sngRange, ftnConvertTo360(sngLeadAngle - sngAngleIncrement * intBeamIndex), boolGreen)
+                    ' The scan loop fills 640 beams, each with its own angle. The draw step is
+                    ' 640 \ default with a minimum of 2: a default of 128 draws every 5th beam.
+                    ' Beams with zero range are not drawn.
+                    incrementSinceBeamHitTheWall = Math.Max(CShort(640 \ intNumberOfBeamsDefault), 2)
+                    For intBeamIndex As Short = 0 To 639 Step incrementSinceBeamHitTheWall
+                        If trvScanVectors(intBeamIndex).sngRange > 0 Then subDrawVector(tmcCurrentLocation, trvScanVectors(intBeamIndex).sngRange, ftnConvertTo360(tbpPose.Orientation + trvScanVectors(intBeamIndex).sngAngle), boolGreen)
                     Next
                 End If
                 If boolRangersAreEnabled And boolGreen Then

@@ -535,11 +535,12 @@ Public Module modLocalizeRBPF
             Next
         Next
 
-        ' The bytes must be copied back before the picture is cloned, or the display would show
-        ' the old map.
+        ' The bytes must be copied back and the bitmap unlocked before the picture is cloned, or
+        ' the display would show the old map (under Mono a bitmap cloned while locked can even
+        ' lose the bytes written).
         Marshal.Copy(bytMapBytes, 0, ptrMapPointer, intMapSize)     'Copy the changed byte array back to the locked pointer position array
-        frmTorreRioTop.myMap.Image = bmpMap.Clone         'Refresh the image
         subUnLockMap(bmdMapData)                                    'Unlock the bitmap (fromnow on, we read/write memory direct to the bitmap, so don't unlock it until we are through
+        frmTorreRioTop.myMap.Image = bmpMap.Clone         'Refresh the image
         frmTorreRioTop.myMap.Refresh()
     End Sub
 

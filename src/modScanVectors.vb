@@ -68,9 +68,9 @@ Module modScanVectors
                             Dim tmeWaitUntil As Date = Now.AddSeconds(60)
                             ' This waits up to 60 seconds before trying to initialise again, but
                             ' stops early if guard mode, continuous scanning or localization needs
-                            ' scans.
-                            Do Until Now >= tmeWaitUntil Or boolShutDown Or boolGuardMode Or classScanner.chkContinuous.Checked _
-                                Or boolLocalizationInProgress
+                            ' scans, or once the Kinect is connected elsewhere (the start, Configure).
+                            Do Until Now >= tmeWaitUntil Or boolShutDown Or boolGuardMode Or classScanner.ftnContinuousChecked() _
+                                Or boolLocalizationInProgress Or boolKinectConnected
                                 Threading.Thread.Sleep(100)
                             Loop
                         End If
@@ -98,7 +98,7 @@ Module modScanVectors
                     ' laser is off while SLAM, arm, continuous, localization or guard mode needs
                     ' scans.
                     If (Not boolURGConnected) Or (boolURGConnected And (boolBeamsSetToMax Or Not boolUrgLaserOn) _
-                                                  And (boolSlam Or frmArm.boolGetObjectBusy Or classScanner.chkContinuous.Checked _
+                                                  And (boolSlam Or frmArm.boolGetObjectBusy Or classScanner.ftnContinuousChecked() _
                                                        Or boolLocalizationInProgress Or boolGuardMode)) _
                         Then boolURGConnected = ftnURGInitializeTop()
 
@@ -159,7 +159,7 @@ Module modScanVectors
                         Dim tmeEnd As Date = Now.AddSeconds(60)
                         Threading.Thread.CurrentThread.Priority() = System.Threading.ThreadPriority.BelowNormal
                         Do Until Now >= tmeEnd Or boolShutDown Or boolGuardMode _
-                      Or (boolURGConnected And boolUrgLaserOn) Or classScanner.chkContinuous.Checked _
+                      Or (boolURGConnected And boolUrgLaserOn) Or classScanner.ftnContinuousChecked() _
                       Or boolLocalizationInProgress Or boolDrivingToDestination Or tmiMoveInfo.boolBotIsMoving
                             Threading.Thread.Sleep(100)
                         Loop

@@ -259,12 +259,16 @@ Public Module modUtilities
         intTotallySafeDistanceFromWallSquared = intTotallySafeDistanceFromWall * intTotallySafeDistanceFromWall
         sngOneSigmaSquared = (sngOneSigma / sngGridSize) ^ 2
 
-        ReDim intSquareDistanceArray(intTotallySafeDistanceFromWall, intTotallySafeDistanceFromWall)
-        For intX As Integer = 0 To intTotallySafeDistanceFromWall
-            For intY As Integer = 0 To intTotallySafeDistanceFromWall
-                intSquareDistanceArray(intX, intY) = intX * intX + intY * intY
+        ' The table is rebuilt only when its size changes: subInitParticles times 50,000 calls
+        ' of this sub to cap the bot's speeds, and the timed work must stay light.
+        If intSquareDistanceArray Is Nothing OrElse UBound(intSquareDistanceArray, 1) <> intTotallySafeDistanceFromWall Then
+            ReDim intSquareDistanceArray(intTotallySafeDistanceFromWall, intTotallySafeDistanceFromWall)
+            For intX As Integer = 0 To intTotallySafeDistanceFromWall
+                For intY As Integer = 0 To intTotallySafeDistanceFromWall
+                    intSquareDistanceArray(intX, intY) = intX * intX + intY * intY
+                Next
             Next
-        Next
+        End If
     End Sub
 
     ''' <summary>
