@@ -41,7 +41,9 @@ Module modIF_Kinect
                     intScanVectorsMinRangeInches = 20
                 End If
 
-                If boolDebugKinect = True Then
+                ' With no sensor there is no status to log (reading it would disable the Kinect
+                ' below until the program restarts).
+                If boolDebugKinect = True And K_Sensor IsNot Nothing Then
                     frmDebug.subWriteLogs(Now & " ====================ftnKinectInitializeTop==================================")
                     frmDebug.subWriteLogs(" ftnKinectInitializeTop post Run: Kinect Sensor Status: " & K_Sensor.Status.ToString)
                     frmDebug.subWriteLogs(" ftnKinectInitializeTop End: Kinect Sensor Status: " & K_Sensor.Status.ToString)

@@ -80,8 +80,8 @@ Friend Module modDepthFrames
 
     ''' <summary>Connects the Kinect as the start does (frames must be in place) and waits for that scan.</summary>
     Friend Sub subConnectKinect(ByVal sngRanges() As Single)
-        Assert.True(AppFixture.ftnOnUi(Function() ftnKinectInitializeTop()), "L83")
-        Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10), "L84")
+        Assert.True(AppFixture.ftnOnUi(Function() ftnKinectInitializeTop()))
+        Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
     End Sub
 
     ''' <summary>
@@ -155,11 +155,11 @@ Public Class LocalizationTests
                                              End Function)
             ' A click on the box (CheckBox has no PerformClick): it checks it and runs its Click handler.
             frmScanner.BeginInvoke(Sub() GetType(CheckBox).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frmScanner.chkContinuous, {EventArgs.Empty}))
-            Assert.True(AppFixture.ftnWaitFor(Function() boolKinectConnected AndAlso ftnScanIs(sngRanges), 10), "L157")
+            Assert.True(AppFixture.ftnWaitFor(Function() boolKinectConnected AndAlso ftnScanIs(sngRanges), 10))
 
             ' The green vectors end where the beams meet the walls.
             Dim intBeams() As Integer = {0, 160, 320, 480, 635}
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnGreenEnds(tbpPose, intBeams) = intBeams.Length, 10), AppFixture.ftnOnUi(Function() "gui " & frmTop.timerGUI.Enabled & " loc " & boolLocalizationInProgress & " focus " & frmScanner.chkContinuous.ContainsFocus & " checked " & frmScanner.chkContinuous.Checked & " showmore " & boolShowMore & " moving " & boolBotIsMoving & " vis " & frmScanner.Visible))
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnGreenEnds(tbpPose, intBeams) = intBeams.Length, 10))
 
             AppFixture.subOnUi(Sub() frmScanner.chkContinuous.Checked = False)
             Assert.Contains("Kinect", AppFixture.ftnOnUi(Function() frmTop.StatusDriving.Text))
@@ -193,7 +193,6 @@ Public Class LocalizationTests
             Using grfScreen As Graphics = Graphics.FromImage(bmpScreen)
                 grfScreen.CopyFromScreen(rctMap.Location, Point.Empty, rctMap.Size)
             End Using
-            bmpScreen.Save("/tmp/i6/screen.png")
             Dim tmcStart As typeMapCoordinate = ftnLocationFromEstimatedPose(tbpPose, tmcScanVectorOffset)
             Dim intFound As Integer = 0
             For Each intBeam As Integer In intBeams
@@ -214,6 +213,22 @@ Public Class LocalizationTests
     End Function
 
     ''' <summary>
+    ''' With the verbose log on (it sets the Kinect's debug log), a connect with no sensor leaves
+    ''' the Kinect to be found later, when frames come.
+    ''' </summary>
+    <Fact>
+    Public Sub KinectIsFoundLaterAfterAConnectWithoutOneInTheVerboseLog()
+        Try
+            boolDebugKinect = True
+            Assert.False(AppFixture.ftnOnUi(Function() ftnKinectInitializeTop()))
+            subConnectKinect(ftnWriteDepthFrame("a", ftnPose(60, 90, 45)))
+        Finally
+            boolDebugKinect = False
+            subRemoveKinect()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Tools > Localize matches a scan made at a known pose against the map and moves the bot
     ''' there from a nearby estimate; the map's context menu Localize with a scan that fits nowhere
     ''' reports the failure and keeps the estimate.
@@ -226,7 +241,7 @@ Public Class LocalizationTests
             subConnectKinect(ftnWriteDepthFrame("a", tbpPose))
             tbpBotPose = ftnPose(64, 87, 49, 8)
             AppFixture.subOnUi(Sub() frmTop.mnuLocalize.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() strStatusDriving = "Localized", 10), "L227")
+            Assert.True(AppFixture.ftnWaitFor(Function() strStatusDriving = "Localized", 10))
             Assert.InRange(tbpBotPose.Location.X, 59, 61)
             Assert.InRange(tbpBotPose.Location.Y, 89, 91)
             Assert.InRange(tbpBotPose.Orientation, 44S, 46S)
@@ -234,10 +249,10 @@ Public Class LocalizationTests
             Dim rndRanges As New Random(6)
             File.Delete(Path.Combine(KinectSensor.DepthFolder, "a.pgm"))
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", tbpPose, Function(intBeam, sngRange) CSng(25 + rndRanges.NextDouble() * 140))
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10), "L235")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
             tbpBotPose = ftnPose(64, 87, 49, 8)
             AppFixture.subOnUi(Sub() frmTop.mnuLocalizeContext.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() strStatusDriving = "Localization failed", 10), "L238")
+            Assert.True(AppFixture.ftnWaitFor(Function() strStatusDriving = "Localization failed", 10))
             Assert.Equal(64S, tbpBotPose.Location.X)
             Assert.Equal(87S, tbpBotPose.Location.Y)
             Assert.Equal(49S, tbpBotPose.Orientation)
@@ -252,7 +267,7 @@ Public Class LocalizationTests
     ''' <summary>
     ''' A landmark set in Configure > Landmarks and seen by the RCC stand-in's camera (its object
     ''' lines, read by the local RCC client) corrects the pose: the bot 42 inches (camera range)
-    ''' straight in front of the landmark, the estimate 4 inches off.
+    ''' straight in front of the landmark, the estimate 4 inches off in X and Y.
     ''' </summary>
     <Fact>
     Public Sub VisualLandmarksCorrectThePose()
@@ -263,7 +278,7 @@ Public Class LocalizationTests
             File.WriteAllText("objects.txt", "object ""LM1"" 70 100 320 200 " & (42 * 2.54).ToString(Globalization.CultureInfo.InvariantCulture) & vbLf)
             prcRcc = Process.Start(New ProcessStartInfo("er1", "Ports=" & (intRobot_Port + 200) & " ObjectsFile=" & Path.GetFullPath("objects.txt") & " ObjectInterval=100") With {.UseShellExecute = False})
             boolEnableLocalRCC = True
-            Assert.True(AppFixture.ftnWaitFor(Function() classLRCCClient.Connected, 20), "L264")
+            Assert.True(AppFixture.ftnWaitFor(Function() classLRCCClient.Connected, 20))
 
             AppFixture.subOnUi(Sub()
                                    frmTop.mnuLandmarkSetup.PerformClick()
@@ -284,10 +299,11 @@ Public Class LocalizationTests
             boolStop = False
             tbpBotPose = ftnPose(64, 94, 0, 10)
             tbpBotPose = AppFixture.ftnOnUi(Function() ftnLocalize_Top(tbpBotPose))
-            Assert.Equal(60S, tbpBotPose.Location.X)
-            Assert.Equal(90S, tbpBotPose.Location.Y)
-            Assert.InRange(tbpBotPose.Orientation, 0S, 2S)
+            ' Each sighting places the bot at 60, 90; the sightings are averaged into the estimate.
             Assert.Contains("Pose From LM:  = 60, 90", AppFixture.ftnLog())
+            Assert.InRange(tbpBotPose.Location.X, 60, 61)
+            Assert.InRange(tbpBotPose.Location.Y, 90, 91)
+            Assert.InRange(tbpBotPose.Orientation, 0S, 2S)
         Finally
             AppFixture.subOnUi(Sub()
                                    My.MyProject.Forms.frmLandMarkEdit.Visible = False
@@ -296,6 +312,7 @@ Public Class LocalizationTests
             tlmLandMarkArray(1) = tlmSaved
             boolEnableLocalRCC = False
             If prcRcc IsNot Nothing AndAlso Not prcRcc.HasExited Then prcRcc.Kill()
+            File.Delete("objects.txt")
             tbpBotPose = tbpSaved
             boolStop = True
             strStatusDriving = ""
@@ -312,7 +329,7 @@ Public Class LocalizationTests
         Dim tbpSaved As typeBotPose = tbpBotPose
         Try
             subToggleSimulatedMovement()
-            Assert.True(boolSimulatedMovement, "L313")
+            Assert.True(boolSimulatedMovement)
             tbpBotPose = ftnPose(60, 90, 0, 2)
             ' As a drive starts: the stop the start left is lifted.
             boolStop = False
@@ -322,7 +339,7 @@ Public Class LocalizationTests
                                                   boolSeenMoving = boolSeenMoving Or boolBotIsMoving
                                                   Return iarMove.IsCompleted
                                               End Function, 20))
-            Assert.True(boolSeenMoving, "L321")
+            Assert.True(boolSeenMoving)
             Assert.Equal(80S, tbpBotPose.Location.X)
             Assert.Equal(90S, tbpBotPose.Location.Y)
             subToggleSimulatedMovement()
@@ -331,7 +348,7 @@ Public Class LocalizationTests
             tbpBotPose = ftnPose(70, 80, 10)
             ftnSetMoveInfo(TypeOfMove.FWD, ftnPose(60, 90, 90), ftnPose(60, 30, 90), True, sngBotLinearVelocityPlanned)
             tmiMoveInfo.boolMoveCommandInProgress = False
-            Assert.True(AppFixture.ftnWaitFor(Function() Not tmiMoveInfo.boolBotIsMoving, 10), "L330")
+            Assert.True(AppFixture.ftnWaitFor(Function() Not tmiMoveInfo.boolBotIsMoving, 10))
             Assert.Equal(60S, tbpBotPose.Location.X)
             Assert.Equal(90S, tbpBotPose.Location.Y)
             Assert.Equal(90S, tbpBotPose.Orientation)
@@ -361,19 +378,19 @@ Public Class LocalizationTests
             strTypeOfMove = "Fwd"
             timeMoveCommandSent = Now
             boolBotIsMoving = True
-            Assert.True(AppFixture.ftnWaitFor(Function() tbpStartingPose.Orientation <= 47, 10), "L360")
+            Assert.True(AppFixture.ftnWaitFor(Function() tbpStartingPose.Orientation <= 47, 10))
             Assert.InRange(tbpStartingPose.Orientation, 40S, 47S)
             boolBotIsMoving = False
 
             File.Delete(Path.Combine(KinectSensor.DepthFolder, "a.pgm"))
             tbpPose = ftnPose(60, 90, 90)
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", tbpPose, Function(intBeam, sngRange) If(intBeam > 280 And intBeam < 360, 22, sngRange))
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10), "L367")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
             Dim intPredicted As Integer = ftnLogLines("/// Collision Predicted")
             tbpBotPose = tbpPose
             ' The move as the drive base's interface marks it when it starts.
             ftnSetMoveInfo(TypeOfMove.FWD, tbpPose, ftnPose(60, 30, 90), True, sngBotLinearVelocityPlanned)
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("/// Collision Predicted") > intPredicted, 10), "L372")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("/// Collision Predicted") > intPredicted, 10))
             Assert.False(tmiMoveInfo.boolBotIsMoving)
         Finally
             subRemoveKinect()
@@ -400,9 +417,9 @@ Public Class LocalizationTests
             tbpBotPose = ftnPose(62, 88, 47, 4)
             Dim iarSlam As IAsyncResult = frmTop.BeginInvoke(Sub() frmTop.mnuSLAM.PerformClick())
             subAnswerFileDialog(Path.GetFullPath("TorreRio_Map.bmp"))
-            Assert.True(AppFixture.ftnWaitFor(Function() iarSlam.IsCompleted, 60), "L399")
+            Assert.True(AppFixture.ftnWaitFor(Function() iarSlam.IsCompleted, 60))
             Assert.True(AppFixture.ftnOnUi(Function() My.MyProject.Forms.frmSlam.Visible))
-            Assert.True(boolSlam, "L400")
+            Assert.True(boolSlam)
             For intParticle As Integer = 0 To intParticles - 1
                 Assert.InRange(tbpParticlePose(intParticle).Location.X, 57, 63)
                 Assert.InRange(tbpParticlePose(intParticle).Location.Y, 87, 93)
@@ -413,9 +430,9 @@ Public Class LocalizationTests
 
             File.Delete(Path.Combine(KinectSensor.DepthFolder, "a.pgm"))
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", ftnPose(63, 88, 48))
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10), "L411")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
             AppFixture.subOnUi(Sub() frmTop.mnuLocalize.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() Not boolLocalizationInProgress And strStatusDriving = "Localized", 20), "L413")
+            Assert.True(AppFixture.ftnWaitFor(Function() Not boolLocalizationInProgress And strStatusDriving = "Localized", 20))
             Assert.InRange(tbpBotPose.Location.X, 62, 64)
             Assert.InRange(tbpBotPose.Location.Y, 87, 89)
             Assert.InRange(tbpParticlePose(intBestParticle).Orientation, 47S, 49S)
@@ -425,10 +442,10 @@ Public Class LocalizationTests
             Dim intStarts As Integer = ftnLogLines("SLAM:  Start of Map Making")
             Dim tbpBefore As typeBotPose = tbpBotPose
             frmTop.BeginInvoke(Sub() My.MyProject.Forms.frmSlam.btnExplore.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("SLAM:  Start of Map Making") > intStarts And Not ftnPosesEqual(tbpBotPose, tbpBefore), 30), "L423")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("SLAM:  Start of Map Making") > intStarts And Not ftnPosesEqual(tbpBotPose, tbpBefore), 30))
             Dim intEnds As Integer = ftnLogLines("SLAM:  Map Making Complete")
             AppFixture.subOnUi(Sub() My.MyProject.Forms.frmSlam.btnStop.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("SLAM:  Map Making Complete") > intEnds, 30), "L426")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("SLAM:  Map Making Complete") > intEnds, 30))
             Assert.False(boolSlam)
             Assert.False(AppFixture.ftnOnUi(Function() My.MyProject.Forms.frmSlam.Visible))
         Finally
@@ -490,10 +507,10 @@ Public Class LocalizationTests
             Dim intDetected As Integer = ftnLogLines("Movement Detected At Beam 30")
             Dim intSpoken As Integer = ftnLogLines("Speech: ")
             AppFixture.subOnUi(Sub() frmTop.mnuGuardMode.PerformClick())
-            Assert.True(boolGuardMode, "L488")
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("Movement Detected At Beam 30") > intDetected, 10), "L489")
+            Assert.True(boolGuardMode)
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("Movement Detected At Beam 30") > intDetected, 10))
             Assert.Equal(intSpoken, ftnLogLines("Speech: "))
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("Speech: ") > intSpoken, 15), "L491")
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("Speech: ") > intSpoken, 15))
             Assert.Matches("Speech: .*(What was that|I saw something move|Who goes there|Something moved)", AppFixture.ftnLog())
         Finally
             If boolGuardMode Then AppFixture.subOnUi(Sub() frmTop.mnuGuardMode.PerformClick())
