@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Threading
-Imports Microsoft.Kinect
-
 ''' <summary>
 ''' Depth frames for the Kinect stand-in, made at test time from the shipped map and a chosen pose
 ''' with the program's own geometry: beam i of the scanner loop reads column 638 - i of row 320,
@@ -64,8 +60,8 @@ Friend Module modDepthFrames
             bytFrame(intByte) = CByte(intDepth >> 8)
             bytFrame(intByte + 1) = CByte(intDepth And 255)
         Next
-        Directory.CreateDirectory(KinectSensor.DepthFolder)
-        File.WriteAllBytes(Path.Combine(KinectSensor.DepthFolder, strName & ".pgm"), bytFrame)
+        IO.Directory.CreateDirectory(Microsoft.Kinect.KinectSensor.DepthFolder)
+        IO.File.WriteAllBytes(IO.Path.Combine(Microsoft.Kinect.KinectSensor.DepthFolder, strName & ".pgm"), bytFrame)
         Return sngRanges
     End Function
 
@@ -89,7 +85,7 @@ Friend Module modDepthFrames
     ''' loop, no longer connected, tries to connect again, finds no sensor and lets it go.
     ''' </summary>
     Friend Sub subRemoveKinect()
-        If Directory.Exists(KinectSensor.DepthFolder) Then Directory.Delete(KinectSensor.DepthFolder, True)
+        If IO.Directory.Exists(Microsoft.Kinect.KinectSensor.DepthFolder) Then IO.Directory.Delete(Microsoft.Kinect.KinectSensor.DepthFolder, True)
         boolKinectConnected = False
         Assert.True(AppFixture.ftnWaitFor(Function() K_Sensor Is Nothing, 10))
     End Sub
@@ -247,7 +243,7 @@ Public Class LocalizationTests
             Assert.InRange(tbpBotPose.Orientation, 44S, 46S)
 
             Dim rndRanges As New Random(6)
-            File.Delete(Path.Combine(KinectSensor.DepthFolder, "a.pgm"))
+            IO.File.Delete(IO.Path.Combine(Microsoft.Kinect.KinectSensor.DepthFolder, "a.pgm"))
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", tbpPose, Function(intBeam, sngRange) CSng(25 + rndRanges.NextDouble() * 140))
             Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
             tbpBotPose = ftnPose(64, 87, 49, 8)
@@ -275,8 +271,8 @@ Public Class LocalizationTests
         Dim tlmSaved As typeLandMark = tlmLandMarkArray(1)
         Dim prcRcc As Process = Nothing
         Try
-            File.WriteAllText("objects.txt", "object ""LM1"" 70 100 320 200 " & (42 * 2.54).ToString(Globalization.CultureInfo.InvariantCulture) & vbLf)
-            prcRcc = Process.Start(New ProcessStartInfo("er1", "Ports=" & (intRobot_Port + 200) & " ObjectsFile=" & Path.GetFullPath("objects.txt") & " ObjectInterval=100") With {.UseShellExecute = False})
+            IO.File.WriteAllText("objects.txt", "object ""LM1"" 70 100 320 200 " & (42 * 2.54).ToString(Globalization.CultureInfo.InvariantCulture) & vbLf)
+            prcRcc = Process.Start(New ProcessStartInfo("er1", "Ports=" & (intRobot_Port + 200) & " ObjectsFile=" & IO.Path.GetFullPath("objects.txt") & " ObjectInterval=100") With {.UseShellExecute = False})
             boolEnableLocalRCC = True
             Assert.True(AppFixture.ftnWaitFor(Function() classLRCCClient.Connected, 20))
 
@@ -312,7 +308,7 @@ Public Class LocalizationTests
             tlmLandMarkArray(1) = tlmSaved
             boolEnableLocalRCC = False
             If prcRcc IsNot Nothing AndAlso Not prcRcc.HasExited Then prcRcc.Kill()
-            File.Delete("objects.txt")
+            IO.File.Delete("objects.txt")
             tbpBotPose = tbpSaved
             boolStop = True
             strStatusDriving = ""
@@ -382,7 +378,7 @@ Public Class LocalizationTests
             Assert.InRange(tbpStartingPose.Orientation, 40S, 47S)
             boolBotIsMoving = False
 
-            File.Delete(Path.Combine(KinectSensor.DepthFolder, "a.pgm"))
+            IO.File.Delete(IO.Path.Combine(Microsoft.Kinect.KinectSensor.DepthFolder, "a.pgm"))
             tbpPose = ftnPose(60, 90, 90)
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", tbpPose, Function(intBeam, sngRange) If(intBeam > 280 And intBeam < 360, 22, sngRange))
             Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
@@ -416,7 +412,7 @@ Public Class LocalizationTests
             subConnectKinect(ftnWriteDepthFrame("a", tbpPose))
             tbpBotPose = ftnPose(62, 88, 47, 4)
             Dim iarSlam As IAsyncResult = frmTop.BeginInvoke(Sub() frmTop.mnuSLAM.PerformClick())
-            subAnswerFileDialog(Path.GetFullPath("TorreRio_Map.bmp"))
+            subAnswerFileDialog(IO.Path.GetFullPath("TorreRio_Map.bmp"))
             Assert.True(AppFixture.ftnWaitFor(Function() iarSlam.IsCompleted, 60))
             Assert.True(AppFixture.ftnOnUi(Function() My.MyProject.Forms.frmSlam.Visible))
             Assert.True(boolSlam)
@@ -428,7 +424,7 @@ Public Class LocalizationTests
             Assert.Equal(sngLinearVelocity, sngBotLinearVelocityPlanned)
             Assert.Equal(sngAngularVelocity, sngBotAngularVelocity)
 
-            File.Delete(Path.Combine(KinectSensor.DepthFolder, "a.pgm"))
+            IO.File.Delete(IO.Path.Combine(Microsoft.Kinect.KinectSensor.DepthFolder, "a.pgm"))
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", ftnPose(63, 88, 48))
             Assert.True(AppFixture.ftnWaitFor(Function() ftnScanIs(sngRanges), 10))
             AppFixture.subOnUi(Sub() frmTop.mnuLocalize.PerformClick())
@@ -476,7 +472,7 @@ Public Class LocalizationTests
                                               frmDialog = AppFixture.ftnOnUi(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(frmOpen) frmOpen.GetType().Name = "DialogForm"))
                                               Return frmDialog IsNot Nothing
                                           End Function, 20))
-        Thread.Sleep(2000)
+        Threading.Thread.Sleep(2000)
         frmDialog.BeginInvoke(Sub()
                                   Dim ctlAll As New List(Of Control)
                                   Dim subAdd As Action(Of Control) = Nothing
