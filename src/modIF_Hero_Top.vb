@@ -383,7 +383,7 @@ Module modIF_Hero_Top
             strStatusDriving = "Measuring Scan Vectors... "
             ' Continuous mode skips the sweep and reports success. An exception falls out of the
             ' Try and returns the default False.
-            If classScanner.chkContinuous.Checked Then
+            If classScanner.ftnContinuousChecked() Then
                 intHeadAngle = 0 + intScanOffsetDegrees
                 Return True
             End If

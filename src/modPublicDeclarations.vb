@@ -516,8 +516,6 @@ Public Module modPublicDeclarations
     Public intBeamStep As Integer = 1
     Public intHeadAngle As Integer = 0
     Public intScannerDelay As Integer = 0
-    Public sngScannerCalibrate As Single = 1
-    Public sngScannerCurveAdjust As Single = 0
     Public sngScannerCalCoefficients(640) As Single
     Public tmcScanVectorOffset As typeMapCoordinate
 

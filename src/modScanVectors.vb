@@ -315,11 +315,11 @@ Module modScanVectors
         'fill in distance calibration at each beam
         Try
             ' Dividing by 10 and multiplying by 0.3937 turns millimetres into inches. With
-            ' sngScannerCalibrate of 1, a reading of 1000 becomes 39.37.
-            Dim sngCalibrate As Single = sngScannerCalibrate / 10 * 0.3937
-            ' This is scaled so the factor is 1 at angle 0 and 1 + sngScannerCurveAdjust at the
+            ' sngKinectCalibrate of 1, a reading of 1000 becomes 39.37.
+            Dim sngCalibrate As Single = sngKinectCalibrate / 10 * 0.3937
+            ' This is scaled so the factor is 1 at angle 0 and 1 + sngKinectCurveAdjust at the
             ' edge of the field of view.
-            Dim sngCurveAdjust As Single = sngScannerCurveAdjust / (sngScanFOV / 2) ^ 1.4
+            Dim sngCurveAdjust As Single = sngKinectCurveAdjust / (sngScanFOV / 2) ^ 1.4
             For intBeamNum = 0 To 639
                 sngScannerCalCoefficients(intBeamNum) = sngCalibrate * (1 + sngCurveAdjust * Math.Abs(trvScanVectors(intBeamNum).sngAngle) ^ 1.4)
             Next
