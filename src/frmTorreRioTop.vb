@@ -145,7 +145,9 @@ Partial Public Class frmTorreRioTop
             Else
 
                 If mnuER1.Checked Or mnuGBot.Checked Then
-                    subER1Configure()
+                    ' The GBot is configured as its menu item does; subER1Configure would make it
+                    ' an ER1.
+                    If mnuGBot.Checked Then ftnGBot_Config() Else subER1Configure()
                     ftnKinectInitializeTop()
 
                     ' The URG scanner is started only when the Kinect fails to connect.
