@@ -239,6 +239,7 @@ Partial Public Class frmTorreRioTop
                 intMapHeight = bmpMap.Height
                 intMapWidth = bmpMap.Width
                 ReDim boolOccupiedCell(intParticles, intMapWidth, intMapHeight)
+                ReDim intDistanceFromWallSquaredArray(intParticles, intMapWidth, intMapHeight)
                 ReDim intPathArray(intMapWidth, intMapHeight)
                 subResizeMap()
 

@@ -133,15 +133,13 @@ Module modNavigationArray
             Dim shortDistanceInUnits As Short
             Dim shortBufferUnitsAloowed As Short
             Dim byteDesiredBuffer As Short
-            ' This reads intBufferSpaceMaxSize as it stands on entry, before the next line
-            ' recalculates it.
-            shortBufferUnitsAloowed = intBufferSpaceMaxSize * sngGridSize
             intBufferSpaceMaxSize = (sngBotRadius + sngSixInches) / sngGridSize
 
             ' Window radius in cells, held to 1..32. For example, a bot radius plus six inches of
             ' 12 with a grid size of 2 gives 6 cells.
             If intBufferSpaceMaxSize > 32 Then intBufferSpaceMaxSize = 32
             If intBufferSpaceMaxSize = 0 Then intBufferSpaceMaxSize = 1
+            shortBufferUnitsAloowed = intBufferSpaceMaxSize * sngGridSize
 
             Dim typeCoordinate1 As typeMapCoordinate
             Dim typeTempCoordinate2 As typeMapCoordinate
