@@ -385,8 +385,8 @@ Partial Public Class frmTorreRioTop
                 Dim t As New System.Threading.Thread(AddressOf ftnDriveToUserChosenDestination)
                 t.Start()
 
-            ElseIf boolPlaceBot Then
-                'reset position to stopped position
+            ElseIf boolPlaceBot AndAlso intDistanceFromWallSquaredArray(intBestParticle, ftnMouseToMapPosition.X, ftnMouseToMapPosition.Y) > sngBotRadiusSquared Then
+                'reset position to stopped position (as on mouse down, only a cell clear of the walls)
                 tbpBotPose.Location = ftnMouseToMapPosition()
                 Me.Refresh()
 
@@ -551,12 +551,11 @@ Partial Public Class frmTorreRioTop
     Private Function ftnMouseToMapPosition() As typeMapCoordinate
         'return the map coordinate location based on the current mouse screen location
         Try
-            ' Converts screen pixels to map cells by removing the form and map offsets, the fixed
-            ' 5 and 27 pixel adjustments, and then dividing by zoom. For example, with the form at
-            ' X 100, the map at 0 with no padding or margin, and zoom 2, mouse X 505 gives (505 -
-            ' 100 - 5) / 2 = 200.
-            ftnMouseToMapPosition.X = (MousePosition.X - Location.X - myMap.Location.X - myMap.Padding.Left - myMap.Margin.Left - 5) / sngZoom
-            ftnMouseToMapPosition.Y = (MousePosition.Y - Location.Y - myMap.Location.Y - myMap.Padding.Top - myMap.Margin.Top - 27) / sngZoom
+            ' Converts screen pixels to map cells through the map's own client position, then
+            ' divides by zoom. For example, with zoom 2, a mouse 400 pixels right of the map's
+            ' left edge gives 200.
+            ftnMouseToMapPosition.X = (myMap.PointToClient(MousePosition).X - myMap.Padding.Left) / sngZoom
+            ftnMouseToMapPosition.Y = (myMap.PointToClient(MousePosition).Y - myMap.Padding.Top) / sngZoom
 
             'Check that the MouseLocation is inside array boundaries
             ftnMouseToMapPosition = ftnCheckMapArrayLimits(ftnMouseToMapPosition)
