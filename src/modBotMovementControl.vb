@@ -576,6 +576,7 @@ Module modBotMovementControl
             ' The loop below advances the pose only through dead reckoning. If that does not move
             ' the pose, the loop runs until boolStop or boolShutDown.
             frmDebug.subWriteMoveStartLogFile(strCommand, tbpTargetPose)
+            strStatusDriving = intDrivingSequenceNumber & " : Driving: " & strCommand
 
 
             'Simulate a delay in the execution of the move command

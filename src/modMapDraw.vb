@@ -39,8 +39,9 @@ Module modMapDraw
         Dim intOrientationEndX As Integer
         Dim intOrientationEndY As Integer
 
-        'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.myMap.InvokeRequired Then Exit Sub
+        'prevents multiple threads accessing the form at once (told by the thread's name: on
+        'another thread frmTorreRioTop is that thread's own hidden copy, which never needs Invoke)
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
 
         ' A location of exactly (0,0) is treated as unset, so no bot is drawn for it.
@@ -126,7 +127,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
         'only draws in white if showmore is true.
         If boolShowMore = True Then
@@ -216,7 +217,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
 
         ' This is the same zoomed diameter as in subDrawBot, only with the operations in a
@@ -455,7 +456,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If frmTorreRioTop.InvokeRequired Then Exit Sub
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
 
         Dim boolComplete As Boolean = False

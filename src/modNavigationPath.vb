@@ -97,6 +97,8 @@ Module modNavigationPath
             If intNextLocationCost = UInt16.MaxValue Or (boolSlam And Now > tsDesiredElapsedTime) Then
                 ftnGeneratePathCosts = False
                 If boolSlam = False Then
+                    ' STOP mode ends the drive toward a destination that has no path.
+                    boolStop = True
                     strStatusDriving = intDrivingSequenceNumber & " : Invalid Destination." & " -"
                     frmTorreRioTop.subUpdateStatusLine()
                     ftnSendCommand("play phrase 'Error - Invalid Destination'")

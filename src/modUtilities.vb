@@ -723,7 +723,7 @@ Public Module modUtilities
             While boolPause And Not boolStop
                 strStatusDriving = " PAUSED"
                 frmTorreRioTop.subUpdateStatusLine()
-                Application.DoEvents()
+                subDoEventsIfMainThread()
                 Threading.Thread.Sleep(250)
             End While
             strStatusDriving = " "
@@ -860,8 +860,12 @@ Public Module modUtilities
         If boolReverse Then ftnDistanceCommanded = -ftnDistanceCommanded
     End Function
 
+    ''' <summary>
+    ''' Pumps messages on the window's thread only. Another thread's frmTorreRioTop is its own
+    ''' hidden copy, which never needs Invoke, so that test cannot tell the threads apart.
+    ''' </summary>
     Public Sub subDoEventsIfMainThread()
-        If Not frmTorreRioTop.InvokeRequired Then Application.DoEvents()
+        If Threading.Thread.CurrentThread.Name = "threadTorreRioTop" Then Application.DoEvents()
     End Sub
 
     ''' <summary>
