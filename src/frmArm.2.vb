@@ -280,13 +280,15 @@ Partial Public Class frmArm
             ' X is always the shoulder base X, so a click only picks points in the plane of the
             ' drawing.
             ftnMousePointCoordinate.X = tjcJointCoordinates.tpcShoulderBase.X
-            ' Screen pixels map to arm units at 2 per pixel, with Y measured from a quarter of the
+            ' Picture pixels map to arm units at 2 per pixel, with Y measured from a quarter of the
             ' picture box width and then offset by the shoulder base. For example, a pointer 10 px
-            ' right of that quarter line gives Y = shoulder base Y + 20.
-            ftnMousePointCoordinate.Y = CInt((-pbxArm.Width * 0.25 + (MousePosition.X - Me.Location.X - Me.pbxArm.Location.X - Me.pbxArm.Padding.Left - Me.pbxArm.Margin.Left - 4.5)) * 2 + tjcJointCoordinates.tpcShoulderBase.Y)
+            ' right of that quarter line gives Y = shoulder base Y + 20. The pointer is taken in the
+            ' picture's own pixels, whatever frame the window has around it.
+            Dim ptMouse As Point = pbxArm.PointToClient(MousePosition)
+            ftnMousePointCoordinate.Y = CInt((-pbxArm.Width * 0.25 + ptMouse.X) * 2 + tjcJointCoordinates.tpcShoulderBase.Y)
             ' Z is measured from half the picture box height and inverted because screen Y grows
             ' downward, so a pointer 10 px above the middle gives Z = shoulder base Z + 20.
-            ftnMousePointCoordinate.Z = CInt((pbxArm.Height * 0.5 - (MousePosition.Y - Me.Location.Y - Me.pbxArm.Location.Y - Me.pbxArm.Padding.Top - Me.pbxArm.Margin.Top - 23)) * 2 + tjcJointCoordinates.tpcShoulderBase.Z)
+            ftnMousePointCoordinate.Z = CInt((pbxArm.Height * 0.5 - ptMouse.Y) * 2 + tjcJointCoordinates.tpcShoulderBase.Z)
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION In ftnMousePointCoordinate :  " & ex.ToString)
         End Try

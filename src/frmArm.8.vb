@@ -295,7 +295,8 @@ Partial Public Class frmArm
             ftnForwardKinematicsCoordinates.tpcWrist = ftnPointFromPoint(ftnForwardKinematicsCoordinates.tpcWristRotate, 0, taaArmAnglesLocal.sngElbow, 0) 'Wrist is same point as wristRotate
             ftnForwardKinematicsCoordinates.tpcGripperEnd = ftnPointFromPoint(ftnForwardKinematicsCoordinates.tpcWrist, 140, taaArmAnglesLocal.sngElbow, 0)  '//mm from end of gripper to object's distal end.  Changed to 140 to accommodate scan gun.
             ftnForwardKinematicsCoordinates.tpcCamera = ftnPointFromPoint(ftnForwardKinematicsCoordinates.tpcWristRotate, intCameraY_mm, taaArmAnglesLocal.sngElbow, 0)
-            ftnForwardKinematicsCoordinates.tpcCamera = ftnPointFromPoint(ftnForwardKinematicsCoordinates.tpcWristRotate, intCameraZ_mm, taaArmAnglesLocal.sngElbow + 90, 0)
+            ' The Z offset is taken from the point the Y offset reached, at right angles to the forearm.
+            ftnForwardKinematicsCoordinates.tpcCamera = ftnPointFromPoint(ftnForwardKinematicsCoordinates.tpcCamera, intCameraZ_mm, taaArmAnglesLocal.sngElbow + 90, 0)
 
 
         Catch ex As Exception
@@ -452,12 +453,12 @@ Partial Public Class frmArm
             sngDistanceShoulderToTarget_mm = ftnDistanceBetweenPoints_mm(tjcJointCoordinate.tpcShoulderBase, tpcTarget)
 
 
+            'Distance between the Elbow and the GripperEnd
+            sngDistanceWrist_mm = ftnDistanceBetweenPoints_mm(tjcJointCoordinate.tpcElbow, tjcJointCoordinate.tpcGripperEnd)
             ' 382 equals the link lengths 175 + 67 + 140 used in ftnForwardKinematicsCoordinates,
-            ' without the 30 mm side offset. Only the far limit is checked here; the near limit is
-            ' left to the triangle below.
-            If sngDistanceShoulderToTarget_mm <= 382 Then
-                'Distance between the Elbow and the GripperEnd
-                sngDistanceWrist_mm = ftnDistanceBetweenPoints_mm(tjcJointCoordinate.tpcElbow, tjcJointCoordinate.tpcGripperEnd)
+            ' without the 30 mm side offset. A target nearer the shoulder than the forearm's reach
+            ' less the 175 mm upper arm closes no triangle below (its angles would not be numbers).
+            If sngDistanceShoulderToTarget_mm <= 382 And sngDistanceShoulderToTarget_mm >= sngDistanceWrist_mm - 175 Then
 
                 '6. Calculate the base_rotation angle.  This represents a right-angle triangle with its apex at the Shoulder Joint (intShoulderBaseY_mm, intShoulderBaseZ_mm).
                 'Measure the angle between a) the perpendicular from level rod that passes through the base at intBaseY_mm

@@ -1,0 +1,250 @@
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>
+''' The arm window (Tools > Arm, frmArm) on the Dynamixel servo stand-in: a register table per
+''' servo id, where a goal position written becomes the present position.
+''' </summary>
+<Collection("App")>
+Public Class ArmTests
+
+    Private Shared ReadOnly Property frmTop As frmTorreRioTop
+        Get
+            Return CType(AppFixture.frmMain, frmTorreRioTop)
+        End Get
+    End Property
+
+    ' The arm window is the default instance of the program's thread.
+    Private Shared Function ftnArm() As frmArm
+        Return AppFixture.ftnOnUi(Function() My.MyProject.Forms.frmArm)
+    End Function
+
+    ' Servo registers, read on the program's thread so no read falls between its write and result.
+    Private Shared Function ftnRegister(intId As Integer, intAddress As Integer) As Integer
+        Return AppFixture.ftnOnUi(Function() UnSafeNativeMethods.dxl_read_word(intId, intAddress))
+    End Function
+
+    ' Tools > Arm, as the user opens (and closes) the window.
+    Private Shared Sub subClickArmMenu()
+        AppFixture.subOnUi(Sub() frmTop.mnuArmControl.PerformClick())
+    End Sub
+
+    Private Shared Sub subOpenArm()
+        If Not frmArm.boolEnableArm Then subClickArmMenu()
+        Assert.True(ftnArm().Visible)
+    End Sub
+
+    Private Shared Sub subCloseArm()
+        UnSafeNativeMethods.DxlGripperObjectPosition = -1
+        If frmArm.boolEnableArm Then subClickArmMenu()
+        boolStop = True
+        boolSettingsChanged = False
+    End Sub
+
+    <Fact>
+    Public Sub ArmWindowOpensConnectsFindsClosedAngleAndCloses()
+        Try
+            subClickArmMenu()
+            Dim frm As frmArm = ftnArm()
+            Assert.True(frmArm.boolEnableArm)
+            Assert.True(frmArm.boolArmConnected)
+            ' The servos are initialised: torque on, speed 50, compliance margins 2, no reply delay.
+            For intId As Integer = 1 To 7
+                Assert.Equal(1, ftnRegister(intId, 24) And 255)
+                Assert.Equal(50, ftnRegister(intId, 32))
+                Assert.Equal(2, ftnRegister(intId, 26) And 255)
+                Assert.Equal(0, ftnRegister(intId, 5) And 255)
+            Next
+            ' Closing on nothing, the gripper stops at the 145 degrees it was sent to: that is the
+            ' closed angle, and the open angle is 75 below it.
+            Assert.InRange(frm.sngGripperClosedAngle, 144.5F, 145.5F)
+            Assert.Equal(frm.sngGripperClosedAngle - 75, frm.sngGripperOpenAngle)
+            ' The update timer shows the status and the servo table.
+            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnOnUi(Function() frm.tsslArmStatus.Text) = "Operating", 5))
+            Assert.Contains("Gripper", AppFixture.ftnOnUi(Function() frm.rtbDynaParam.Text))
+            Assert.True(AppFixture.ftnOnUi(Function() frm.timerArmWatchDog.Enabled))
+        Finally
+            subCloseArm()
+        End Try
+        Assert.False(frmArm.boolArmConnected)
+        ' Closing homes the arm, then takes the torque off every servo.
+        Assert.Equal(0, AppFixture.ftnOnUi(Function() UnSafeNativeMethods.dxl_read_byte(3, 24)))
+    End Sub
+
+    <Fact>
+    Public Sub HomeStopResetAndMoreDetails()
+        Try
+            subOpenArm()
+            Dim frm As frmArm = ftnArm()
+            AppFixture.subOnUi(Sub() frm.butHome.PerformClick())
+            Dim taaAngles As frmArm.typeArmAngles = AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
+            Assert.InRange(taaAngles.sngShoulder, 111, 113)
+            Assert.InRange(taaAngles.sngElbow, -1, 1)
+            Assert.InRange(taaAngles.sngGripperOpening, frm.sngGripperOpenAngle - 1, frm.sngGripperOpenAngle + 1)
+
+            ' More Details shows the selected servo's registers in a message box.
+            AppFixture.subOnUi(Sub() frm.updnServo.Value = 3)
+            frm.BeginInvoke(New Action(Sub() frm.butMoreDetails.PerformClick()))
+            Dim frmBox As Form = Nothing
+            Assert.True(AppFixture.ftnWaitFor(Function()
+                                                  frmBox = AppFixture.ftnOnUi(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType.Name = "MessageBoxForm"))
+                                                  Return frmBox IsNot Nothing
+                                              End Function, 10))
+            Dim strDetails As String = CStr(frmBox.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frmBox))
+            frmBox.Invoke(New Action(Sub() frmBox.Close()))
+            Assert.Contains("DYNAMIXEL # 3", strDetails)
+            Assert.Contains("Present Position = " & ftnRegister(3, 36), strDetails)
+
+            ' Stop holds every servo where it stands (goal = present) and refuses moves until cleared:
+            ' a gripper pressing on an object stops pushing, and Home is not carried out.
+            UnSafeNativeMethods.DxlGripperObjectPosition = 900
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnCloseGripper()))
+            Assert.NotEqual(0, ftnRegister(7, 40))
+            AppFixture.subOnUi(Sub() frm.butStop.PerformClick())
+            Assert.Equal(900, ftnRegister(7, 30))
+            Assert.Equal(0, ftnRegister(7, 40))
+            AppFixture.subOnUi(Sub() frm.subHome(True))
+            Assert.Equal(900, ftnRegister(7, 36))
+            ' Reset does the same with the arm connected.
+            boolStop = False
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnCloseGripper()))
+            AppFixture.subOnUi(Sub() frm.butReset.PerformClick())
+            Assert.Equal(900, ftnRegister(7, 30))
+            Assert.True(boolStop)
+        Finally
+            subCloseArm()
+        End Try
+    End Sub
+
+    ' A mouse button pressed over a point of the arm picture, as the user clicks it.
+    Private Shared Sub subClickArmPicture(frm As frmArm, btnButton As MouseButtons, intX As Integer, intY As Integer)
+        AppFixture.subOnUi(Sub()
+                               Cursor.Position = frm.pbxArm.PointToScreen(New Point(intX, intY))
+                               GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.pbxArm, {New MouseEventArgs(btnButton, 1, intX, intY, 0)})
+                           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClicksAndWheelMoveTheArm()
+        Try
+            subOpenArm()
+            Dim frm As frmArm = ftnArm()
+            AppFixture.subOnUi(Sub() frm.butHome.PerformClick())
+            ' The picture shows the arm's side view at half scale, the shoulder base a quarter of the
+            ' way across and half way down: this pixel is 250 mm ahead of it and 46 mm above.
+            Dim sizPicture As Size = AppFixture.ftnOnUi(Function() frm.pbxArm.Size)
+            subClickArmPicture(frm, MouseButtons.Left, sizPicture.Width \ 4 + 125, sizPicture.Height \ 2 - 23)
+            Dim tpcTarget As frmArm.typePointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnConvertToTPC(0, frm.intShoulderBaseY_mm + 250, frm.intShoulderBaseZ_mm + 46))
+            Dim taaAngles As frmArm.typeArmAngles = AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
+            Dim tjcRead As frmArm.typeJointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnForwardKinematicsCoordinates(taaAngles))
+            Console.WriteLine("angles " & taaAngles.sngShoulder & " " & taaAngles.sngElbow & " end " & tjcRead.tpcGripperEnd.Y & "," & tjcRead.tpcGripperEnd.Z & " drawn " & frmArm.tjcJointCoordinates.tpcGripperEnd.Y & "," & frmArm.tjcJointCoordinates.tpcGripperEnd.Z)
+            Assert.InRange(AppFixture.ftnOnUi(Function() frm.ftnDistanceBetweenPoints_mm(tjcRead.tpcGripperEnd, tpcTarget)), 0, 6)
+            Assert.Equal(tjcRead.tpcGripperEnd, frmArm.tjcJointCoordinates.tpcGripperEnd)
+            ' A point too far from the shoulder, or too near it for the upper arm and forearm to fold
+            ' to, is refused and the arm stays where it is.
+            For Each tpcOut As frmArm.typePointCoordinate In {frm.ftnConvertToTPC(0, frm.intShoulderBaseY_mm + 400, frm.intShoulderBaseZ_mm), frm.ftnConvertToTPC(0, frm.intShoulderBaseY_mm + 10, frm.intShoulderBaseZ_mm + 5)}
+                Assert.False(AppFixture.ftnOnUi(Function() frm.ftnPlaceGripperAtPoint(tpcOut, 9)))
+                Assert.Equal(taaAngles, AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True)))
+            Next
+
+            ' A right click selects the next joint (shoulder, then elbow); each wheel notch turns the
+            ' selected joint 6 degrees.
+            frmArm.intArmSegmentSelect = 1
+            subClickArmPicture(frm, MouseButtons.Right, 10, 10)
+            Assert.Equal(2, frmArm.intArmSegmentSelect)
+            AppFixture.subOnUi(Sub() GetType(Control).GetMethod("OnMouseWheel", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {New MouseEventArgs(MouseButtons.None, 0, 10, 10, 120)}))
+            Dim taaJogged As frmArm.typeArmAngles = AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
+            Assert.InRange(taaJogged.sngShoulder - taaAngles.sngShoulder, 5.5, 6.5)
+            subClickArmPicture(frm, MouseButtons.Right, 10, 10)
+            Assert.Equal(3, frmArm.intArmSegmentSelect)
+            AppFixture.subOnUi(Sub() GetType(Control).GetMethod("OnMouseWheel", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {New MouseEventArgs(MouseButtons.None, 0, 10, 10, -120)}))
+            Assert.InRange(AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True)).sngElbow - taaJogged.sngElbow, -6.5, -5.5)
+            ' A middle click lays the upper arm and forearm level.
+            subClickArmPicture(frm, MouseButtons.Middle, 10, 10)
+            taaAngles = AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
+            Assert.InRange(taaAngles.sngShoulder, -0.5, 0.5)
+            Assert.InRange(taaAngles.sngElbow, -0.5, 0.5)
+        Finally
+            frmArm.intArmSegmentSelect = 2
+            subCloseArm()
+        End Try
+    End Sub
+
+    ' A value typed into one of the window's boxes: the box has the focus, as when the user types.
+    Private Shared Sub subType(frm As frmArm, ctlBox As Control, objValue As Object)
+        AppFixture.subOnUi(Sub()
+                               frm.Activate()
+                               ctlBox.Focus()
+                               If TypeOf ctlBox Is NumericUpDown Then CType(ctlBox, NumericUpDown).Value = CDec(objValue) Else ctlBox.Text = CStr(objValue)
+                           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ObjectAndCalibrationEditorsChangeWhatTheArmComputes()
+        Dim intCameraY As Integer = 0, intCameraZ As Integer = 0, intBaseY As Integer = 0, sngSpring As Single = 0
+        Try
+            subOpenArm()
+            Dim frm As frmArm = ftnArm()
+            intCameraY = frm.intCameraY_mm : intCameraZ = frm.intCameraZ_mm : intBaseY = frm.intShoulderBaseY_mm : sngSpring = frm.sngArmShoulderSpringFactor
+            AppFixture.subOnUi(Sub() frm.UpDnObject.Value = 3)
+            boolSettingsChanged = False
+            subType(frm, frm.textboxName, "mug")
+            subType(frm, frm.updnX, 80)
+            subType(frm, frm.updnY, 95)
+            subType(frm, frm.updnHeight, 120)
+            subType(frm, frm.updnGripOffsetY, 0)
+            Assert.True(boolSettingsChanged)
+            Assert.Equal("mug", frmArm.taoObjectArray(3).strName)
+            ' The object is 20 map units ahead of the bot at 60, 90 (1 unit = 1 inch), 120 mm up.
+            Dim tbpBot As typeBotPose = tbpBotPose
+            tbpBot.Location = ftnConvertToTMC(60, 95)
+            Dim tpcObject As frmArm.typePointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnConvertLocationToPointCoordinate(tbpBot, frmArm.taoObjectArray(3).tmcLocation, frmArm.taoObjectArray(3).intObjectHeight))
+            Assert.Equal(CInt(20 * 25.4 * sngGridSize), tpcObject.Y)
+            Assert.Equal(120, tpcObject.Z)
+            ' A grip point 60 mm further out puts an object just in reach out of reach.
+            tpcObject = frm.ftnConvertToTPC(0, frm.intShoulderBaseY_mm + 360, frm.intShoulderBaseZ_mm)
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnObjectWithinReach(tpcObject, 3)))
+            subType(frm, frm.updnGripOffsetY, 60)
+            Assert.False(AppFixture.ftnOnUi(Function() frm.ftnObjectWithinReach(tpcObject, 3)))
+
+            ' Calibration: the camera sits Y mm along the forearm from the wrist and Z mm across it;
+            ' the whole arm moves with the shoulder base; a spring factor adds to the shoulder angle
+            ' sent to the servos.
+            Dim taaLevel As New frmArm.typeArmAngles
+            Dim tjcBefore As frmArm.typeJointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnForwardKinematicsCoordinates(taaLevel))
+            subType(frm, frm.upDnCameraY, intCameraY + 40)
+            subType(frm, frm.UpDnCameraZ, intCameraZ + 30)
+            subType(frm, frm.updnShoulderBaseY, intBaseY + 10)
+            Dim tjcAfter As frmArm.typeJointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnForwardKinematicsCoordinates(taaLevel))
+            Assert.Equal(tjcBefore.tpcCamera.Y + 40 + 10, tjcAfter.tpcCamera.Y)
+            Assert.Equal(tjcBefore.tpcCamera.Z + 30, tjcAfter.tpcCamera.Z)
+            Assert.Equal(tjcBefore.tpcGripperEnd.Y + 10, tjcAfter.tpcGripperEnd.Y)
+            Dim taaArm As New frmArm.typeArmAngles With {.sngShoulder = 60, .sngElbow = 0}
+            Dim sngShoulderSent As Single = AppFixture.ftnOnUi(Function() frm.ftnArmAnglesCompensatedForDeflection(taaArm)).sngShoulder
+            subType(frm, frm.updnShoulderSpringFactor, sngSpring + 50)
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnArmAnglesCompensatedForDeflection(taaArm)).sngShoulder < sngShoulderSent - 1)
+
+            ' The object's location follows a click on the map once its X box was clicked.
+            AppFixture.subOnUi(Sub()
+                                   frm.Activate()
+                                   frm.updnX.Focus()
+                                   GetType(Control).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.updnX, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+                               End Sub)
+            Dim tmcClicked As typeMapCoordinate = AppFixture.ftnOnUi(Function()
+                                                                        frmTop.Activate()
+                                                                        Cursor.Position = frmTop.myMap.PointToScreen(New Point(frmTop.myMap.Width \ 4, frmTop.myMap.Height \ 3))
+                                                                        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frmTop.myMap, {New MouseEventArgs(MouseButtons.Left, 1, frmTop.myMap.Width \ 4, frmTop.myMap.Height \ 3, 0)})
+                                                                        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frmTop.myMap, {New MouseEventArgs(MouseButtons.Left, 1, frmTop.myMap.Width \ 4, frmTop.myMap.Height \ 3, 0)})
+                                                                        Return CType(GetType(frmTorreRioTop).GetMethod("ftnMouseToMapPosition", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frmTop, Nothing), typeMapCoordinate)
+                                                                    End Function)
+            Console.WriteLine("map " & tmcClicked.X & "," & tmcClicked.Y)
+            Assert.Equal(tmcClicked.X, frmArm.taoObjectArray(3).tmcLocation.X)
+            Assert.Equal(tmcClicked.Y, frmArm.taoObjectArray(3).tmcLocation.Y)
+        Finally
+            Dim frm As frmArm = ftnArm()
+            frm.intCameraY_mm = intCameraY : frm.intCameraZ_mm = intCameraZ : frm.intShoulderBaseY_mm = intBaseY : frm.sngArmShoulderSpringFactor = sngSpring
+            frmArm.taoObjectArray(3) = New frmArm.typeArmObject
+            subCloseArm()
+        End Try
+    End Sub
+End Class
