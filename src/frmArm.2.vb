@@ -350,8 +350,8 @@ Partial Public Class frmArm
                 If timeJointMove(i).AddSeconds(8) < Now() Or boolCheckNow Then
                     If Abs(ftnGetDynaLoad(i)) > 200 Then
                         UnSafeNativeMethods.dxl_write_word(i, 30, UnSafeNativeMethods.dxl_read_word(i, constPresentPosition))  'this command allows the Joint to be rotated by hand if the servo is overloaded.
+                        If boolDebugArm Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " ########################  subCheckForOverLoad :  High Load on Servo " & CStr(i) & "  ########################")
                     End If
-                    If boolDebugArm Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " ########################  subCheckForOverLoad :  High Load on Servo " & CStr(i) & "  ########################")
                 End If
 
                 ' The error flag comes from the last status packet received in this pass; when
@@ -376,6 +376,9 @@ Partial Public Class frmArm
                 timerArmUpdate.Enabled = False
 
                 subArmApiControl()
+                ' A close request (boolArmClose) has closed the window in the call above, and its
+                ' timers must stay off.
+                If boolArmAlreadyClosed Then Exit Sub
 
                 Dim boolArmInactive As Boolean = ftnArmInactive()
                 subGetArmAccess("timerArmUpdate")

@@ -121,10 +121,10 @@ Partial Public Class frmArm
             strObjectRecognized = ""
             strStatusDriving = " Searching for Object  ..."
             ' Simulation reports the object at image center, so both pixel angles are zero, with
-            ' range taken from the expected point's Y.
+            ' the range from the camera to the expected point, in inches as the caller reads it.
             If boolSimulatedMovement Then
                 ftnFindObjectVisually.Name = taoObjectArray(intObjectNumber).strName
-                ftnFindObjectVisually.sngRange = tpcObject.Y
+                ftnFindObjectVisually.sngRange = ftnDistanceBetweenPoints_mm(tjcJointCoordinates.tpcCamera, tpcObject) / 25.4
                 ftnFindObjectVisually.intPixelX = ticCameraResolution.X / 2
                 ftnFindObjectVisually.intPixelY = ticCameraResolution.Y / 2
                 ftnFindObjectVisually.sngYRotation = 0

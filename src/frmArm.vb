@@ -113,7 +113,7 @@ Partial Public Class frmArm
     Private boolMouseDown As Boolean = False
     Private boolTorqueEnabled As Boolean
     Private imageObject As Image
-    Public boolGetObjectBusy As Boolean = False
+    Public Shared boolGetObjectBusy As Boolean = False
     Private strPreviousCalling As String = ""
     Public boolGetArmAccessBusy As Boolean = False
 

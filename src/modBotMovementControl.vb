@@ -64,6 +64,7 @@ Module modBotMovementControl
             Optional ByVal intPower As Integer = -1) _
             As modPublicDeclarations.typeBotPose
         Try
+            strTypeOfMove = "stop"
             strStatusDriving = intDrivingSequenceNumber & " : Stop: "
             frmTorreRioTop.subUpdateStatusLine()
             ftnBotStop = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPoseGlobal)

@@ -62,12 +62,26 @@ Public Class ArmTests
             ' The update timer shows the status and the servo table.
             Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnOnUi(Function() frm.tsslArmStatus.Text) = "Operating", 5))
             Assert.Contains("Gripper", AppFixture.ftnOnUi(Function() frm.rtbDynaParam.Text))
-            Assert.True(AppFixture.ftnOnUi(Function() frm.timerArmWatchDog.Enabled))
+            ' The watchdog's overload check lets go of a joint that has pushed for over 8 seconds:
+            ' here the gripper closed on an object.
+            boolStop = False
+            AppFixture.subOnUi(Sub() frm.subOpenGripper())
+            UnSafeNativeMethods.DxlGripperObjectPosition = 900
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnCloseGripper()))
+            Assert.NotEqual(0, ftnRegister(7, 40))
+            frmArm.timeJointMove(7) = Now.AddSeconds(-9)
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnRegister(7, 40) = 0, 5))
+            Assert.Equal(900, ftnRegister(7, 30))
+            ' The update timer lowers the torque limit once no joint has moved for 90 seconds.
+            For Each intJoint As Integer In {2, 4, 6, 7}
+                frmArm.timeJointMove(intJoint) = Now.AddSeconds(-91)
+            Next
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnRegister(4, 34) = 1, 5))
         Finally
             subCloseArm()
         End Try
         Assert.False(frmArm.boolArmConnected)
-        ' Closing homes the arm, then takes the torque off every servo.
+        ' Closing takes the torque off every servo.
         Assert.Equal(0, AppFixture.ftnOnUi(Function() UnSafeNativeMethods.dxl_read_byte(3, 24)))
     End Sub
 
@@ -244,6 +258,139 @@ Public Class ArmTests
             Dim frm As frmArm = ftnArm()
             frm.intCameraY_mm = intCameraY : frm.intCameraZ_mm = intCameraZ : frm.intShoulderBaseY_mm = intBaseY : frm.sngArmShoulderSpringFactor = sngSpring
             frmArm.taoObjectArray(3) = New frmArm.typeArmObject
+            subCloseArm()
+        End Try
+    End Sub
+
+    Private Shared Function ftnArmAngles(frm As frmArm) As frmArm.typeArmAngles
+        Return AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
+    End Function
+
+    <Fact>
+    Public Sub OtherPartsCommandTheArmThroughItsFlags()
+        Try
+            subOpenArm()
+            Dim frm As frmArm = ftnArm()
+            subClickArmPicture(frm, MouseButtons.Middle, 10, 10)
+            ' The update timer picks each request up and runs it.
+            frmArm.boolCloseGripperAPI = True
+            Assert.True(AppFixture.ftnWaitFor(Function() Math.Abs(ftnArmAngles(frm).sngGripperOpening - frm.sngGripperClosedAngle) < 1, 10))
+            frmArm.boolOpenGripperAPI = True
+            Assert.True(AppFixture.ftnWaitFor(Function() Math.Abs(ftnArmAngles(frm).sngGripperOpening - frm.sngGripperOpenAngle) < 1, 10))
+
+            ' Face tracking: a face seen 200 pixels above the middle of a 640 x 480 frame (42 degree
+            ' field of view) is 13.1 degrees up: the shoulder rises half of that, the forearm all.
+            Dim fldFaces As FieldInfo = GetType(frmArm).Assembly.GetType("TorreRio.modFaceRecognition").GetField("tfrFacesRecognized", BindingFlags.NonPublic Or BindingFlags.Static)
+            Dim tfrFaces() As typeFaceClassifier = CType(fldFaces.GetValue(Nothing), typeFaceClassifier())
+            tfrFaces(0) = New typeFaceClassifier With {.X = 320, .Y = 40, .intSize = 100, .strFaceName = "Ana"}
+            Dim boolVideo As Boolean = boolEnableVideo, boolFaces As Boolean = boolEnableFaceRecognition
+            boolEnableVideo = True : boolEnableFaceRecognition = True
+            Try
+                AppFixture.subOnUi(Sub() subLookAtMe())
+            Finally
+                boolEnableVideo = boolVideo : boolEnableFaceRecognition = boolFaces
+                tfrFaces(0) = New typeFaceClassifier
+            End Try
+            Dim sngUp As Single = 200 * sngCameraFOV / ticCameraResolution.X
+            Assert.True(AppFixture.ftnWaitFor(Function() Not frmArm.boolMoveToNewAnglesAPI, 10))
+            Dim taaAngles As frmArm.typeArmAngles = ftnArmAngles(frm)
+            Assert.InRange(taaAngles.sngShoulder, sngUp / 2 - 0.5, sngUp / 2 + 0.5)
+            Assert.InRange(taaAngles.sngElbow, sngUp - 0.5, sngUp + 0.5)
+
+            frmArm.boolHomeArmAPI = True
+            Assert.True(AppFixture.ftnWaitFor(Function() Math.Abs(ftnArmAngles(frm).sngShoulder - 112) < 1, 10))
+            ' The main window closes the arm at its exit the same way.
+            frmArm.boolArmClose = True
+            Assert.True(AppFixture.ftnWaitFor(Function() Not frmArm.boolArmConnected, 10))
+            Assert.False(frmArm.boolEnableArm)
+            ' The tick that closed the window leaves its timers off.
+            Assert.False(AppFixture.ftnOnUi(Function() frm.timerArmUpdate.Enabled))
+        Finally
+            frmArm.boolArmClose = False
+            subCloseArm()
+        End Try
+    End Sub
+
+    Private Shared Sub subSetSimulatedMovement(boolOn As Boolean)
+        If boolSimulatedMovement <> boolOn Then AppFixture.subOnUi(Sub() frmTop.mnuSimulatedMovement.PerformClick())
+    End Sub
+
+    <Fact>
+    Public Sub PickUpDrivesToTheObjectLocatesItAndReachesForIt()
+        Dim tbpStart As typeBotPose = tbpBotPose
+        ' The pick-up starts the RCC (er1), and closes it when done.
+        Dim boolRcc As Boolean = boolEnableRcc
+        Try
+            subOpenArm()
+            Dim frm As frmArm = ftnArm()
+            ' A cup 30 inches ahead of the bot, on a 300 mm table; it is reached from 18 inches.
+            frmArm.taoObjectArray(1) = New frmArm.typeArmObject With {.strName = "cup", .tmcLocation = ftnConvertToTMC(90, 90), .intObjectHeight = 300}
+            AppFixture.subOnUi(Sub() frm.UpDnObject.Value = 1)
+            subSetSimulatedMovement(True)
+            Dim intLogStart As Integer = AppFixture.ftnLog().Length
+            AppFixture.subOnUi(Sub() frm.butPickUp.PerformClick())
+            Dim strLog As String = AppFixture.ftnLog().Substring(intLogStart)
+            ' The bot drove to 18 inches from the cup, facing it, then closer until the cup was in
+            ' the arm's reach.
+            Assert.Contains("Drive to pre pick up location cup at  = 72, 90", strLog)
+            Assert.Equal(0S, tbpBotPose.Orientation)
+            Assert.Equal(90S, tbpBotPose.Location.Y)
+            Assert.InRange(tbpBotPose.Location.X, 73S, 80S)
+            ' The cup was located where it stands, and the gripper was put around it.
+            Dim mtcGrasp As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(strLog, "ftnGraspObject :  tpcObject\(x,y,z\) (-?\d+), (-?\d+), (-?\d+)")
+            Assert.True(mtcGrasp.Success)
+            Assert.Equal(0, CInt(mtcGrasp.Groups(1).Value))
+            Assert.InRange(CInt(mtcGrasp.Groups(2).Value) - (90 - tbpBotPose.Location.X) * 25.4 * sngGridSize, -15, 15)
+            Assert.Equal(300, CInt(mtcGrasp.Groups(3).Value))
+            Assert.Contains("ftnPlaceGripperAtPoint : (x,y,z) = 0, " & mtcGrasp.Groups(2).Value & ", 300", strLog)
+            ' With simulated movement no servo is moved, so the gripper holds nothing: the pick-up
+            ' fails, the arm goes home and the RCC it started is closed.
+            Assert.Contains("FAILED - Could not grip object", strLog)
+            Assert.Contains("ftnDriveToAndGetObject:  Failed", strLog)
+            Assert.False(frmArm.boolGetObjectBusy)
+            Assert.InRange(frmArm.taaArmAngles.sngShoulder, 111, 113)
+        Finally
+            subSetSimulatedMovement(False)
+            tbpBotPose = tbpStart
+            boolEnableRcc = boolRcc
+            frmArm.taoObjectArray(1) = New frmArm.typeArmObject
+            subCloseArm()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GraspHoldsWhatTheGripperClosesOnAndFailsOnNothing()
+        Try
+            subOpenArm()
+            Dim frm As frmArm = ftnArm()
+            boolStop = False
+            ' An object 378 mm ahead and 300 mm up, in reach, turned 30 degrees.
+            frmArm.taoObjectArray(2) = New frmArm.typeArmObject With {.strName = "box", .intObjectHeight = 300, .intRotation = 30}
+            Dim tpcObject As frmArm.typePointCoordinate = frm.ftnConvertToTPC(0, 378, 300)
+            ' As the pick-up does, the arm goes home with the gripper open first.
+            AppFixture.subOnUi(Sub() frm.subHome(True))
+            UnSafeNativeMethods.DxlGripperObjectPosition = 900
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnGraspObject(tpcObject, 2)))
+            Assert.Equal(900, ftnRegister(7, 36))
+            Assert.Equal(CInt(frm.ftnDegreeToPosition(30)), ftnRegister(6, 36))
+            Dim tjcHeld As frmArm.typeJointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnForwardKinematicsCoordinates(frm.ftnGetArmAngles(True)))
+            Assert.InRange(frm.ftnDistanceBetweenPoints_mm(tjcHeld.tpcGripperEnd, tpcObject), 0, 6)
+            ' Lifted 75 mm, the object is still held.
+            AppFixture.subOnUi(Sub() frm.subLiftUp(75))
+            tjcHeld = AppFixture.ftnOnUi(Function() frm.ftnForwardKinematicsCoordinates(frm.ftnGetArmAngles(True)))
+            Assert.InRange(tjcHeld.tpcGripperEnd.Z, 370, 380)
+            Assert.True(AppFixture.ftnOnUi(Function() frm.ftnCloseGripper()))
+
+            ' Nothing there: the gripper closes all the way, the grasp fails, the arm goes home
+            ' and says so.
+            UnSafeNativeMethods.DxlGripperObjectPosition = -1
+            AppFixture.subOnUi(Sub() frm.subOpenGripper())
+            Dim intLogStart As Integer = AppFixture.ftnLog().Length
+            Assert.False(AppFixture.ftnOnUi(Function() frm.ftnGraspObject(tpcObject, 2)))
+            Assert.Contains("Speech:  fail", AppFixture.ftnLog().Substring(intLogStart))
+            Assert.InRange(AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True)).sngShoulder, 111, 113)
+        Finally
+            frmArm.taoObjectArray(2) = New frmArm.typeArmObject
             subCloseArm()
         End Try
     End Sub
