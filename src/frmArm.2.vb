@@ -123,12 +123,14 @@ Partial Public Class frmArm
                 Dim port As New IO.Ports.SerialPort("COM" & intArmComPort.ToString)
                 port.BaudRate = 115200
                 UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, 32, 50)
-                UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constHiTemperature, 55)
+                ' The temperature limit and the compliance registers are one byte each: a word
+                ' written to the CCW slope (29) would also overwrite the goal position's low byte (30).
+                UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constHiTemperature, 55)
                 UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, 5, 0)
                 UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCWComplianceMargin, 2)
                 UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCCWComplianceMargin, 2)
-                UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constCWComplianceSlope, 2)
-                UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constCCWComplianceSlope, 2)
+                UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCWComplianceSlope, 2)
+                UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCCWComplianceSlope, 2)
                 ' The torque limit is written before torque is enabled.
                 UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constTorqueLimit, 1023)
                 UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constTorqueEnable, 1)

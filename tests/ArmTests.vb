@@ -144,14 +144,17 @@ Public Class ArmTests
             subOpenArm()
             Dim frm As frmArm = ftnArm()
             AppFixture.subOnUi(Sub() frm.butHome.PerformClick())
+            Dim sizPicture As Size = AppFixture.ftnOnUi(Function() frm.pbxArm.Size)
+            ' A click out of the arm's reach moves no servo.
+            Dim intGoals() As Integer = Enumerable.Range(2, 6).Select(Function(intId) ftnRegister(intId, 30)).ToArray
+            subClickArmPicture(frm, MouseButtons.Left, sizPicture.Width - 5, sizPicture.Height \ 2)
+            Assert.Equal(intGoals, Enumerable.Range(2, 6).Select(Function(intId) ftnRegister(intId, 30)).ToArray)
             ' The picture shows the arm's side view at half scale, the shoulder base a quarter of the
             ' way across and half way down: this pixel is 250 mm ahead of it and 46 mm above.
-            Dim sizPicture As Size = AppFixture.ftnOnUi(Function() frm.pbxArm.Size)
             subClickArmPicture(frm, MouseButtons.Left, sizPicture.Width \ 4 + 125, sizPicture.Height \ 2 - 23)
             Dim tpcTarget As frmArm.typePointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnConvertToTPC(0, frm.intShoulderBaseY_mm + 250, frm.intShoulderBaseZ_mm + 46))
             Dim taaAngles As frmArm.typeArmAngles = AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
             Dim tjcRead As frmArm.typeJointCoordinate = AppFixture.ftnOnUi(Function() frm.ftnForwardKinematicsCoordinates(taaAngles))
-            Console.WriteLine("angles " & taaAngles.sngShoulder & " " & taaAngles.sngElbow & " end " & tjcRead.tpcGripperEnd.Y & "," & tjcRead.tpcGripperEnd.Z & " drawn " & frmArm.tjcJointCoordinates.tpcGripperEnd.Y & "," & frmArm.tjcJointCoordinates.tpcGripperEnd.Z)
             Assert.InRange(AppFixture.ftnOnUi(Function() frm.ftnDistanceBetweenPoints_mm(tjcRead.tpcGripperEnd, tpcTarget)), 0, 6)
             Assert.Equal(tjcRead.tpcGripperEnd, frmArm.tjcJointCoordinates.tpcGripperEnd)
             ' A point too far from the shoulder, or too near it for the upper arm and forearm to fold
@@ -251,7 +254,6 @@ Public Class ArmTests
                                                                         GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frmTop.myMap, {New MouseEventArgs(MouseButtons.Left, 1, frmTop.myMap.Width \ 4, frmTop.myMap.Height \ 3, 0)})
                                                                         Return CType(GetType(frmTorreRioTop).GetMethod("ftnMouseToMapPosition", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frmTop, Nothing), typeMapCoordinate)
                                                                     End Function)
-            Console.WriteLine("map " & tmcClicked.X & "," & tmcClicked.Y)
             Assert.Equal(tmcClicked.X, frmArm.taoObjectArray(3).tmcLocation.X)
             Assert.Equal(tmcClicked.Y, frmArm.taoObjectArray(3).tmcLocation.Y)
         Finally
@@ -391,6 +393,45 @@ Public Class ArmTests
             Assert.InRange(AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True)).sngShoulder, 111, 113)
         Finally
             frmArm.taoObjectArray(2) = New frmArm.typeArmObject
+            subCloseArm()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FridgeErrandAndDeliveryRunAsTheyAreAsked()
+        Dim tbpStart As typeBotPose = tbpBotPose, tmcDockWas As typeMapCoordinate = tmcDock, boolRcc As Boolean = boolEnableRcc, boolDockedWas As Boolean = boolDocked
+        Try
+            subOpenArm()
+            ' The fridge (object 5) and a cup (object 1); the dock near by.
+            frmArm.taoObjectArray(5) = New frmArm.typeArmObject With {.strName = "fridge", .tmcLocation = ftnConvertToTMC(90, 60), .intObjectHeight = 500, .intOrientation = 90}
+            frmArm.taoObjectArray(1) = New frmArm.typeArmObject With {.strName = "cup", .tmcLocation = ftnConvertToTMC(90, 90), .intObjectHeight = 300}
+            tmcDock = ftnConvertToTMC(50, 90)
+            subSetSimulatedMovement(True)
+            ' Asked as the API asks (Shift + Pick Up runs the same errand): the update timer starts
+            ' each on its own thread, which hands it to the window's thread.
+            Dim intLogStart As Integer = AppFixture.ftnLog().Length
+            frmArm.intXAPI = 1
+            frmArm.boolGetAPI = True
+            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnLog().Substring(intLogStart).Contains("Docking Completed"), 120))
+            ' The fridge is driven to and pulled open (twice); with simulated movement the gripper
+            ' holds nothing, so the errand backs off and docks.
+            Dim strLog As String = AppFixture.ftnLog().Substring(intLogStart)
+            Assert.Contains("Drive to pre pick up location fridge at  = 90, 78", strLog)
+            Assert.Contains("subDeliverFromFridge:  ftnDriveToAndPullObject failed", strLog)
+            Assert.Equal(tmcDock, tbpBotPose.Location)
+            ' Delivery: the cup is fetched, and with nothing held the errand ends at the dock.
+            intLogStart = AppFixture.ftnLog().Length
+            frmArm.boolGet2API = True
+            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnLog().Substring(intLogStart).Contains("Docking Completed"), 120))
+            strLog = AppFixture.ftnLog().Substring(intLogStart)
+            Assert.Contains("Drive to pre pick up location cup at  = 72, 90", strLog)
+            Assert.Contains("ftnDeliverObject:  ftnDeliverObject3  = False", strLog)
+            Assert.Equal(tmcDock, tbpBotPose.Location)
+        Finally
+            subSetSimulatedMovement(False)
+            tbpBotPose = tbpStart : tmcDock = tmcDockWas : boolEnableRcc = boolRcc : boolDocked = boolDockedWas
+            frmArm.taoObjectArray(1) = New frmArm.typeArmObject
+            frmArm.taoObjectArray(5) = New frmArm.typeArmObject
             subCloseArm()
         End Try
     End Sub
