@@ -64,10 +64,10 @@ Module modBotMovementControl
             Optional ByVal intPower As Integer = -1) _
             As modPublicDeclarations.typeBotPose
         Try
-            strTypeOfMove = "stop"
             strStatusDriving = intDrivingSequenceNumber & " : Stop: "
             frmTorreRioTop.subUpdateStatusLine()
             ftnBotStop = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPoseGlobal)
+            strTypeOfMove = "stop"
             ftnBotStop = ftnExecuteMove(tbpEstimatedPose, "stop " & If(intPower < 0, intPowerStopped, intPower), tbpEstimatedPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Drawing.Color.Green, " EXCEPTION in ftnBotStop")

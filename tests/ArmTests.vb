@@ -405,7 +405,7 @@ Public Class ArmTests
             ' The fridge (object 5) and a cup (object 1); the dock near by.
             frmArm.taoObjectArray(5) = New frmArm.typeArmObject With {.strName = "fridge", .tmcLocation = ftnConvertToTMC(90, 60), .intObjectHeight = 500, .intOrientation = 90}
             frmArm.taoObjectArray(1) = New frmArm.typeArmObject With {.strName = "cup", .tmcLocation = ftnConvertToTMC(90, 90), .intObjectHeight = 300}
-            tmcDock = ftnConvertToTMC(50, 90)
+            tmcDock = ftnConvertToTMC(75, 85)
             subSetSimulatedMovement(True)
             ' Asked as the API asks (Shift + Pick Up runs the same errand): the update timer starts
             ' each on its own thread, which hands it to the window's thread.
