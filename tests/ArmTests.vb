@@ -399,7 +399,7 @@ Public Class ArmTests
 
     <Fact>
     Public Sub FridgeErrandAndDeliveryRunAsTheyAreAsked()
-        Dim tbpStart As typeBotPose = tbpBotPose, tmcDockWas As typeMapCoordinate = tmcDock, boolRcc As Boolean = boolEnableRcc, boolDockedWas As Boolean = boolDocked
+        Dim tbpStart As typeBotPose = tbpBotPose, tmcDockWas As typeMapCoordinate = tmcDock, boolRcc As Boolean = boolEnableRcc, boolDockedWas As Boolean = boolDocked, boolDockWas As Boolean = boolDock
         Try
             subOpenArm()
             ' The fridge (object 5) and a cup (object 1); the dock near by.
@@ -429,7 +429,7 @@ Public Class ArmTests
             Assert.Equal(tmcDock, tbpBotPose.Location)
         Finally
             subSetSimulatedMovement(False)
-            tbpBotPose = tbpStart : tmcDock = tmcDockWas : boolEnableRcc = boolRcc : boolDocked = boolDockedWas
+            tbpBotPose = tbpStart : tmcDock = tmcDockWas : boolEnableRcc = boolRcc : boolDocked = boolDockedWas : boolDock = boolDockWas
             frmArm.taoObjectArray(1) = New frmArm.typeArmObject
             frmArm.taoObjectArray(5) = New frmArm.typeArmObject
             subCloseArm()
