@@ -38,8 +38,10 @@ Public Class frmVideo
 
                 Call subPopulateCameraList()
 
-                If mnuVidSelectComboBox.Items(intVideoSource) Is Nothing Then
+                ' A saved camera that is gone falls back to the first; its sizes are listed then.
+                If intVideoSource >= mnuVidSelectComboBox.Items.Count Then
                     intVideoSource = 0
+                    Call subPopulateCameraList()
                 End If
 
                 If mnuVidSelectComboBox.Items(intVideoSource) IsNot Nothing Then
@@ -72,8 +74,8 @@ Public Class frmVideo
             End If
 
         Catch ex As Exception
-            ' This is also reached when intVideoSource is past the end of the device list, because
-            ' indexing Items out of range throws.
+            ' This is also reached when there is no camera, because indexing Items out of range
+            ' throws.
             message_bar1.Text = "Please select a camera"
             frmDebug.subWriteLogs(" EXCEPTION in subVideoStart :  " & ex.ToString)
         End Try
@@ -179,6 +181,9 @@ Public Class frmVideo
             ' Find all available video devices
             arrVidDevices = DsDevice.GetDevicesOfCat(FilterCategory.VideoInputDevice)
             intCamNumber = 0
+            ' The load handler also runs when a caller shows the form, so the list is refilled,
+            ' not added to.
+            mnuVidSelectComboBox.Items.Clear()
             For Each d As DsDevice In arrVidDevices
                 ' An entry's position in this list is the index later passed to New Capture. The
                 ' list must therefore follow the DirectShow enumeration order.
@@ -259,12 +264,13 @@ Public Class frmVideo
                     intCount = 0
                     Dim frame As Image(Of Bgr, Byte) = grabber.QueryFrame()
 
+                    'Process Face Recognition
+                    If (boolEnableFaceRecognition And Not (frame Is Nothing) And Not tmiMoveInfo.boolBotIsMoving And Not boolLocalizationInProgress) Then Call subFaceRecognition(frame)
+                    ' Shown after recognition, which hands back the frame with the faces boxed and
+                    ' named.
                     bmpFrameGrab = frame.ToBitmap()
                     picVideo.Image = bmpFrameGrab
                     Me.Refresh()
-
-                    'Process Face Recognition
-                    If (boolEnableFaceRecognition And Not (frame Is Nothing) And Not tmiMoveInfo.boolBotIsMoving And Not boolLocalizationInProgress) Then Call subFaceRecognition(frame)
                     'Save a Bitmap file if required
                     If boolApiTakePhoto Then
                         boolApiTakePhoto = False

@@ -41,7 +41,9 @@ Module modIF_Kinect
                     intScanVectorsMinRangeInches = 20
                 End If
 
-                If boolDebugKinect = True Then
+                ' With no sensor there is no status to log (reading it would disable the Kinect
+                ' below until the program restarts).
+                If boolDebugKinect = True And K_Sensor IsNot Nothing Then
                     frmDebug.subWriteLogs(Now & " ====================ftnKinectInitializeTop==================================")
                     frmDebug.subWriteLogs(" ftnKinectInitializeTop post Run: Kinect Sensor Status: " & K_Sensor.Status.ToString)
                     frmDebug.subWriteLogs(" ftnKinectInitializeTop End: Kinect Sensor Status: " & K_Sensor.Status.ToString)
@@ -75,6 +77,8 @@ Module modIF_Kinect
             If boolKinectDriversInstalled = True Then
 
                 ftnKinectStop()
+                ' With no sensor in the list (unplugged) the one stopped above is let go too.
+                If KinectSensor.KinectSensors.Count = 0 Then K_Sensor = Nothing
 
                 For Each potentialSensor In KinectSensor.KinectSensors
                     ' This adds 200 ms for every sensor enumerated.

@@ -39,8 +39,9 @@ Module modMapDraw
         Dim intOrientationEndX As Integer
         Dim intOrientationEndY As Integer
 
-        'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        'prevents multiple threads accessing the form at once (told by the thread's name: on
+        'another thread frmTorreRioTop is that thread's own hidden copy, which never needs Invoke)
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
 
         ' A location of exactly (0,0) is treated as unset, so no bot is drawn for it.
@@ -106,7 +107,7 @@ Module modMapDraw
     ''' A 5-unit dot in the given colour, drawn like the purple one.
     ''' </summary>
     Public Sub subDrawSmallCircle(ByVal tmcMapLocation As typeMapCoordinate, ByVal colColor As Color)
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
         tmcMapLocation = ftnCheckMapArrayLimits(tmcMapLocation)
         Using g As Graphics = frmTorreRioTop.myMap.CreateGraphics, brsColor As New SolidBrush(colColor)
             g.FillEllipse(brsColor, CInt((tmcMapLocation.X - 2.5) * sngZoom), CInt((tmcMapLocation.Y - 2.5) * sngZoom), CInt(5 * sngZoom), CInt(5 * sngZoom))
@@ -126,7 +127,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
         'only draws in white if showmore is true.
         If boolShowMore = True Then
@@ -159,7 +160,7 @@ Module modMapDraw
         Dim intPixelX As Integer
         Dim intPixelY As Integer
 
-        If boolShowMore And Not ftnNotOnMainThread() Then
+        If boolShowMore And Not frmTorreRioTop.InvokeRequired Then
             ' The lines are half the zoomed bot diameter long, which is one bot radius.
             sngZoomedDiameter = CSng(0.5 * sngBotDiameter * sngZoom / sngGridSize)
 
@@ -216,7 +217,7 @@ Module modMapDraw
         Dim intPixelY As Integer
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
 
         ' This is the same zoomed diameter as in subDrawBot, only with the operations in a
@@ -253,7 +254,7 @@ Module modMapDraw
         'on its own.
 
         'only draw showmore info
-        If boolShowMore = True And Not ftnNotOnMainThread() Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             Dim tmcLocation As typeMapCoordinate
 
@@ -288,7 +289,7 @@ Module modMapDraw
         Dim tmcMapLocation As typeMapCoordinate
 
         'only draw showmore info
-        If boolShowMore = True And Not ftnNotOnMainThread() Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             tmcMapLocation = ftnLocationFromLocation(tmcStartLocation, trvVector.sngAngle, trvVector.sngRange)
             ' Only the dot routine holds the end point inside the map; the line runs to the raw
@@ -316,7 +317,7 @@ Module modMapDraw
         Dim tmcMapLocation As typeMapCoordinate
 
         'only draw showmore info
-        If boolShowMore = True And Not ftnNotOnMainThread() Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             tmcMapLocation = ftnLocationFromLocation(tmcStartLocation, sngOrientation, sngRange)
             If boolGreen Then
@@ -338,7 +339,7 @@ Module modMapDraw
     Public Sub subDrawBotToLM(ByVal tmcLM As typeMapCoordinate, ByVal colColor As Color)
         'This sub plots a green line if the object is far away or a gray line in the case of a lm detection
 
-        If boolShowMore = True And Not ftnNotOnMainThread() Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
             'make sure locations don't cause the array to crash
             tmcLM = ftnCheckMapArrayLimits(tmcLM)
 
@@ -381,7 +382,7 @@ Module modMapDraw
         Dim sngValidX, sngValidY, sngValidWidth, sngValidHeight As Single
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         sngX = CSng(frmLandMarkEdit.UpDnLocX.Value)
         sngY = CSng(frmLandMarkEdit.UpDnLocY.Value)
@@ -417,7 +418,7 @@ Module modMapDraw
     ''' </summary>
     Public Sub subDrawMapPixel(ByVal intPixelX As Short, ByVal intPixelY As Short, ByVal colPixel As Color)
 
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         If colPixel = Color.Red Then
             ' The dot is one zoom step wide and its box starts one cell up and left of the
@@ -455,7 +456,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If Threading.Thread.CurrentThread.Name <> "threadTorreRioTop" Then Exit Sub
 
 
         Dim boolComplete As Boolean = False
@@ -501,7 +502,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intRadius As Integer 'the radius of the bot in pixels
 
@@ -538,7 +539,7 @@ Module modMapDraw
 
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -582,14 +583,14 @@ Module modMapDraw
 
         ' When called off the interface thread during shutdown, or with show-more off, this
         ' routine does nothing.
-        If ftnNotOnMainThread() And boolShutDown = False And boolShowMore = True Then
+        If frmTorreRioTop.InvokeRequired And boolShutDown = False And boolShowMore = True Then
             delDrawSmallRedCircle = New DelegateDrawSmallBlueCircle(AddressOf subDrawSmallRedCircle)
             ' Invoke waits until the drawing is done. The worker then pauses 50 ms, which limits
             ' how fast worker threads can post dots.
             frmTorreRioTop.Invoke(delDrawSmallRedCircle, New Object() {tmcMapLocation})
             System.Threading.Thread.Sleep(50)
 
-        ElseIf boolShowMore = True And ftnNotOnMainThread() = False Then
+        ElseIf boolShowMore = True And frmTorreRioTop.InvokeRequired = False Then
 
             Dim intX As Integer
             Dim intY As Integer
@@ -632,7 +633,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -675,7 +676,7 @@ Module modMapDraw
         If boolShowMore = False Then Exit Sub
 
         'prevents multiple threads accessing the form at once
-        If ftnNotOnMainThread() Then Exit Sub
+        If frmTorreRioTop.InvokeRequired Then Exit Sub
 
         Dim intX As Integer
         Dim intY As Integer
@@ -718,13 +719,13 @@ Module modMapDraw
         'This procedure draws a small round blue circle inidcating a detected object within the given pixel
         Dim delDrawSmallBlueCircle As DelegateDrawSmallBlueCircle
 
-        If ftnNotOnMainThread() And boolShutDown = False And boolShowMore = True Then
+        If frmTorreRioTop.InvokeRequired And boolShutDown = False And boolShowMore = True Then
             delDrawSmallBlueCircle = New DelegateDrawSmallBlueCircle(AddressOf subDrawSmallBlueCircle)
             frmTorreRioTop.Invoke(delDrawSmallBlueCircle, New Object() {tmcMapLocation})
 
             System.Threading.Thread.Sleep(50)
 
-        ElseIf boolShowMore = True And ftnNotOnMainThread() = False Then
+        ElseIf boolShowMore = True And frmTorreRioTop.InvokeRequired = False Then
 
 
             Dim intX As Integer
@@ -768,7 +769,7 @@ Module modMapDraw
         Dim sngDiameter As Single 'the diameter of the bumper dot
         Dim tmcLocation As typeMapCoordinate
 
-        If boolShowMore = True And Not ftnNotOnMainThread() Then
+        If boolShowMore = True And Not frmTorreRioTop.InvokeRequired Then
 
             ' draws a small dot to represent the bumper switch being hit
             sngDiameter = sngBotDiameter / sngGridSize / 4 * sngZoom

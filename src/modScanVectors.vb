@@ -68,9 +68,9 @@ Module modScanVectors
                             Dim tmeWaitUntil As Date = Now.AddSeconds(60)
                             ' This waits up to 60 seconds before trying to initialise again, but
                             ' stops early if guard mode, continuous scanning or localization needs
-                            ' scans.
-                            Do Until Now >= tmeWaitUntil Or boolShutDown Or boolGuardMode Or classScanner.chkContinuous.Checked _
-                                Or boolLocalizationInProgress
+                            ' scans, or once the Kinect is connected elsewhere (the start, Configure).
+                            Do Until Now >= tmeWaitUntil Or boolShutDown Or boolGuardMode Or classScanner.ftnContinuousChecked() _
+                                Or boolLocalizationInProgress Or boolKinectConnected
                                 Threading.Thread.Sleep(100)
                             Loop
                         End If
@@ -98,7 +98,7 @@ Module modScanVectors
                     ' laser is off while SLAM, arm, continuous, localization or guard mode needs
                     ' scans.
                     If (Not boolURGConnected) Or (boolURGConnected And (boolBeamsSetToMax Or Not boolUrgLaserOn) _
-                                                  And (boolSlam Or frmArm.boolGetObjectBusy Or classScanner.chkContinuous.Checked _
+                                                  And (boolSlam Or frmArm.boolGetObjectBusy Or classScanner.ftnContinuousChecked() _
                                                        Or boolLocalizationInProgress Or boolGuardMode)) _
                         Then boolURGConnected = ftnURGInitializeTop()
 
@@ -159,7 +159,7 @@ Module modScanVectors
                         Dim tmeEnd As Date = Now.AddSeconds(60)
                         Threading.Thread.CurrentThread.Priority() = System.Threading.ThreadPriority.BelowNormal
                         Do Until Now >= tmeEnd Or boolShutDown Or boolGuardMode _
-                      Or (boolURGConnected And boolUrgLaserOn) Or classScanner.chkContinuous.Checked _
+                      Or (boolURGConnected And boolUrgLaserOn) Or classScanner.ftnContinuousChecked() _
                       Or boolLocalizationInProgress Or boolDrivingToDestination Or tmiMoveInfo.boolBotIsMoving
                             Threading.Thread.Sleep(100)
                         Loop
@@ -315,11 +315,11 @@ Module modScanVectors
         'fill in distance calibration at each beam
         Try
             ' Dividing by 10 and multiplying by 0.3937 turns millimetres into inches. With
-            ' sngScannerCalibrate of 1, a reading of 1000 becomes 39.37.
-            Dim sngCalibrate As Single = sngScannerCalibrate / 10 * 0.3937
-            ' This is scaled so the factor is 1 at angle 0 and 1 + sngScannerCurveAdjust at the
+            ' sngKinectCalibrate of 1, a reading of 1000 becomes 39.37.
+            Dim sngCalibrate As Single = sngKinectCalibrate / 10 * 0.3937
+            ' This is scaled so the factor is 1 at angle 0 and 1 + sngKinectCurveAdjust at the
             ' edge of the field of view.
-            Dim sngCurveAdjust As Single = sngScannerCurveAdjust / (sngScanFOV / 2) ^ 1.4
+            Dim sngCurveAdjust As Single = sngKinectCurveAdjust / (sngScanFOV / 2) ^ 1.4
             For intBeamNum = 0 To 639
                 sngScannerCalCoefficients(intBeamNum) = sngCalibrate * (1 + sngCurveAdjust * Math.Abs(trvScanVectors(intBeamNum).sngAngle) ^ 1.4)
             Next
