@@ -276,15 +276,8 @@ Module modIF_ER1
                     comBot.DiscardInBuffer()
                     '----------------------------------------------
                     'write to serial port
-                    Dim byteBuffer() As Byte = {byteAddress, Convert.ToByte((((Not (byteAddress + byteOpCode + byte3 + byte4 + byte5 + byte6 + byte7 + byte8)) And &HFFS) + 1) And &HFFS), &H0, byteOpCode, _
-                        byte3, byte4, byte5, byte6, byte7, byte8}
-                    ' Packet layout is address, checksum, a zero byte, opcode, then byte3 to
-                    ' byte8. Only the first intBytesToSend bytes are written, but the checksum
-                    ' always covers address, opcode and all six data bytes. The checksum is the
-                    ' two's complement of their sum, so all bytes add to 0 mod 256. Example:
-                    ' address 1, opcode &HF8, rest 0: the sum is &HF9, the checksum is 7, and with
-                    ' 4 bytes the port gets 01 07 00 F8.
-                    comBot.Write(byteBuffer, 0, intBytesToSend)
+                    ' Only the first intBytesToSend bytes of the frame are written.
+                    comBot.Write(ftnSerialFrame(byteAddress, byteOpCode, byte3, byte4, byte5, byte6, byte7, byte8), 0, intBytesToSend)
                     '-------------------------------------------------
                     'wait for responce
                     boolReceived = False
@@ -311,6 +304,18 @@ Module modIF_ER1
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnSendER1_Command :  " & ex.ToString)
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The frame the ER1 and GBot boards take: address, checksum, a zero byte, opcode, then byte3
+    ''' to byte8. The checksum is the two's complement of the sum of address, opcode and all six
+    ''' data bytes, so they add to 0 mod 256. Example: address 1, opcode &amp;HF8, rest 0: the sum
+    ''' is &amp;HF9, the checksum is 7, and the first 4 bytes are 01 07 00 F8.
+    ''' </summary>
+    Public Function ftnSerialFrame(ByVal byteAddress As Integer, ByVal byteOpCode As Byte, ByVal byte3 As Byte, ByVal byte4 As Byte,
+            ByVal byte5 As Byte, ByVal byte6 As Byte, ByVal byte7 As Byte, ByVal byte8 As Byte) As Byte()
+        Return {byteAddress, Convert.ToByte((((Not (byteAddress + byteOpCode + byte3 + byte4 + byte5 + byte6 + byte7 + byte8)) And &HFFS) + 1) And &HFFS), &H0, byteOpCode,
+            byte3, byte4, byte5, byte6, byte7, byte8}
     End Function
 
     '------------------------------------------------------------------------

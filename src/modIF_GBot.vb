@@ -218,15 +218,8 @@ Module modIF_GBot
             If comGBot1 IsNot Nothing And Not boolShutDown Then
                 If boolBotConnected Then
                     comGBot1.DiscardInBuffer()  'Ensure Serial buffer is flushed before sending
-                    ' Byte 2 is the two's complement of the sum of the address, opcode and bytes
-                    ' 3-8, so the whole frame sums to 0 modulo 256. For example, address 1 and
-                    ' opcode &HF8 sum to &HF9, Not gives &H06, and adding 1 gives &H07; then 1 +
-                    ' &HF8 + 7 = &H100. Byte 3 is always 0. The checksum covers all six data
-                    ' bytes, however many of them are actually sent.
-                    Dim byteCommand As Byte() = New Byte(9) {byteAddress,
-                            Convert.ToByte((Not (byteAddress + byteOpCode + byte3 + byte4 + byte5 +
-                                byte6 + byte7 + byte8) And &HFF) + 1 And &HFF),
-                            0, byteOpCode, byte3, byte4, byte5, byte6, byte7, byte8}
+                    ' The GBot takes the ER1 board's frame.
+                    Dim byteCommand As Byte() = ftnSerialFrame(byteAddress, byteOpCode, byte3, byte4, byte5, byte6, byte7, byte8)
                     If boolDebugGBotIF = True Then subSendDebug(byteCommand, intBytesToSend)
                     ' Only the first intBytesToSend bytes of the 10-byte frame go out, so the
                     ' value must be between 0 and 10. With 4, the address, checksum, 0 and opcode
