@@ -9,6 +9,8 @@ Module modDriveToDestination
     Sub subDriveToDestination_Top(ByVal tmcDestination As typeMapCoordinate)
         Try
             frmDebug.subWriteLogs(Color.Black, Date.Now & " Drive to new destination: " & CInt(tmcDestination.X) & ", " & CInt(tmcDestination.Y))
+            ' The planner's walk (ftnNextLocationRequiringTurn) ends at the shared destination.
+            modPublicDeclarations.tmcDestination = tmcDestination
 
             ' In SLAM the sequence number keeps counting across destinations.
             If boolSlam = False Then
