@@ -138,10 +138,11 @@ Public Class BotTests
     Public Sub ToolsDockDrivesToTheDockAndReportsDocked()
         Dim tbpStart As typeBotPose = tbpBotPose
         Dim frmMain As frmTorreRioTop = CType(AppFixture.frmMain, frmTorreRioTop)
+        Dim intLogStart As Integer = AppFixture.ftnLog().Length
         Try
             boolSimulatedMovement = True
             AppFixture.subOnUi(Sub() frmMain.mnuDock.PerformClick())
-            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnLog().Contains("Speech:  Docking Completed."), 120), "docking completed")
+            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnLog().Substring(intLogStart).Contains("Speech:  Docking Completed."), 120), "docking completed")
             Assert.Equal("DOCKED", strStatusDriving)
             Assert.Equal(tmcDock.X, tbpBotPose.Location.X)
             Assert.Equal(tmcDock.Y, tbpBotPose.Location.Y)
