@@ -186,9 +186,7 @@ Partial Public Class frmTorreRioTop
                 mnuDistanceCompensation.Visible = False
             End If
             'Bot Com Ports   
-            If comBot IsNot Nothing Then
-                mnuBotComPort.Text = "Bot Com Port           (" & comBot.PortName & ")"
-            End If
+            mnuBotComPort.Text = "Bot Com Port           (" & strBotComName & ")"
 
             mnuHero.Checked = boolHeroSelected
             mnuER1.Checked = boolER1Selected
@@ -551,12 +549,11 @@ Partial Public Class frmTorreRioTop
     Private Function ftnMouseToMapPosition() As typeMapCoordinate
         'return the map coordinate location based on the current mouse screen location
         Try
-            ' Converts screen pixels to map cells by removing the form and map offsets, the fixed
-            ' 5 and 27 pixel adjustments, and then dividing by zoom. For example, with the form at
-            ' X 100, the map at 0 with no padding or margin, and zoom 2, mouse X 505 gives (505 -
-            ' 100 - 5) / 2 = 200.
-            ftnMouseToMapPosition.X = (MousePosition.X - Location.X - myMap.Location.X - myMap.Padding.Left - myMap.Margin.Left - 5) / sngZoom
-            ftnMouseToMapPosition.Y = (MousePosition.Y - Location.Y - myMap.Location.Y - myMap.Padding.Top - myMap.Margin.Top - 27) / sngZoom
+            ' Converts the screen point to a point on the map picture, whatever the window's
+            ' borders, and then divides by zoom. For example, with zoom 2, a point 400 pixels
+            ' from the map's left edge gives X 200.
+            ftnMouseToMapPosition.X = myMap.PointToClient(MousePosition).X / sngZoom
+            ftnMouseToMapPosition.Y = myMap.PointToClient(MousePosition).Y / sngZoom
 
             'Check that the MouseLocation is inside array boundaries
             ftnMouseToMapPosition = ftnCheckMapArrayLimits(ftnMouseToMapPosition)

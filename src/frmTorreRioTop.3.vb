@@ -433,9 +433,11 @@ Partial Public Class frmTorreRioTop
     Private Sub mnuBotComPort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuBotComPort.Click
         Try
             If boolHeroSelected = True Then
-                ' InputBox returns an empty string on Cancel. Assigning that to PortName throws,
-                ' and the Catch below logs it.
-                comBot.PortName = InputBox("Enter Bot Com Port (ie COM1 or COM2 or ... )", "Bot Com Port Name", comBot.PortName)
+                ' ftnHeroComsConfig opens the port that strBotComName names. InputBox returns an
+                ' empty string on Cancel, which leaves the port as it was.
+                Dim strPortName As String = InputBox("Enter Bot Com Port (ie COM1 or COM2 or ... )", "Bot Com Port Name", strBotComName)
+                If strPortName = "" Then Exit Sub
+                strBotComName = strPortName
                 boolSettingsChanged = True
                 subConfigureMenu()
 

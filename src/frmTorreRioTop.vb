@@ -240,6 +240,9 @@ Partial Public Class frmTorreRioTop
                 myMap.Image = bmpMap.Clone
                 boolMapLocked = False
                 Refresh()
+                ' Under Mono the form's Refresh paints the form only; the map's own repaint would
+                ' come after this tick and wipe what is drawn on it below, so it is painted now.
+                myMap.Update()
             End If
             subVectorGUI()
             ' During localization the buttons, path, arm marker and heading box are not updated.

@@ -40,7 +40,7 @@ Module modAPICommands
 
             ElseIf strSplit(0) = "login" Then
                 strAPIPasswordReceived = strSplit(1)
-                If strAPIPasswordReceived = strPassword Then
+                If strAPIPasswordReceived = strApiPassword Then
                     strAPIMessage = "LOGIN ACCEPTED" & vbCrLf & "OK"
                     boolLoggedIn = True
                 Else

@@ -181,6 +181,10 @@ Module modIF_ER1_AClient
                                 evntConnectDone.Set()
                             End If
                             Connected = client_Received.Connected
+                            ' A socket whose connect failed takes no second attempt (Mono refuses
+                            ' it), so the failure ends subMain's connect loop, which then tries
+                            ' again on a new socket.
+                            boolErrorDetected = Not Connected
                         End If
                     End If
                 End If
