@@ -123,12 +123,14 @@ Partial Public Class frmArm
                 Dim port As New IO.Ports.SerialPort("COM" & intArmComPort.ToString)
                 port.BaudRate = 115200
                 UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, 32, 50)
-                UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constHiTemperature, 55)
+                ' The temperature limit and the compliance registers are one byte each: a word
+                ' written to the CCW slope (29) would also overwrite the goal position's low byte (30).
+                UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constHiTemperature, 55)
                 UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, 5, 0)
                 UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCWComplianceMargin, 2)
                 UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCCWComplianceMargin, 2)
-                UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constCWComplianceSlope, 2)
-                UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constCCWComplianceSlope, 2)
+                UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCWComplianceSlope, 2)
+                UnSafeNativeMethods.dxl_write_byte(BROADCAST_ID, constCCWComplianceSlope, 2)
                 ' The torque limit is written before torque is enabled.
                 UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constTorqueLimit, 1023)
                 UnSafeNativeMethods.dxl_write_word(BROADCAST_ID, constTorqueEnable, 1)
@@ -280,13 +282,15 @@ Partial Public Class frmArm
             ' X is always the shoulder base X, so a click only picks points in the plane of the
             ' drawing.
             ftnMousePointCoordinate.X = tjcJointCoordinates.tpcShoulderBase.X
-            ' Screen pixels map to arm units at 2 per pixel, with Y measured from a quarter of the
+            ' Picture pixels map to arm units at 2 per pixel, with Y measured from a quarter of the
             ' picture box width and then offset by the shoulder base. For example, a pointer 10 px
-            ' right of that quarter line gives Y = shoulder base Y + 20.
-            ftnMousePointCoordinate.Y = CInt((-pbxArm.Width * 0.25 + (MousePosition.X - Me.Location.X - Me.pbxArm.Location.X - Me.pbxArm.Padding.Left - Me.pbxArm.Margin.Left - 4.5)) * 2 + tjcJointCoordinates.tpcShoulderBase.Y)
+            ' right of that quarter line gives Y = shoulder base Y + 20. The pointer is taken in the
+            ' picture's own pixels, whatever frame the window has around it.
+            Dim ptMouse As Point = pbxArm.PointToClient(MousePosition)
+            ftnMousePointCoordinate.Y = CInt((-pbxArm.Width * 0.25 + ptMouse.X) * 2 + tjcJointCoordinates.tpcShoulderBase.Y)
             ' Z is measured from half the picture box height and inverted because screen Y grows
             ' downward, so a pointer 10 px above the middle gives Z = shoulder base Z + 20.
-            ftnMousePointCoordinate.Z = CInt((pbxArm.Height * 0.5 - (MousePosition.Y - Me.Location.Y - Me.pbxArm.Location.Y - Me.pbxArm.Padding.Top - Me.pbxArm.Margin.Top - 23)) * 2 + tjcJointCoordinates.tpcShoulderBase.Z)
+            ftnMousePointCoordinate.Z = CInt((pbxArm.Height * 0.5 - ptMouse.Y) * 2 + tjcJointCoordinates.tpcShoulderBase.Z)
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION In ftnMousePointCoordinate :  " & ex.ToString)
         End Try
@@ -348,8 +352,8 @@ Partial Public Class frmArm
                 If timeJointMove(i).AddSeconds(8) < Now() Or boolCheckNow Then
                     If Abs(ftnGetDynaLoad(i)) > 200 Then
                         UnSafeNativeMethods.dxl_write_word(i, 30, UnSafeNativeMethods.dxl_read_word(i, constPresentPosition))  'this command allows the Joint to be rotated by hand if the servo is overloaded.
+                        If boolDebugArm Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " ########################  subCheckForOverLoad :  High Load on Servo " & CStr(i) & "  ########################")
                     End If
-                    If boolDebugArm Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " ########################  subCheckForOverLoad :  High Load on Servo " & CStr(i) & "  ########################")
                 End If
 
                 ' The error flag comes from the last status packet received in this pass; when
@@ -374,6 +378,9 @@ Partial Public Class frmArm
                 timerArmUpdate.Enabled = False
 
                 subArmApiControl()
+                ' A close request (boolArmClose) has closed the window in the call above, and its
+                ' timers must stay off.
+                If boolArmAlreadyClosed Then Exit Sub
 
                 Dim boolArmInactive As Boolean = ftnArmInactive()
                 subGetArmAccess("timerArmUpdate")

@@ -186,7 +186,9 @@ Partial Public Class frmTorreRioTop
                 mnuDistanceCompensation.Visible = False
             End If
             'Bot Com Ports   
-            mnuBotComPort.Text = "Bot Com Port           (" & strBotComName & ")"
+            If comBot IsNot Nothing Then
+                mnuBotComPort.Text = "Bot Com Port           (" & comBot.PortName & ")"
+            End If
 
             mnuHero.Checked = boolHeroSelected
             mnuER1.Checked = boolER1Selected
@@ -383,8 +385,8 @@ Partial Public Class frmTorreRioTop
                 Dim t As New System.Threading.Thread(AddressOf ftnDriveToUserChosenDestination)
                 t.Start()
 
-            ElseIf boolPlaceBot Then
-                'reset position to stopped position
+            ElseIf boolPlaceBot AndAlso intDistanceFromWallSquaredArray(intBestParticle, ftnMouseToMapPosition.X, ftnMouseToMapPosition.Y) > sngBotRadiusSquared Then
+                'reset position to stopped position (as on mouse down, only a cell clear of the walls)
                 tbpBotPose.Location = ftnMouseToMapPosition()
                 Me.Refresh()
 
@@ -549,11 +551,11 @@ Partial Public Class frmTorreRioTop
     Private Function ftnMouseToMapPosition() As typeMapCoordinate
         'return the map coordinate location based on the current mouse screen location
         Try
-            ' Converts the screen point to a point on the map picture, whatever the window's
-            ' borders, and then divides by zoom. For example, with zoom 2, a point 400 pixels
-            ' from the map's left edge gives X 200.
-            ftnMouseToMapPosition.X = myMap.PointToClient(MousePosition).X / sngZoom
-            ftnMouseToMapPosition.Y = myMap.PointToClient(MousePosition).Y / sngZoom
+            ' Converts screen pixels to map cells through the map's own client position, then
+            ' divides by zoom. For example, with zoom 2, a mouse 400 pixels right of the map's
+            ' left edge gives 200.
+            ftnMouseToMapPosition.X = (myMap.PointToClient(MousePosition).X - myMap.Padding.Left) / sngZoom
+            ftnMouseToMapPosition.Y = (myMap.PointToClient(MousePosition).Y - myMap.Padding.Top) / sngZoom
 
             'Check that the MouseLocation is inside array boundaries
             ftnMouseToMapPosition = ftnCheckMapArrayLimits(ftnMouseToMapPosition)

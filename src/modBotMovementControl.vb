@@ -67,6 +67,7 @@ Module modBotMovementControl
             strStatusDriving = intDrivingSequenceNumber & " : Stop: "
             frmTorreRioTop.subUpdateStatusLine()
             ftnBotStop = ftnLocalizeUsingDeadReckoning(tbpEstimatedPose, 0, tbpTargetPoseGlobal)
+            strTypeOfMove = "stop"
             ftnBotStop = ftnExecuteMove(tbpEstimatedPose, "stop " & If(intPower < 0, intPowerStopped, intPower), tbpEstimatedPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Drawing.Color.Green, " EXCEPTION in ftnBotStop")
@@ -576,6 +577,7 @@ Module modBotMovementControl
             ' The loop below advances the pose only through dead reckoning. If that does not move
             ' the pose, the loop runs until boolStop or boolShutDown.
             frmDebug.subWriteMoveStartLogFile(strCommand, tbpTargetPose)
+            strStatusDriving = intDrivingSequenceNumber & " : Driving: " & strCommand
 
 
             'Simulate a delay in the execution of the move command

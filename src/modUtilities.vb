@@ -259,12 +259,16 @@ Public Module modUtilities
         intTotallySafeDistanceFromWallSquared = intTotallySafeDistanceFromWall * intTotallySafeDistanceFromWall
         sngOneSigmaSquared = (sngOneSigma / sngGridSize) ^ 2
 
-        ReDim intSquareDistanceArray(intTotallySafeDistanceFromWall, intTotallySafeDistanceFromWall)
-        For intX As Integer = 0 To intTotallySafeDistanceFromWall
-            For intY As Integer = 0 To intTotallySafeDistanceFromWall
-                intSquareDistanceArray(intX, intY) = intX * intX + intY * intY
+        ' The table is rebuilt only when its size changes: subInitParticles times 50,000 calls
+        ' of this sub to cap the bot's speeds, and the timed work must stay light.
+        If intSquareDistanceArray Is Nothing OrElse UBound(intSquareDistanceArray, 1) <> intTotallySafeDistanceFromWall Then
+            ReDim intSquareDistanceArray(intTotallySafeDistanceFromWall, intTotallySafeDistanceFromWall)
+            For intX As Integer = 0 To intTotallySafeDistanceFromWall
+                For intY As Integer = 0 To intTotallySafeDistanceFromWall
+                    intSquareDistanceArray(intX, intY) = intX * intX + intY * intY
+                Next
             Next
-        Next
+        End If
     End Sub
 
     ''' <summary>
@@ -723,7 +727,7 @@ Public Module modUtilities
             While boolPause And Not boolStop
                 strStatusDriving = " PAUSED"
                 frmTorreRioTop.subUpdateStatusLine()
-                Application.DoEvents()
+                subDoEventsIfMainThread()
                 Threading.Thread.Sleep(250)
             End While
             strStatusDriving = " "
@@ -860,8 +864,12 @@ Public Module modUtilities
         If boolReverse Then ftnDistanceCommanded = -ftnDistanceCommanded
     End Function
 
+    ''' <summary>
+    ''' Pumps messages on the window's thread only. Another thread's frmTorreRioTop is its own
+    ''' hidden copy, which never needs Invoke, so that test cannot tell the threads apart.
+    ''' </summary>
     Public Sub subDoEventsIfMainThread()
-        If Not frmTorreRioTop.InvokeRequired Then Application.DoEvents()
+        If Threading.Thread.CurrentThread.Name = "threadTorreRioTop" Then Application.DoEvents()
     End Sub
 
     ''' <summary>
