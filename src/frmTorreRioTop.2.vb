@@ -186,9 +186,7 @@ Partial Public Class frmTorreRioTop
                 mnuDistanceCompensation.Visible = False
             End If
             'Bot Com Ports   
-            If comBot IsNot Nothing Then
-                mnuBotComPort.Text = "Bot Com Port           (" & comBot.PortName & ")"
-            End If
+            mnuBotComPort.Text = "Bot Com Port           (" & strBotComName & ")"
 
             mnuHero.Checked = boolHeroSelected
             mnuER1.Checked = boolER1Selected

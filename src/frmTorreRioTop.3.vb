@@ -146,10 +146,12 @@ Partial Public Class frmTorreRioTop
                     ' This runs only when boolApiShutDown is set.
                     process = Diagnostics.Process.Start("shutdown", "-s -t 00")
                 End If
+                ' Logged before the exit: writing the log pumps messages (DoEvents), which under Mono
+                ' takes up the quit that Application.Exit posts, and the program would not end.
+                frmDebug.subWriteLogs("subTorreRioExit: End")
                 Application.Exit()
                 Me.Close()
             End If
-            frmDebug.subWriteLogs("subTorreRioExit: End")
         Catch exError As Exception
             frmDebug.subWriteLogs(" EXCEPTION in subTorreRioExit :  " & exError.ToString)
             Application.Exit()
