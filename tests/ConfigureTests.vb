@@ -14,8 +14,8 @@ Public Class ConfigureTests
 
     ''' <summary>
     ''' Runs subClickIt (a click) on the UI thread without waiting for it, answers each input box
-    ''' or file dialog it opens with the next of strAnswers (an empty answer is what Cancel
-    ''' returns), presses OK on each message box, and returns once the click has run to its end.
+    ''' it opens with the next of strAnswers (an empty answer is what Cancel returns), presses OK
+    ''' on each message box, and returns once the click has run to its end.
     ''' </summary>
     Friend Shared Sub subClick(ByVal subClickIt As Action, ByVal ParamArray strAnswers() As String)
         Dim iarClick As IAsyncResult = AppFixture.frmMain.BeginInvoke(subClickIt)
@@ -25,24 +25,13 @@ Public Class ConfigureTests
             Assert.True(Now < timeLimit, "The click did not end")
             Dim frmDialog As Form = AppFixture.ftnOnUi(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(frm) frm.Modal AndAlso frm.Visible AndAlso frm.DialogResult = DialogResult.None))
             If frmDialog IsNot Nothing Then
-                ' Mono's file dialog makes thumbnails of the folder's images on a thread of its
-                ' own, and closing it while that thread is at work never returns.
-                If AppFixture.ftnOnUi(Function() frmDialog.Controls.OfType(Of ComboBox).Any()) Then Threading.Thread.Sleep(3000)
                 frmDialog.Invoke(Sub()
-                                     ' An input box has a text box, a file dialog a file name box
-                                     ' (an empty answer cancels it), a message box neither.
                                      Dim txtAnswer As TextBox = frmDialog.Controls.OfType(Of TextBox).FirstOrDefault
-                                     Dim cboFileName As ComboBox = frmDialog.Controls.OfType(Of ComboBox).LastOrDefault
-                                     Dim btnPressed As IButtonControl = If(frmDialog.AcceptButton, frmDialog.Controls.OfType(Of Button).First)
                                      If txtAnswer IsNot Nothing Then
                                          txtAnswer.Text = strAnswers(intAnswer)
                                          intAnswer += 1
-                                     ElseIf cboFileName IsNot Nothing Then
-                                         cboFileName.Text = strAnswers(intAnswer)
-                                         If strAnswers(intAnswer) = "" Then btnPressed = frmDialog.CancelButton
-                                         intAnswer += 1
                                      End If
-                                     btnPressed.PerformClick()
+                                     CType(If(frmDialog.AcceptButton, frmDialog.Controls.OfType(Of Button).First), Button).PerformClick()
                                  End Sub)
             End If
             Threading.Thread.Sleep(100)
@@ -88,6 +77,9 @@ Public Class ConfigureTests
     <Fact>
     Public Sub BotChoiceHeroComPortAndBackToER1()
         Dim strSavedPort As String = strBotComName
+        ' The Hero's scan (without a scanner) is not in the settings file.
+        Dim sngSavedFOV As Single = sngScanFOV, tmcSavedOffset As typeMapCoordinate = tmcScanVectorOffset
+        Dim intSavedScan() As Integer = {intScanOffsetDegrees, intScanVectorsMaxRangeInches, intScanVectorsMinRangeInches}
         Try
             subClick(frmTop.mnuHero)
             Assert.True(boolHeroSelected)
@@ -116,7 +108,16 @@ Public Class ConfigureTests
         Finally
             ' The Hero choice set its own speeds and scan: the shipped settings put them back.
             strBotComName = strSavedPort
+            sngScanFOV = sngSavedFOV
+            tmcScanVectorOffset = tmcSavedOffset
+            intScanOffsetDegrees = intSavedScan(0)
+            intScanVectorsMaxRangeInches = intSavedScan(1)
+            intScanVectorsMinRangeInches = intSavedScan(2)
             subLoadShippedSettings()
+            AppFixture.subOnUi(Sub()
+                                   subCalculateScanBeamAngles()
+                                   subCalculateScanCalCoefficients()
+                               End Sub)
         End Try
         Assert.True(boolER1Selected)
         Assert.Equal(20.0F, sngBotLinearVelocityPlanned)

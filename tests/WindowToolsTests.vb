@@ -133,13 +133,12 @@ Public Class WindowToolsTests
     Public Sub ToolbarOpenSaveAndTheirShiftAndControlVariants()
         Dim bytSettings() As Byte = File.ReadAllBytes("TorreRio_Settings.xml")
         Try
-            ' Save saves the settings; Open asks for a map (the test cancels it).
+            ' Save saves the settings. (Open alone is Map > Open map, see MainWindowTests.)
             File.SetLastWriteTime("TorreRio_Settings.xml", New Date(2000, 1, 1))
             boolSettingsChanged = True
             AppFixture.subOnUi(Sub() frmTop.SaveToolStripButton.PerformClick())
             Assert.True(File.GetLastWriteTime("TorreRio_Settings.xml").Year > 2000)
             Assert.False(boolSettingsChanged)
-            ConfigureTests.subClick(frmTop.OpenToolStripButton, "")
             ' With Control held Open sets the arm test going; with Shift held Help times the
             ' Gaussian generator instead of opening the manual.
             ConfigureTests.subXdotool("search --name ^TORRERIO windowfocus --sync %1 keydown ctrl")
