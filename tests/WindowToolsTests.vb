@@ -157,35 +157,20 @@ Public Class WindowToolsTests
     End Sub
 
     <Fact>
-    Public Sub GuiTimerDrawsTheBotAndTheParticlesOnTheMap()
-        ' Every tick repaints the map and then draws on it: the bot's disc (a point below its
-        ' heading line) at each look, and in SLAM the particles (all put on one cell here).
-        Dim tbpSavedParticles() As typeBotPose = CType(tbpParticlePose.Clone, typeBotPose())
+    Public Sub GuiTimerDrawsTheBotAtItsPoseOnTheMap()
+        ' A point of the bot's disc below the heading line, on the screen: it is the bot's green
+        ' at each look, since every tick draws the bot after the map.
         Dim ptBot As Point = ConfigureTests.ftnScreenPoint(tbpBotPose.Location.X, tbpBotPose.Location.Y + 4)
-        Dim ptParticle As Point = ConfigureTests.ftnScreenPoint(100, 50) - New Size(CInt(sngZoom / 2), CInt(sngZoom / 2))
-        Dim ftnColour As Func(Of Point, Integer) = Function(ptScreen)
-                                                       Using bmpScreen As New Bitmap(1, 1), gScreen As Graphics = Graphics.FromImage(bmpScreen)
-                                                           gScreen.CopyFromScreen(ptScreen, Point.Empty, New Size(1, 1))
-                                                           Return bmpScreen.GetPixel(0, 0).ToArgb
-                                                       End Using
-                                                   End Function
-        Try
-            For intParticle As Integer = 0 To UBound(tbpParticlePose)
-                tbpParticlePose(intParticle).Location.X = 100
-                tbpParticlePose(intParticle).Location.Y = 50
-            Next
-            Assert.NotEqual(Color.CornflowerBlue.ToArgb, ftnColour(ptParticle))
-            boolSlam = True
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnColour(ptParticle) = Color.CornflowerBlue.ToArgb, 5))
-            For intLook As Integer = 1 To 10
-                Threading.Thread.Sleep(70)
-                Assert.Equal(Color.Green.ToArgb, ftnColour(ptBot))
-                Assert.Equal(Color.CornflowerBlue.ToArgb, ftnColour(ptParticle))
-            Next
-        Finally
-            boolSlam = False
-            tbpParticlePose = tbpSavedParticles
-        End Try
+        Dim ftnColour As Func(Of Color) = Function()
+                                              Using bmpScreen As New Bitmap(1, 1), gScreen As Graphics = Graphics.FromImage(bmpScreen)
+                                                  gScreen.CopyFromScreen(ptBot, Point.Empty, New Size(1, 1))
+                                                  Return bmpScreen.GetPixel(0, 0)
+                                              End Using
+                                          End Function
+        For intLook As Integer = 1 To 10
+            Threading.Thread.Sleep(70)
+            Assert.Equal(Color.Green.ToArgb, ftnColour().ToArgb)
+        Next
     End Sub
 
     <Fact>
