@@ -146,10 +146,12 @@ Partial Public Class frmTorreRioTop
                     ' This runs only when boolApiShutDown is set.
                     process = Diagnostics.Process.Start("shutdown", "-s -t 00")
                 End If
+                ' Logged before the exit: writing the log pumps messages (DoEvents), which under Mono
+                ' takes up the quit that Application.Exit posts, and the program would not end.
+                frmDebug.subWriteLogs("subTorreRioExit: End")
                 Application.Exit()
                 Me.Close()
             End If
-            frmDebug.subWriteLogs("subTorreRioExit: End")
         Catch exError As Exception
             frmDebug.subWriteLogs(" EXCEPTION in subTorreRioExit :  " & exError.ToString)
             Application.Exit()
@@ -434,9 +436,11 @@ Partial Public Class frmTorreRioTop
     Private Sub mnuBotComPort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuBotComPort.Click
         Try
             If boolHeroSelected = True Then
-                ' InputBox returns an empty string on Cancel. Assigning that to PortName throws,
-                ' and the Catch below logs it.
-                comBot.PortName = InputBox("Enter Bot Com Port (ie COM1 or COM2 or ... )", "Bot Com Port Name", comBot.PortName)
+                ' ftnHeroComsConfig opens the port that strBotComName names. InputBox returns an
+                ' empty string on Cancel, which leaves the port as it was.
+                Dim strPortName As String = InputBox("Enter Bot Com Port (ie COM1 or COM2 or ... )", "Bot Com Port Name", strBotComName)
+                If strPortName = "" Then Exit Sub
+                strBotComName = strPortName
                 boolSettingsChanged = True
                 subConfigureMenu()
 
