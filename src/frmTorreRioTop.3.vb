@@ -138,7 +138,9 @@ Partial Public Class frmTorreRioTop
 
                 subWait_ms(500)
                 boolShutDown = True
-                subWait_ms(1000)
+                ' subWait ends at once when boolShutDown is set: a sleep gives the loops their second
+                ' to see the flag and end, before the runtime ends them mid-wait.
+                Threading.Thread.Sleep(1000)
 
                 If boolApiShutDown = True Then
                     Dim process As System.Diagnostics.Process

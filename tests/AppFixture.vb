@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Threading
-
 ''' <summary>
 ''' Starts the program once for all tests, through its own start (My.MyApplication.Main), on a
 ''' thread of its own with a message loop, from the output folder that holds the shipped settings

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Threading
-
 ''' <summary>
 ''' The arm window (Tools > Arm, frmArm) on the Dynamixel servo stand-in: a register table per
 ''' servo id, where a goal position written becomes the present position.

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Commands reach the selected bot; the ER1 over TCP and the local RCC client through the RCC
 ''' stand-in (er1); the watchdog's battery check and Tools > Dock.

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' The main window's Configure menu: bot choice, the parameter input boxes, the options, and the
 ''' Pose, Landmarks, Distance compensation, Scanner and Dock windows.
@@ -118,6 +116,12 @@ Public Class ConfigureTests
                                    subCalculateScanBeamAngles()
                                    subCalculateScanCalCoefficients()
                                End Sub)
+            ' The Kinect scanner loop ends when it sees the Hero chosen (the Hero has no scanner),
+            ' and the program starts it once: an ended loop (named thread) is started again.
+            If Not Directory.GetDirectories("/proc/self/task").Any(Function(strTask) File.ReadAllText(strTask & "/comm").StartsWith("GetKinectScanVe")) Then
+                Dim thrScan As New Thread(AddressOf modScanVectors.classGetScanVectors.subGetKinectScanVectors) With {.IsBackground = True}
+                thrScan.Start()
+            End If
         End Try
         Assert.True(boolER1Selected)
         Assert.Equal(20.0F, sngBotLinearVelocityPlanned)

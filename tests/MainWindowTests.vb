@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports System.Threading
-
 ''' <summary>
 ''' Jobs of the main window as a user runs them: settings, maps, the log, placing the bot,
 ''' driving to a destination, manual keys, stop and pause.

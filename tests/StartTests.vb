@@ -1,5 +1,3 @@
-Imports System.IO
-
 <Collection("App")>
 Public Class StartTests
     <Fact>

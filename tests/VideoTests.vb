@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Threading
-
 ''' <summary>
 ''' The video window (Tools > Video, frmVideo) on the stand-in camera, which serves the image files
 ''' of a folder, and face recognition on it (Haar cascade and eigenfaces through OpenCvSharp).

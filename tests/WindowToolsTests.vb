@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' The main window's status label, Tools > Debug window, Help, the toolbar, its timers and the
 ''' spoken phrases.
@@ -161,6 +159,8 @@ Public Class WindowToolsTests
         ' A point of the bot's disc below the heading line, on the screen: it is the bot's green
         ' at each look, since every tick draws the bot after the map.
         Dim ptBot As Point = ConfigureTests.ftnScreenPoint(tbpBotPose.Location.X, tbpBotPose.Location.Y + 4)
+        ' Over the windows the tests before opened (the video window, ...).
+        AppFixture.subOnUi(Sub() frmTop.BringToFront())
         Dim ftnColour As Func(Of Color) = Function()
                                               Using bmpScreen As New Bitmap(1, 1), gScreen As Graphics = Graphics.FromImage(bmpScreen)
                                                   gScreen.CopyFromScreen(ptBot, Point.Empty, New Size(1, 1))

@@ -2,7 +2,6 @@
 ' over and over, the image files of a folder. The folder is the appSettings key "CameraFolder"
 ' (default: "Camera" under the current folder), or CameraFolder when a test sets it. No image
 ' files there: no camera.
-Imports Emgu.CV.Structure
 
 Namespace Emgu.CV
 

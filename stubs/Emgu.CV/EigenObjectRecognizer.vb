@@ -1,7 +1,5 @@
 ' Stands in for Emgu.CV's EigenObjectRecognizer: eigenfaces (PCA of the training images) with the
 ' nearest training image as the answer, handed on to OpenCvSharp's face module.
-Imports Emgu.CV.Structure
-Imports OpenCvSharp.Face
 
 Namespace Emgu.CV
 

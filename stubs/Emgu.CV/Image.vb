@@ -1,7 +1,6 @@
 ' Stands in for Emgu.CV's Image(Of TColor, TDepth): an OpenCV picture of Byte pixels whose colour
 ' type (Gray, Bgr) gives the channels. Each operation is handed on to OpenCvSharp; files and
 ' bitmaps go through GDI+.
-Imports System.Drawing.Imaging
 
 Namespace Emgu.CV
 

@@ -14,10 +14,6 @@
 ' A sample is the depth in millimetres along the camera axis; 0 means unknown (too near, too far
 ' or no return). Values above 32767 read as 32767. Files are played in ordinal name order, looping,
 ' one frame every 33 ms while the sensor runs and the depth stream is enabled.
-Imports System.Collections.ObjectModel
-Imports System.Configuration
-Imports System.IO
-Imports System.Threading
 
 Namespace Microsoft.Kinect
 

@@ -2,8 +2,6 @@
 ' gyro and compass board): only the members that TorreRio's frmSpatial uses. No device is ever
 ' attached here: open() starts waiting for one, nothing attaches, so Attach and SpatialData are
 ' never raised and the board reports no compass axes.
-Imports System.Collections.ObjectModel
-Imports Phidgets.Events
 
 Namespace Phidgets
 

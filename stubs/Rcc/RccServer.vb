@@ -18,9 +18,6 @@
 ' Password (Password), Ports (9000,9200), LinearVelocity (20 cm/s), AngularVelocity (30 deg/s),
 ' Battery (12.6 V), Digital (hex, ff: no bumper pressed), Analog (readings of inputs 1..14,
 ' default all 0), ObjectsFile (none), ObjectInterval (1000 ms).
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 
 Namespace Rcc
     Public Module modRccServer

@@ -3,8 +3,6 @@
 ' There is no microphone: the engine loads grammars, listens to silence and never recognizes
 ' anything by itself. EmulateRecognize(text) feeds it a phrase as if heard: when the phrase is one
 ' that a loaded grammar allows (case ignored), SpeechRecognized is raised with that phrase.
-Imports System.Collections.ObjectModel
-Imports System.Speech.Recognition.SrgsGrammar
 
 Namespace System.Speech.Recognition
 

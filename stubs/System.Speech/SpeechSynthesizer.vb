@@ -2,7 +2,6 @@
 ' members that TorreRio calls. Nothing is spoken: each text the synthesizer would say is appended as
 ' a line "Speech: <text>" to TorreRio_Log.txt in the program's folder
 ' (AppDomain.CurrentDomain.BaseDirectory), the log the program itself writes.
-Imports System.IO
 
 Namespace System.Speech.Synthesis
 
