@@ -552,8 +552,9 @@ Partial Public Class frmTorreRioTop
             ' Converts screen pixels to map cells through the map's own client position, then
             ' divides by zoom. For example, with zoom 2, a mouse 400 pixels right of the map's
             ' left edge gives 200.
-            ftnMouseToMapPosition.X = (myMap.PointToClient(MousePosition).X - myMap.Padding.Left) / sngZoom
-            ftnMouseToMapPosition.Y = (myMap.PointToClient(MousePosition).Y - myMap.Padding.Top) / sngZoom
+            Dim ptMouse As Point = myMap.PointToClient(MousePosition)
+            ftnMouseToMapPosition.X = (ptMouse.X - myMap.Padding.Left) / sngZoom
+            ftnMouseToMapPosition.Y = (ptMouse.Y - myMap.Padding.Top) / sngZoom
 
             'Check that the MouseLocation is inside array boundaries
             ftnMouseToMapPosition = ftnCheckMapArrayLimits(ftnMouseToMapPosition)
