@@ -186,8 +186,8 @@ Partial Public Class frmTorreRioTop
 
             If OpenFD.ShowDialog <> DialogResult.Cancel Then
                 ' WaitForExit blocks the UI thread until Paint closes. The edited file is then
-                ' reloaded through subOpenMap.
-                bmpMap.Dispose()
+                ' reloaded through subOpenMap, which disposes the old map; the GUI ticks of the
+                ' wait below still draw it.
                 Diagnostics.Process.Start("mspaint", """" & OpenFD.FileName & """").WaitForExit()
                 subWait_ms(500)
 

@@ -171,6 +171,8 @@ Public Class MainWindowTests
             subAnswerFileDialog(frmTop.mnuEditMap, "TorreRio_Map.bmp")
             Assert.Contains("mspaint " & Path.GetFullPath("TorreRio_Map.bmp"), File.ReadAllText("programs_started.txt"))
             Assert.Equal(200, intMapWidth)
+            ' The GUI ticks of its wait drew the old map and left the timer running.
+            Assert.True(AppFixture.ftnOnUi(Function() frmTop.timerGUI.Enabled))
         Finally
             boolStop = True
             AppFixture.subOnUi(Sub() frmTop.subOpenMap("TorreRio_Map.bmp"))

@@ -155,6 +155,25 @@ Public Class WindowToolsTests
     End Sub
 
     <Fact>
+    Public Sub GuiTimerDrawsTheBotAtItsPoseOnTheMap()
+        ' A point of the bot's disc below the heading line, on the screen: it is the bot's green
+        ' at each look, since every tick draws the bot after the map.
+        Dim ptBot As Point = ConfigureTests.ftnScreenPoint(tbpBotPose.Location.X, tbpBotPose.Location.Y + 4)
+        ' Over the windows the tests before opened (the video window, ...).
+        AppFixture.subOnUi(Sub() frmTop.BringToFront())
+        Dim ftnColour As Func(Of Color) = Function()
+                                              Using bmpScreen As New Bitmap(1, 1), gScreen As Graphics = Graphics.FromImage(bmpScreen)
+                                                  gScreen.CopyFromScreen(ptBot, Point.Empty, New Size(1, 1))
+                                                  Return bmpScreen.GetPixel(0, 0)
+                                              End Using
+                                          End Function
+        For intLook As Integer = 1 To 10
+            Threading.Thread.Sleep(70)
+            Assert.Equal(Color.Green.ToArgb, ftnColour().ToArgb)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub WatchdogTimerRunsItsChecks()
         ' Its first tick comes a minute after the start: a short interval brings it now. The tick
         ' shows the scanner state on the scanner window and puts its own interval back.
