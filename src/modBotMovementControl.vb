@@ -383,7 +383,9 @@ Module modBotMovementControl
                         tbpBotPose = tbpStartingPose
                         strArduinoResponse = ftnSendCommand(strCommand)
                         boolBotIsMoving = False
-                        ftnExecuteMove = ftnLocalizeUsingDeadReckoning(ftnExecuteMove, 0, tbpTargetPoseGlobal)
+                        ' A stop that came during the move (a key-up) left the move type "stop" and
+                        ' its pose as tbpStartingPose: that pose, not this move's start, stands.
+                        ftnExecuteMove = ftnLocalizeUsingDeadReckoning(tbpStartingPose, 0, tbpTargetPoseGlobal)
                         frmDebug.WritePose(CStr(ftnElapsedTime()) & "       Pose Derived From Dead Reckoning", ftnExecuteMove)
                         ' boolCourseCorrected was cleared before the command was sent. It is True
                         ' here only if a course correction arrived while ftnSendCommand was

@@ -69,6 +69,13 @@ Module modIF_BotTop
                     Case "position"
                         strReturn = ftnGetPosition(strParsedText, strCommand)
 
+                    ' The background monitor's questions are answered from the move recorded here,
+                    ' not sent to the RCC, whose replies would mix with those of the move's wait.
+                    Case "moving"
+                        strReturn = CStr(tmiMoveInfo.boolBotIsMoving)
+
+                    Case "pose"
+
                     Case "bumper"
                         strReturn = ftnGetBumper(strParsedText, strCommand)
 
@@ -168,7 +175,7 @@ Module modIF_BotTop
 
                 Call ftnER1_Communicate(strCommand, "OK", 1000)
 
-                boolBotIsMoving = True
+                ftnSetMoveInfo(tomTypeOfMovePlanned, tbpStartingPosePlanned, tbpTargetPosePlanned, True, sngBotLinearVelocityPlanned)
                 timeMoveCommandSent = Now
 
                 ' If the bot is already moving, events are polled without waiting. Only a fresh
@@ -181,6 +188,7 @@ Module modIF_BotTop
                         Call subStartImageRecognition()
                     End If
                     strReturn = ftnER1_Communicate("events", "move done", CInt(sngMoveTime))
+                    ftnSetMoveInfo(TypeOfMove.HALT, tbpBotPose, tbpBotPose, False)
                 End If
 
             End If
@@ -296,6 +304,7 @@ Module modIF_BotTop
         '*** When using HD-1 Bot
         If boolER1Selected Then
             ftnStop = ftnER1_Communicate(strCommand, "OK", 1000)
+            ftnSetMoveInfo(TypeOfMove.HALT, tbpBotPose, tbpBotPose, False)
         End If
     End Function
 

@@ -56,6 +56,46 @@ Public Class BotTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A move sent to the RCC is the move under way: the pose after a key-up stop is where the
+    ''' robot stopped, and a scan with an obstacle ahead stops a forward move.
+    ''' </summary>
+    <Fact>
+    Public Sub ER1OverTcpMoveIsTheMoveUnderWayForKeyUpAndCollisionPrediction()
+        Dim tbpStart As typeBotPose = tbpBotPose
+        Dim frmMain As frmTorreRioTop = CType(AppFixture.frmMain, frmTorreRioTop)
+        Dim prcRcc As Process = ftnStartStandIn("Battery=12.3")
+        Try
+            ftnCommand("battery")
+            Dim intMoves As Integer = intDrivingSequenceNumber
+            ' Up arrow, released while the move runs: the stop is taken when the move's wait ends.
+            frmMain.BeginInvoke(New Action(Sub() MainWindowTests.subRaise(frmMain, "OnKeyDown", New KeyEventArgs(Keys.Up))))
+            Assert.True(AppFixture.ftnWaitFor(Function() tmiMoveInfo.boolBotIsMoving And tmiMoveInfo.tomTypeOfMove = TypeOfMove.FWD, 10), "the move is under way")
+            Thread.Sleep(1500)
+            frmMain.BeginInvoke(New Action(Sub() MainWindowTests.subRaise(frmMain, "OnKeyUp", New KeyEventArgs(Keys.Up))))
+            ' The move ends (after the key-up's stop, taken in its wait) and the key's handler takes its pose.
+            Assert.True(AppFixture.ftnWaitFor(Function() intDrivingSequenceNumber > intMoves, 30))
+            Thread.Sleep(1000)
+            Dim sngStopped As Single = CSng(Val(ftnCommand("position").Split(" "c)(1)))
+            Assert.InRange(sngStopped, 30, 70)
+            Assert.InRange(tbpBotPose.Location.X - tbpStart.Location.X, sngStopped - 10, sngStopped + 10)
+
+            ' A forward move toward an obstacle 22 inches ahead in every scan.
+            Dim tbpPose As typeBotPose = tbpBotPose
+            subConnectKinect(ftnWriteDepthFrame("a", tbpPose, Function(intBeam, sngRange) If(intBeam > 280 And intBeam < 360, 22, sngRange)))
+            Dim intPredicted As Integer = ftnLogLines("/// Collision Predicted")
+            boolStop = False
+            AppFixture.ftnOnUi(Function() ftnBotFwdDistance(tbpPose, 40))
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("/// Collision Predicted") > intPredicted, 10))
+            Assert.InRange(CSng(Val(ftnCommand("position").Split(" "c)(1))) - sngStopped, 0, 8)
+        Finally
+            subRemoveKinect()
+            boolStop = True
+            subStopStandIn(prcRcc)
+            subEndMove(tbpStart)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SendCommandHandsEachCommandToTheSelectedBotAndSpeechToThePC()
         Dim intLogStart As Integer = AppFixture.ftnLog().Length

@@ -13,7 +13,7 @@ Public Class MainWindowTests
     ''' <summary>
     ''' Runs a window event (OnClick, OnMouseDown, ...) the way a user's action raises it.
     ''' </summary>
-    Private Shared Sub subRaise(ByVal ctlTarget As Control, ByVal strOnEvent As String, ByVal e As EventArgs)
+    Friend Shared Sub subRaise(ByVal ctlTarget As Control, ByVal strOnEvent As String, ByVal e As EventArgs)
         GetType(Control).GetMethod(strOnEvent, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctlTarget, New Object() {e})
     End Sub
 
