@@ -519,10 +519,10 @@ Partial Public Class frmTorreRioTop
 
                     frmDebug.subWriteLogs(" ************  New Bot Orientation selected:  = " & tbpBotPose.Orientation & " Degrees")
 
-                    'Loop guard on orientation change
-                    updnOrientation.Enabled = True
-
                 End If
+
+                'Loop guard on orientation change
+                updnOrientation.Enabled = True
             End If
 
         Catch ex As Exception

@@ -325,7 +325,7 @@ Partial Public Class frmTorreRioTop
 
             ftnER1_ComsConfig()
 
-            strStatusDriving = "Hero Configured "
+            strStatusDriving = "ER1 Configured "
 
             ' boolBotConnected takes the result of this call.
             boolBotConnected = ftnER1_ComsConfig()

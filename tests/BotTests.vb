@@ -34,6 +34,14 @@ Public Class BotTests
             ' The first command logs in; it is not sent itself.
             ftnCommand("battery")
             Assert.True(boolBotConnected)
+            ' Configure > Bot > Bot Select > ER1 (unchecked, then chosen) with the bot logged in: no
+            ' port is searched, the status says what is chosen, and the next command logs in again.
+            Assert.Equal("ER1 Configured ", AppFixture.ftnOnUi(Function()
+                                                                  CType(AppFixture.frmMain, frmTorreRioTop).mnuER1.PerformClick()
+                                                                  CType(AppFixture.frmMain, frmTorreRioTop).mnuER1.PerformClick()
+                                                                  Return strStatusDriving
+                                                              End Function))
+            ftnCommand("battery")
             Assert.Equal("Bot: 12.3V", ftnCommand("battery"))
             Assert.Equal("255", ftnCommand("input digital"))
             Assert.Equal("7", ftnCommand("bumper"))

@@ -220,6 +220,15 @@ Public Class MainWindowTests
                                    frmTop.updnOrientation.Value = 135
                                End Sub)
             Assert.Equal(135S, tbpBotPose.Orientation)
+            ' A value that rolls over to the heading the bot has (360 at 0) leaves the box taking
+            ' the next.
+            For Each intValue As Integer In {0, 360, 90}
+                AppFixture.subOnUi(Sub()
+                                       frmTop.updnOrientation.Focus()
+                                       frmTop.updnOrientation.Value = intValue
+                                   End Sub)
+            Next
+            Assert.Equal(90S, tbpBotPose.Orientation)
         Finally
             AppFixture.subOnUi(Sub()
                                    frmTop.myMap.Focus()

@@ -295,9 +295,31 @@ Public Class VideoTests
             Dim frm As frmVideo = ftnVideo()
             AppFixture.subOnUi(Sub() frmTop.mnuFaceRecognition.PerformClick())
             Assert.True(boolEnableFaceRecognition)
+            ' Train Webcam: ten faces from the camera's frames, each one saved as it was seen.
+            subCamera(ftnFrame("messi.jpg"), ftnFrame("messi.jpg", True))
+            Dim evtDone As ManualResetEvent = ftnClickLater(frm.mnuTrainWebcam)
+            subAnswer("Name", "Lionel")
+            Assert.True(evtDone.WaitOne(40000))
+            Dim strWebcam() As String = ftnTrainedFiles("face_lionel_*.jpg")
+            Assert.Equal(10, strWebcam.Length)
+            Assert.True(strWebcam.Select(Function(f) Convert.ToBase64String(File.ReadAllBytes(f))).Distinct().Count() > 1)
+            ' Trained on those alone: a frame with that face and an untrained one (no name) boxes
+            ' both and logs no exception.
+            AppFixture.subOnUi(Sub() frm.retrain())
+            Dim bmpBoth As New Bitmap(320, 240)
+            Using g As Graphics = Graphics.FromImage(bmpBoth)
+                g.Clear(Color.Gray)
+                g.DrawImage(ftnFrame("messi.jpg"), 0, 60)
+                g.DrawImage(ftnFrame("astro.jpg"), 160, 60)
+            End Using
+            Dim intLogStart As Integer = AppFixture.ftnLog().Length
+            subCamera(bmpBoth)
+            Dim fldFaces As FieldInfo = GetType(frmVideo).Assembly.GetType("TorreRio.modFaceRecognition").GetField("tfrFacesRecognized", BindingFlags.NonPublic Or BindingFlags.Static)
+            Assert.True(AppFixture.ftnWaitFor(Function() CType(fldFaces.GetValue(Nothing), typeFaceClassifier()).Count(Function(f) f.intSize > 0) = 2, 20))
+            Assert.DoesNotContain("EXCEPTION in subFaceRecognition", AppFixture.ftnLog().Substring(intLogStart))
             ' Train Photo: a name, then an image file; its face is saved and listed in
             ' TrainedLabels.xml.
-            Dim evtDone As ManualResetEvent = ftnClickLater(frm.mnuTrainPhoto)
+            evtDone = ftnClickLater(frm.mnuTrainPhoto)
             subAnswer("Name", "Eileen")
             subAnswer("Select a Photo", ftnFace("astro.jpg"))
             Assert.True(evtDone.WaitOne(20000))
@@ -305,14 +327,6 @@ Public Class VideoTests
             Using bmpFace As New Bitmap(Path.Combine(strTrained, strPhoto))
                 Assert.Equal(New Size(100, 100), bmpFace.Size)
             End Using
-            ' Train Webcam: ten faces from the camera's frames, each one saved as it was seen.
-            subCamera(ftnFrame("messi.jpg"), ftnFrame("messi.jpg", True))
-            evtDone = ftnClickLater(frm.mnuTrainWebcam)
-            subAnswer("Name", "Lionel")
-            Assert.True(evtDone.WaitOne(40000))
-            Dim strWebcam() As String = ftnTrainedFiles("face_lionel_*.jpg")
-            Assert.Equal(10, strWebcam.Length)
-            Assert.True(strWebcam.Select(Function(f) Convert.ToBase64String(File.ReadAllBytes(f))).Distinct().Count() > 1)
             Dim xmlLabels As New Xml.XmlDocument()
             xmlLabels.Load(Path.Combine(strTrained, "TrainedLabels.xml"))
             Dim strEntries() As String = xmlLabels.SelectNodes("/Faces_For_Training/FACE").Cast(Of Xml.XmlNode).Select(Function(n) n("NAME").InnerText & " " & n("FILE").InnerText).ToArray()

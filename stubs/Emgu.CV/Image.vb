@@ -81,9 +81,9 @@ Namespace Emgu.CV
             Cv2.Rectangle(matImage, New Rect(recArea.X, recArea.Y, recArea.Width, recArea.Height), ftnScalar(colColor), intThickness)
         End Sub
 
-        ''' <summary>Writes text whose baseline starts at ptBottomLeft.</summary>
+        ''' <summary>Writes text whose baseline starts at ptBottomLeft; an empty text draws nothing.</summary>
         Public Sub Draw(ByVal strMessage As String, ByRef fntFont As [Structure].MCvFont, ByVal ptBottomLeft As Drawing.Point, ByVal colColor As TColor)
-            Cv2.PutText(matImage, strMessage, New OpenCvSharp.Point(ptBottomLeft.X, ptBottomLeft.Y), CType(fntFont.font_face, HersheyFonts),
+            If strMessage <> "" Then Cv2.PutText(matImage, strMessage, New OpenCvSharp.Point(ptBottomLeft.X, ptBottomLeft.Y), CType(fntFont.font_face, HersheyFonts),
                         fntFont.hscale, ftnScalar(colColor), fntFont.thickness)
         End Sub
 
