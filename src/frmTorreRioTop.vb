@@ -190,6 +190,9 @@ Partial Public Class frmTorreRioTop
             ' start video
             If boolEnableVideo Then frmVideo.subVideoStart()
 
+            ' start voice commands
+            subSpeechInitialize()
+
             ' start arm
             If frmArm.boolEnableArm Then
                 ' boolStop is cleared only around the arm load and is set back to True afterwards

@@ -75,6 +75,26 @@ Public Class WindowToolsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Voice commands: lines added to the microphone's file are heard; the wake word, then
+    ''' "forecast", reads the forecast from the RSS that the weather setting names.
+    ''' </summary>
+    <Fact>
+    Public Sub VoiceCommandsAreHeardAndActedOn()
+        Dim strSavedURL As String = strWeatherURL
+        Try
+            strWeatherURL = Path.GetFullPath("forecast_test.xml")
+            File.WriteAllText(strWeatherURL, "<rss xmlns:yweather=""http://xml.weather.yahoo.com/ns/rss/1.0""><channel><item><title>Conditions now</title>" &
+                              "<yweather:condition text=""Fair"" temp=""20""/><yweather:forecast high=""25"" text=""Sunny""/><yweather:forecast high=""18"" text=""Rain""/></item></channel></rss>")
+            Dim intLogStart As Integer = AppFixture.ftnLog().Length
+            File.AppendAllText("Microphone.txt", "torrerio" & vbLf & "forecast" & vbLf)
+            Assert.True(AppFixture.ftnWaitFor(Function() AppFixture.ftnLog().Substring(intLogStart).Contains("Speech:  Conditions now.   Present conditions are Fair,   with a temperature of 20 degrees,   and a high of   25 degrees today.   Tomorrow will be  Rain,   with an expected high of   18 degrees."), 20))
+        Finally
+            strWeatherURL = strSavedURL
+            File.Delete("forecast_test.xml")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DebugWindowShowsTheLogAndMovesTheBotByTypedCommands()
         Dim tbpSaved As typeBotPose = tbpBotPose

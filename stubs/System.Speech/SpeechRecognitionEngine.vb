@@ -1,8 +1,10 @@
 ' Stand-in for System.Speech.Recognition and System.Speech.Recognition.SrgsGrammar
 ' (System.Speech.dll; Mono has no implementation): only the members that TorreRio calls.
-' There is no microphone: the engine loads grammars, listens to silence and never recognizes
-' anything by itself. EmulateRecognize(text) feeds it a phrase as if heard: when the phrase is one
-' that a loaded grammar allows (case ignored), SpeechRecognized is raised with that phrase.
+' The default audio input (the microphone) is a text file: appSetting "SpeechInputFile", else
+' "Microphone.txt" in the current folder. While the engine recognizes, each line added to the file
+' is heard as one phrase. A phrase that a loaded grammar allows (case ignored) raises
+' SpeechRecognized through the synchronization context of the thread that created the engine, as
+' System.Speech raises its events; other phrases are not recognized.
 
 Namespace System.Speech.Recognition
 
@@ -45,7 +47,8 @@ Namespace System.Speech.Recognition
         Implements IDisposable
 
         Private ReadOnly lstGrammars As New List(Of Grammar)
-        Private boolInputSet As Boolean
+        Private ReadOnly scCreator As SynchronizationContext = SynchronizationContext.Current
+        Private strInputFile As String
         Private boolRecognizing As Boolean
 
         Public Event SpeechRecognized As EventHandler(Of SpeechRecognizedEventArgs)
@@ -54,36 +57,62 @@ Namespace System.Speech.Recognition
             lstGrammars.Add(grammar)
         End Sub
 
-        ''' <summary>There is no microphone: the input is silence.</summary>
+        ''' <summary>The microphone: the text file named at the top of this file.</summary>
         Public Sub SetInputToDefaultAudioDevice()
-            boolInputSet = True
+            strInputFile = Path.GetFullPath(If(ConfigurationManager.AppSettings("SpeechInputFile"), "Microphone.txt"))
         End Sub
 
+        ''' <summary>Listens, until RecognizeAsyncStop, to the lines added to the input file from now on.</summary>
         Public Sub RecognizeAsync(mode As RecognizeMode)
-            If Not boolInputSet Then Throw New InvalidOperationException("No input set for the recognizer")
+            If strInputFile Is Nothing Then Throw New InvalidOperationException("No input set for the recognizer")
             If boolRecognizing Then Throw New InvalidOperationException("The recognizer is already recognizing")
             boolRecognizing = True
+            Dim lngHeard As Long = If(File.Exists(strInputFile), New FileInfo(strInputFile).Length, 0)
+            Dim thrListen As New Thread(Sub() subListen(lngHeard)) With {.IsBackground = True, .Name = "SpeechInput"}
+            thrListen.Start()
         End Sub
 
         Public Sub RecognizeAsyncStop()
             boolRecognizing = False
         End Sub
 
-        ''' <summary>Recognizes inputText as if heard; Nothing when no loaded grammar allows it.</summary>
-        Public Function EmulateRecognize(inputText As String) As RecognitionResult
-            If lstGrammars.Count = 0 Then Throw New InvalidOperationException("No grammar loaded")
-            Dim strHeard As String = String.Join(" ", inputText.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries))
+        Private Sub subListen(ByVal lngHeard As Long)
+            Do While boolRecognizing
+                If File.Exists(strInputFile) AndAlso New FileInfo(strInputFile).Length > lngHeard Then
+                    Using fsInput As New FileStream(strInputFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
+                        fsInput.Position = lngHeard
+                        Dim bytAdded(CInt(fsInput.Length - lngHeard) - 1) As Byte
+                        fsInput.Read(bytAdded, 0, bytAdded.Length)
+                        ' Only whole lines are heard: a line still being written waits for its end.
+                        Dim intEnd As Integer = Array.LastIndexOf(bytAdded, CByte(10))
+                        If intEnd >= 0 Then
+                            lngHeard += intEnd + 1
+                            For Each strLine As String In Text.Encoding.UTF8.GetString(bytAdded, 0, intEnd).Split(ControlChars.Lf)
+                                subHear(strLine)
+                            Next
+                        End If
+                    End Using
+                End If
+                Thread.Sleep(100)
+            Loop
+        End Sub
+
+        Private Sub subHear(ByVal strLine As String)
+            Dim strHeard As String = String.Join(" ", strLine.Split(New Char() {" "c, ControlChars.Tab, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries))
             For Each grmGrammar As Grammar In lstGrammars
                 For Each strPhrase As String In grmGrammar.lstPhrases
                     If String.Equals(strPhrase, strHeard, StringComparison.OrdinalIgnoreCase) Then
-                        Dim rrResult As New RecognitionResult(strPhrase)
-                        RaiseEvent SpeechRecognized(Me, New SpeechRecognizedEventArgs(rrResult))
-                        Return rrResult
+                        Dim e As New SpeechRecognizedEventArgs(New RecognitionResult(strPhrase))
+                        If scCreator Is Nothing Then
+                            RaiseEvent SpeechRecognized(Me, e)
+                        Else
+                            scCreator.Post(Sub(state) RaiseEvent SpeechRecognized(Me, e), Nothing)
+                        End If
+                        Return
                     End If
                 Next
             Next
-            Return Nothing
-        End Function
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             boolRecognizing = False
