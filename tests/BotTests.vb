@@ -65,6 +65,19 @@ Public Class BotTests
     End Sub
 
     ''' <summary>
+    ''' X of the RCC's odometry, once a reply comes whole (the threads that stop a move ask for it
+    ''' too, and a reply can go to one of them).
+    ''' </summary>
+    Private Shared Function ftnPositionX() As Single
+        Dim strPosition As String = ""
+        Assert.True(AppFixture.ftnWaitFor(Function()
+                                              strPosition = ftnCommand("position")
+                                              Return strPosition.StartsWith("OK ")
+                                          End Function, 15))
+        Return CSng(Val(strPosition.Split(" "c)(1)))
+    End Function
+
+    ''' <summary>
     ''' A move sent to the RCC is the move under way: the pose after a key-up stop is where the
     ''' robot stopped, and a scan with an obstacle ahead stops a forward move.
     ''' </summary>
@@ -84,7 +97,7 @@ Public Class BotTests
             ' The move ends (after the key-up's stop, taken in its wait) and the key's handler takes its pose.
             Assert.True(AppFixture.ftnWaitFor(Function() intDrivingSequenceNumber > intMoves, 30))
             Thread.Sleep(1000)
-            Dim sngStopped As Single = CSng(Val(ftnCommand("position").Split(" "c)(1)))
+            Dim sngStopped As Single = ftnPositionX()
             Assert.InRange(sngStopped, 30, 70)
             Assert.InRange(tbpBotPose.Location.X - tbpStart.Location.X, sngStopped - 10, sngStopped + 10)
 
@@ -95,7 +108,7 @@ Public Class BotTests
             boolStop = False
             AppFixture.ftnOnUi(Function() ftnBotFwdDistance(tbpPose, 40))
             Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("/// Collision Predicted") > intPredicted, 10))
-            Assert.InRange(CSng(Val(ftnCommand("position").Split(" "c)(1))) - sngStopped, 0, 8)
+            Assert.InRange(ftnPositionX() - sngStopped, 0, 8)
         Finally
             subRemoveKinect()
             boolStop = True
