@@ -69,8 +69,9 @@ Module modIF_BotTop
                     Case "position"
                         strReturn = ftnGetPosition(strParsedText, strCommand)
 
-                    ' The background monitor's questions are answered from the move recorded here,
-                    ' not sent to the RCC, whose replies would mix with those of the move's wait.
+                    ' The background monitor's questions stay off the RCC, whose replies would mix
+                    ' with those of the move's wait: "moving" is answered from the move recorded
+                    ' here, and "pose" gets no answer (no odometry pose is reckoned here).
                     Case "moving"
                         strReturn = CStr(tmiMoveInfo.boolBotIsMoving)
 
