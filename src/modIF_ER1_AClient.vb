@@ -63,6 +63,8 @@ Module modIF_ER1_AClient
     Private intNoResponseCounter As Integer = 0
 
     Private boolMoveComplete As Boolean = False
+    ' One exchange at a time on the connection: a command and its reply are not mixed with another thread's.
+    Private objER1Exchange As New Object
     Public strMoveResponseForEvolutionIRs As String = ""
 
     Private boolErrorDetected As Boolean = False
@@ -361,15 +363,17 @@ Module modIF_ER1_AClient
                         boolMoveComplete = True
                     End If
 
-                    ftnSendCommandER1(strCommand)
-                    If strResponse <> "" Then
-                        strDataReceived = ftnWaitForExpectedResponse(strResponse, inttimeOut)
-                    End If
+                    SyncLock objER1Exchange
+                        ftnSendCommandER1(strCommand)
+                        If strResponse <> "" Then
+                            strDataReceived = ftnWaitForExpectedResponse(strResponse, inttimeOut)
+                        End If
 
-                    ' An unexpected login prompt in the reply re-runs the whole login sequence.
-                    If Not boolBotConnected Or InStr(strDataReceived, "login") <> 0 Then   'Typing something on the com port may cause a Login response
-                        ftnLogin()
-                    End If
+                        ' An unexpected login prompt in the reply re-runs the whole login sequence.
+                        If Not boolBotConnected Or InStr(strDataReceived, "login") <> 0 Then   'Typing something on the com port may cause a Login response
+                            ftnLogin()
+                        End If
+                    End SyncLock
 
                     If boolDebugER1IF Then
                         frmDebug.subWriteLogs(Color.Purple, " }}}}}}}}}}==== ")

@@ -55,7 +55,7 @@ Module modIF_URG
 					' Every candidate port is scanned twice, and the URG port is closed before
 					' each pass.
 					For intTry As Integer = 1 To 2
-						Application.DoEvents()
+						subDoEventsIfMainThread()
 
 						' Close the URG serial port
 						ftnUrgClose()

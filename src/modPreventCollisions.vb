@@ -138,7 +138,8 @@ Module modPreventCollisions
     ''' Called on the scanner thread after every scan (classGetScanVectors.evntVectorsReceived), so
     ''' it reads the scan just taken and never waits. While a forward or curve move is under way, a
     ''' beam end inside the bot's width that lies nearer than the target, and within forty inches
-    ''' scaled by velocity over 50, stops the bot. Bumpers are then checked by ftnCheckForCollision.
+    ''' scaled by velocity over 50, stops the bot. Bumpers are then checked by ftnCheckForCollision,
+    ''' except on the ER1, whose move wait polls them itself over the same connection.
     ''' </summary>
     Public Sub subCollisionPredictAndDetect()
         Try
@@ -164,7 +165,7 @@ Module modPreventCollisions
                     frmDebug.subWriteLogs(ftnElapsedTimeS() & " /// Collision Predicted: obstacle " & FormatNumber(sngNearest, 1) & " ahead, target " & FormatNumber(sngDistanceToTarget, 1))
                 End If
             End If
-            If Not boolCollisionDetected Then boolCollisionDetected = ftnCheckForCollision()
+            If Not boolCollisionDetected And Not boolER1Selected Then boolCollisionDetected = ftnCheckForCollision()
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in subCollisionPredictAndDetect :  " & ex.ToString)
         End Try

@@ -105,10 +105,17 @@ Public Class BotTests
             Dim tbpPose As typeBotPose = tbpBotPose
             subConnectKinect(ftnWriteDepthFrame("a", tbpPose, Function(intBeam, sngRange) If(intBeam > 280 And intBeam < 360, 22, sngRange)))
             Dim intPredicted As Integer = ftnLogLines("/// Collision Predicted")
+            Dim intLogStart As Integer = AppFixture.ftnLog().Length
             boolStop = False
             AppFixture.ftnOnUi(Function() ftnBotFwdDistance(tbpPose, 40))
             Assert.True(AppFixture.ftnWaitFor(Function() ftnLogLines("/// Collision Predicted") > intPredicted, 10))
             Assert.InRange(ftnPositionX() - sngStopped, 0, 8)
+            ' The scanner's stop and the move's wait take turns on the connection, and a move with
+            ' the Kinect connected ends at its "move done": no bump read, no reply missed.
+            Thread.Sleep(1500)
+            AppFixture.ftnOnUi(Function() ftnBotFwdDistance(tbpBotPose, -10))
+            Assert.DoesNotContain("Collision Detected", AppFixture.ftnLog().Substring(intLogStart))
+            Assert.DoesNotContain("Bot Communication Timeout", AppFixture.ftnLog().Substring(intLogStart))
         Finally
             subRemoveKinect()
             boolStop = True
