@@ -114,8 +114,9 @@ Public Class BotTests
             ' the Kinect connected ends at its "move done": no bump read, no reply missed.
             Thread.Sleep(1500)
             AppFixture.ftnOnUi(Function() ftnBotFwdDistance(tbpBotPose, -10))
-            Assert.DoesNotContain("Collision Detected", AppFixture.ftnLog().Substring(intLogStart))
-            Assert.DoesNotContain("Bot Communication Timeout", AppFixture.ftnLog().Substring(intLogStart))
+            Dim strLog As String = AppFixture.ftnLog().Substring(intLogStart)
+            Assert.DoesNotContain("Collision Detected", strLog)
+            Assert.DoesNotContain("Bot Communication Timeout", strLog)
         Finally
             subRemoveKinect()
             boolStop = True
