@@ -144,14 +144,14 @@ Public Class frmDebug
                 strToWrite = strCouldntWrite & strToWrite
                 ' Appends to TorreRio_Log.txt in the application folder and adds a line break.
                 My.Computer.FileSystem.WriteAllText(My.Application.Info.DirectoryPath() & "\TorreRio_Log.txt", strToWrite & vbCrLf, True)
-                Application.DoEvents()
+                Call subDoEventsIfMainThread()
                 ' The buffer is cleared only after the append returns, so a failed write keeps its
                 ' text for the next call.
                 strCouldntWrite = ""
             End If
         Catch
             strCouldntWrite = (strToWrite & strCouldntWrite & vbCrLf)
-            Application.DoEvents()
+            Call subDoEventsIfMainThread()
         End Try
     End Sub
     Sub subDebugLog(ByVal colFont As Color, ByVal strtext As String)
