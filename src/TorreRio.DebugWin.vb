@@ -116,7 +116,8 @@ Public Class frmDebug
     Sub subWriteMoveStartLogFile(ByVal strCommand As String, ByVal tbpTargetPose As typeBotPose)
         Dim strHeading As String
         Try
-            ' Only runs on the thread of frmTorreRioTop. This writes to the file only and not to
+            ' A worker thread (the drive) passes this check with its own copy of frmTorreRioTop, so
+            ' events are pumped only on the window's thread. This writes to the file only and not to
             ' the window.
             If Not frmTorreRioTop.InvokeRequired And boolLogFileEnable Then
                 ' Six blank lines separate each drive in the file.
@@ -130,7 +131,7 @@ Public Class frmDebug
                 strHeading &= "Target = " & tbpTargetPose.Location.X & ", " & tbpTargetPose.Location.Y & _
                    " at " & tbpTargetPose.Orientation & " degrees." & vbCrLf
                 subWriteStrToLogFile(strHeading)
-                Application.DoEvents()
+                Call subDoEventsIfMainThread()
             End If
         Catch exc As Exception
             Call subWriteLogs(Color.Green, " EXCEPTION in subWriteMoveStartLogFile")
