@@ -64,7 +64,6 @@ Module modLocalRccClient
         ftnSendCommandLRCC = ""
         If Not (boolEnableLocalRCC And classLRCCClient.Connected And Not boolShutDown) Then Exit Function
         Try
-            evntLocalRccClientDataPassed.Reset()
             strLocalRccSendMessage = strCommand & vbCrLf
             boolLocalRccDataWaitingToSend = True
             evntLocalRccDataWaitingToSend.Set()
@@ -235,6 +234,7 @@ Module modLocalRccClient
                     ' Signals only when a reader is waiting and a CR has arrived; otherwise the
                     ' text keeps building.
                     If strLocalRccReceiveMessage.Length > 3 And boolWaitingForData AndAlso InStr(strLocalRccReceiveMessage, vbCr) <> 0 Then
+                        evntLocalRccClientDataPassed.Reset()
                         evntLocalRccDataReceived.Set()
                         ' Holds this callback, and with it the next receive, for up to 500 ms so
                         ' ftnGetTextLRCC can copy the text. Whatever is still here afterwards is
