@@ -1153,6 +1153,7 @@ namespace TorreRio
             catch (Exception ex)
             {
                 // Turns the timer on again in case the failure happened while it was switched off.
+                boolWatchdogInProgress = false;
                 timerKinectWatchdog.Enabled = true;
                 Color colLog = Color.Red;
                 string strLog = " EXCEPTION in timerKinectWatchdog_Tick";
@@ -1207,6 +1208,7 @@ namespace TorreRio
             catch (Exception ex)
             {
                 Color colLog = Color.Red;
+                boolKinectInitializationInProgress = false;
                 string strLog = " EXCEPTION in ftnKinectInitializeTop";
                 TorreRio.My.MyProject.Forms.frmDebug.subWriteLogs(ref colLog, ref strLog);
             }
