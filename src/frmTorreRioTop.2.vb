@@ -452,6 +452,7 @@ Partial Public Class frmTorreRioTop
             End If
 
         Catch ex As Exception
+            boolMap_MouseMoveBusy = False
             frmDebug.subWriteLogs(" EXCEPTION in myMap_MouseMove :  " & ex.ToString)
         End Try
     End Sub

@@ -337,6 +337,7 @@ Module modIF_URG
 			boolftnUrgXmitBusy = False
 
 		Catch ex As Exception
+			boolftnUrgXmitBusy = False
 			frmDebug.subWriteLogs(" EXCEPTION in ftnUrgXmit :  " & ex.ToString)
 			ftnUrgXmit = ""
 		End Try

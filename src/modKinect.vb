@@ -282,6 +282,7 @@ Module modKinect
 
             Catch ex As Exception
 
+                boolGetKinectDataRunning = False
                 frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subGetKinectDepthData")
             End Try
 

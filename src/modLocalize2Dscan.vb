@@ -103,6 +103,7 @@ Module modLocalize2Dscan
             End If
             bool2DScanLocalizationInProgress = False
         Catch ex As Exception
+            bool2DScanLocalizationInProgress = False
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnLocalizeFrom2DScan_Top")
         End Try
         Return tbpLocalizedPose

@@ -76,6 +76,7 @@ Module modLocalizeTop
             boolLocalizationInProgress = False
 
         Catch
+            boolLocalizationInProgress = False
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnLocalize_Top")
         End Try
 
