@@ -455,10 +455,10 @@ Partial Public Class frmArm
 
             'Distance between the Elbow and the GripperEnd
             sngDistanceWrist_mm = ftnDistanceBetweenPoints_mm(tjcJointCoordinate.tpcElbow, tjcJointCoordinate.tpcGripperEnd)
-            ' 382 equals the link lengths 175 + 67 + 140 used in ftnForwardKinematicsCoordinates,
+            ' constArmLength_mm (175 + 67 + 140) is the reach used in ftnForwardKinematicsCoordinates,
             ' without the 30 mm side offset. A target nearer the shoulder than the forearm's reach
             ' less the 175 mm upper arm closes no triangle below (its angles would not be numbers).
-            If sngDistanceShoulderToTarget_mm <= 382 And sngDistanceShoulderToTarget_mm >= sngDistanceWrist_mm - 175 Then
+            If sngDistanceShoulderToTarget_mm <= constArmLength_mm And sngDistanceShoulderToTarget_mm >= sngDistanceWrist_mm - constShoulderToElbow Then
 
                 '6. Calculate the base_rotation angle.  This represents a right-angle triangle with its apex at the Shoulder Joint (intShoulderBaseY_mm, intShoulderBaseZ_mm).
                 'Measure the angle between a) the perpendicular from level rod that passes through the base at intBaseY_mm
