@@ -396,17 +396,16 @@ Public Module modUtilities
         Return (sngAngle > 0)
     End Function
 
+    Public Function ftnP1ToP2Angle(ByVal tmoP1 As typeMapOffset, ByVal tmcP2 As typeMapCoordinate) As Single
+        ' The bearing below, from a point that lies between cells.
+        Return ftnConvertTo360(ftnRadianToDegree(Math.Atan2(tmoP1.Y - tmcP2.Y, tmcP2.X - tmoP1.X)) + 0.01)
+    End Function
+
     ''' <summary>
     ''' Bearing from P1 to P2 in degrees: 0 toward larger X, 90 toward smaller Y. Equal X, including
     ''' equal points, starts from 90. Example: (0,0) to (3,-3) gives 45.01, since 0.01 is added to
     ''' every result.
     ''' </summary>
-    Public Function ftnP1ToP2Angle(ByVal tmoP1 As typeMapOffset, ByVal tmcP2 As typeMapCoordinate) As Single
-        ' Same bearing from a point that lies between cells.
-        Dim sngAngle As Single = ftnRadianToDegree(Math.Atan2(tmoP1.Y - tmcP2.Y, tmcP2.X - tmoP1.X))
-        Return ftnConvertTo360(sngAngle + 0.01)
-    End Function
-
     Public Function ftnP1ToP2Angle(ByVal tmcP1 As typeMapCoordinate, ByVal tmcP2 As typeMapCoordinate) As Single
         Try
             If tmcP1.X = tmcP2.X Then
