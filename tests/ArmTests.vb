@@ -47,7 +47,7 @@ Public Class ArmTests
             Assert.True(frmArm.boolArmConnected)
             ' The servos are initialised: torque on, speed 50, compliance margins 2, no reply delay.
             For intId As Integer = 1 To 7
-                Assert.Equal(1, ftnRegister(intId, 24) And 255)
+                Assert.Equal(1, ftnRegister(intId, frmArm.constTorqueEnable) And 255)
                 Assert.Equal(50, ftnRegister(intId, 32))
                 Assert.Equal(2, ftnRegister(intId, 26) And 255)
                 Assert.Equal(0, ftnRegister(intId, 5) And 255)
@@ -73,13 +73,13 @@ Public Class ArmTests
             For Each intJoint As Integer In {2, 4, 6, 7}
                 frmArm.timeJointMove(intJoint) = Now.AddSeconds(-91)
             Next
-            Assert.True(AppFixture.ftnWaitFor(Function() ftnRegister(4, 34) = 1, 5))
+            Assert.True(AppFixture.ftnWaitFor(Function() ftnRegister(4, frmArm.constTorqueLimit) = 1, 5))
         Finally
             subCloseArm()
         End Try
         Assert.False(frmArm.boolArmConnected)
         ' Closing takes the torque off every servo.
-        Assert.Equal(0, AppFixture.ftnOnUi(Function() UnSafeNativeMethods.dxl_read_byte(3, 24)))
+        Assert.Equal(0, AppFixture.ftnOnUi(Function() UnSafeNativeMethods.dxl_read_byte(3, frmArm.constTorqueEnable)))
     End Sub
 
     <Fact>

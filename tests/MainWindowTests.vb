@@ -34,7 +34,7 @@ Public Class MainWindowTests
                                           End Function, 30))
         frmDialog.Invoke(New Action(Sub()
                                         frmDialog.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = strFile
-                                        CType(frmDialog.AcceptButton, Button).PerformClick()
+                                        frmDialog.AcceptButton.PerformClick()
                                     End Sub))
         Assert.True(AppFixture.ftnWaitFor(Function() boolDone, 120))
     End Sub
@@ -63,7 +63,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub SettingsSavedComeBackOnLoad()
-        Dim strSaved As String = Path.GetFullPath("i3a_settings.xml")
+        Dim strSaved As String = Path.GetFullPath("MainWindowTestSettings.xml")
         Dim strShipped As String = File.ReadAllText("TorreRio_Settings.xml")
         File.Delete(strSaved)
         Try
@@ -73,7 +73,7 @@ Public Class MainWindowTests
                                    intPowerMoving = 71 : intPowerStopped = 9 : sngBotWheelSeparation = 41.5
                                    sngBotLinearVelocityPlanned = 17 : sngBotLinearVelocityMax = 17
                                    sngBotLinearAcceleration = 33 : sngBotAngularVelocity = 22 : sngBotAngularAcceleration = 44
-                                   sngSteeringBiasOffsetCorrection = 3 : strApiPassword = "i3a secret"
+                                   sngSteeringBiasOffsetCorrection = 3 : strApiPassword = "test secret"
                                    frmTop.mnuSimulatedMovement.PerformClick()
                                    frmTop.mnuMute.PerformClick()
                                    frmTop.mnuEnableBumperSwitches.PerformClick()
@@ -92,7 +92,7 @@ Public Class MainWindowTests
                                          Assert.Equal(22.0F, sngBotAngularVelocity)
                                          Assert.Equal(44.0F, sngBotAngularAcceleration)
                                          Assert.Equal(3.0F, sngSteeringBiasOffsetCorrection)
-                                         Assert.Equal("i3a secret", strApiPassword)
+                                         Assert.Equal("test secret", strApiPassword)
                                          Assert.True(boolSimulatedMovement And frmTop.mnuSimulatedMovement.Checked)
                                          Assert.True(boolMute And frmTop.mnuMute.Checked)
                                          Assert.False(boolEnableBumperSwitches_ER1 Or frmTop.mnuEnableBumperSwitches.Checked)
@@ -124,8 +124,8 @@ Public Class MainWindowTests
     Public Sub OpenedMapIsWhatThePlannerUses()
         ' A map larger than the shipped one: a wall down the middle with a door (y 60 to 99), and
         ' a no-go block (green byte 1) across the straight way from the start to the door.
-        Dim strMap As String = Path.GetFullPath("i3a_map.bmp")
-        Dim strSaved As String = Path.GetFullPath("i3a_saved.bmp")
+        Dim strMap As String = Path.GetFullPath("MainWindowTestMap.bmp")
+        Dim strSaved As String = Path.GetFullPath("MainWindowTestSavedMap.bmp")
         Using bmpTest As Bitmap = ftnMap(240, 180)
             Using g As Graphics = Graphics.FromImage(bmpTest)
                 g.FillRectangle(Brushes.Black, 118, 0, 4, 60)
@@ -188,8 +188,8 @@ Public Class MainWindowTests
             ' started.
             AppFixture.subOnUi(Sub() frmTop.mnuNewLog.PerformClick())
             Assert.False(File.Exists("TorreRio_Log.txt"))
-            AppFixture.subOnUi(Sub() Global.My.MyProject.Forms.frmDebug.subWriteLogs("i3a: first line of the new log"))
-            Assert.StartsWith("i3a: first line of the new log", AppFixture.ftnLog())
+            AppFixture.subOnUi(Sub() Global.My.MyProject.Forms.frmDebug.subWriteLogs("Test: first line of the new log"))
+            Assert.StartsWith("Test: first line of the new log", AppFixture.ftnLog())
             ' Open log: the log opens in the viewer.
             AppFixture.subOnUi(Sub() frmTop.mnuOpenMapLog.PerformClick())
             Assert.True(AppFixture.ftnWaitFor(Function() File.Exists("programs_started.txt"), 10))

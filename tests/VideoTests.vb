@@ -144,8 +144,8 @@ Public Class VideoTests
             Dim lstSeen As New List(Of Color)
             Assert.True(AppFixture.ftnWaitFor(
                 Function()
-                    Dim colCentre As Color = AppFixture.ftnOnUi(Function() If(frm.picVideo.Image Is Nothing, Color.Empty, CType(frm.picVideo.Image, Bitmap).GetPixel(10, 10)))
-                    If colCentre <> Color.Empty AndAlso (lstSeen.Count = 0 OrElse lstSeen.Last() <> colCentre) Then lstSeen.Add(colCentre)
+                    Dim colPixel As Color = AppFixture.ftnOnUi(Function() If(frm.picVideo.Image Is Nothing, Color.Empty, CType(frm.picVideo.Image, Bitmap).GetPixel(10, 10)))
+                    If colPixel <> Color.Empty AndAlso (lstSeen.Count = 0 OrElse lstSeen.Last() <> colPixel) Then lstSeen.Add(colPixel)
                     Return lstSeen.Count >= 3
                 End Function, 20))
             ' The frames come in the folder's order, over and over, at the camera's resolution.
