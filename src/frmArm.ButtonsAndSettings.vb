@@ -202,6 +202,7 @@ Partial Public Class frmArm
             Dim strObjectFile As String = taoObjectArray(Convert.ToInt32(UpDnObject.Value)).strName
 
             picObject.Visible = False
+            Dim imageOld As Image = imageObject
             If boolEnableRcc Then
                 '  Finds if there is a matching file in the expected locations, starting with Program Files (first 32-bit computers, then 64-bit computers)
                 If Dir("c:\Program Files\ER1\objects\" & strObjectFile & ".bmp") <> "" Then
@@ -251,6 +252,7 @@ Partial Public Class frmArm
             ' box stays hidden, but the large view receives that picture.
             picObject.Image = imageObject
             frmLM_Image.picLM_Large.Image = imageObject
+            If imageOld IsNot Nothing AndAlso imageOld IsNot imageObject Then imageOld.Dispose()
             ' This skips the textbox while it has focus, so the text the user is typing is not
             ' overwritten, and when it already holds the name, since this also handles its
             ' TextChanged.
