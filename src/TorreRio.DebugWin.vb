@@ -86,7 +86,7 @@ Public Class frmDebug
             ' x 10 y 20" reads 10 and 20.
             tbpXYTarget.Location.X = ftnLocationFromEstimatedPose(tbpStartingPose, 0, CSng(Val(strParams(2)))).X
             tbpXYTarget.Location.Y = ftnLocationFromEstimatedPose(tbpStartingPose, 90, CSng(Val(strParams(4)))).Y
-            tbpXYTarget.Orientation = CShort(ftnConvertTo360(tbpStartingPose.Orientation + Math.Atan(Val(strParams(2)) / Val(strParams(4)))))
+            tbpXYTarget.Orientation = CShort(ftnConvertTo360(tbpStartingPose.Orientation + Math.Atan(Val(strParams(2)) / Val(strParams(4))) * 180 / Math.PI))
             boolStop = False
             tbpBotPose = ftnExecuteMove(tbpBotPose, Me.txtCommand.Text, tbpXYTarget)
         ElseIf InStr(Me.txtCommand.Text, "move") <> 0 Then
@@ -151,7 +151,7 @@ Public Class frmDebug
                 strCouldntWrite = ""
             End If
         Catch
-            strCouldntWrite = (strToWrite & strCouldntWrite & vbCrLf)
+            strCouldntWrite = (strToWrite & vbCrLf)
             Call subDoEventsIfMainThread()
         End Try
     End Sub
