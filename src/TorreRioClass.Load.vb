@@ -40,12 +40,12 @@ Partial Public Class TorreRioClass
 #Region "Form Handlers"
 #Region "Default - Loading Program "
     ''' <summary>
-    ''' With On Error Resume Next, a failing step is skipped and loading carries on, so later steps
+    ''' A failing step is logged, reported and skipped, and loading carries on, so later steps
     ''' may run with settings or threads only partly set up.
     ''' </summary>
     Private Sub subTorreRioLoad(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         'Catch Application Exception 
-        On Error Resume Next
+        On Error GoTo LoadError
 
         'ERROR MESSAGE SOURCE
         Dim f As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo("TorreRio_Log.txt")
@@ -87,6 +87,12 @@ Partial Public Class TorreRioClass
 
         'Do any Pending Events
         Application.DoEvents()
+        Exit Sub
+
+LoadError:
+        frmDebug.subWriteLogs(Color.Red, " EXCEPTION in subTorreRioLoad: " & Information.Err.Description)
+        MsgBox("Error while loading TorreRio: " & Information.Err.Description, MsgBoxStyle.Exclamation)
+        Resume Next
 
     End Sub
 #End Region
