@@ -175,6 +175,7 @@ Partial Public Class TorreRioClass
                 boolRedrawInProgress = False
             End If
         Catch
+            boolRedrawInProgress = False
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subRedraw")
         End Try
     End Sub
