@@ -264,7 +264,7 @@ Partial Public Class TorreRioClass
                 ' so Paint can save over the bitmap.
                 imgMap.Dispose()
                 bmpMap.Dispose()
-                Dim myProcess As Process = Process.Start("mspaint", OpenFD.SafeFileName)
+                Dim myProcess As Process = Process.Start("mspaint", """" & OpenFD.FileName & """")
                 ' This blocks the UI until Paint closes.
                 myProcess.WaitForExit()
                 imgMap = Image.FromFile(OpenFD.FileName)
@@ -315,9 +315,10 @@ Partial Public Class TorreRioClass
 
     Public Sub subOpenMap(ByVal strFileName As String)
         Try
+            Dim imgNew As Image = Image.FromFile(strFileName)
             imgMap.Dispose()
             bmpMap.Dispose()
-            imgMap = Image.FromFile(strFileName)
+            imgMap = imgNew
             ' The control is sized with the old zoom, and zoom is then recomputed from the rounded
             ' control height, so the zoom is kept. For example, zoom 2 and an image 300 high give
             ' a control 600 high, and 600/300 = 2.
@@ -331,7 +332,7 @@ Partial Public Class TorreRioClass
             ReDim intPathArray(imgMap.Width, imgMap.Height)
             ReDim byteDistanceFromWallArray(imgMap.Width, imgMap.Height)
             myMap.Image = imgMap
-            bmpMap = New Bitmap(Image.FromFile(strFileName), imgMap.Width, imgMap.Height)
+            bmpMap = New Bitmap(imgMap, imgMap.Width, imgMap.Height)
             ' In SLAM mode the arrays stay as ReDim left them, all zero, instead of being filled
             ' from the image.
             If boolSlam = False Then
