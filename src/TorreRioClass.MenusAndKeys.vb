@@ -16,10 +16,13 @@ Partial Public Class TorreRioClass
                                  ByVal e As System.EventArgs) Handles mnuNewsURL.Click
         On Error Resume Next
 
-        ' The reply is stored as entered, without checks. The current value is offered as the
+        ' A non-empty reply is stored as entered. The current value is offered as the
         ' default.
-        strNewsURL = InputBox("Enter the URL of a news feed ", " News URL", strNewsURL)
-        boolSettingsChanged = True   'Flag user has changed something to be saved
+        Dim strReply As String = InputBox("Enter the URL of a news feed ", " News URL", strNewsURL)
+        If strReply <> "" Then
+            strNewsURL = strReply
+            boolSettingsChanged = True   'Flag user has changed something to be saved
+        End If
         subRedraw(tbpBotPose)
         ' DoEvents lets the redraw and menu changes paint before the handler returns.
         Application.DoEvents()
@@ -37,10 +40,13 @@ Partial Public Class TorreRioClass
                                     ByVal e As System.EventArgs) Handles mnuWeatherURL.Click
         On Error Resume Next
 
-        ' The reply is stored as entered, without checks, in the same way as the news feed.
-        strWeatherURL = InputBox("Enter the URL of a Yahoo Weather feed. " _
+        ' A non-empty reply is stored as entered, in the same way as the news feed.
+        Dim strReply As String = InputBox("Enter the URL of a Yahoo Weather feed. " _
         & " See http://weather.yahoo.com/ for the URL of your location. ", " Yahoo Weather URL", strWeatherURL)
-        boolSettingsChanged = True   'Flag user has changed something to be saved
+        If strReply <> "" Then
+            strWeatherURL = strReply
+            boolSettingsChanged = True   'Flag user has changed something to be saved
+        End If
         subRedraw(tbpBotPose)
         Application.DoEvents()
 
@@ -571,6 +577,7 @@ Partial Public Class TorreRioClass
         Catch ex As Exception
 
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in timerWatchDog_Tick")
+            timerWatchDog.Enabled = True
         End Try
     End Sub
 
