@@ -329,6 +329,7 @@ Public Class classArm
                 ftnSetElbowPosition(ftnDegreeToPosition(ftnConvertTo180(taaArmAnglesDesired.sngElbow - taaArmAnglesDesired.sngShoulder)))
                 Me.taaArmAngles = taaArmAnglesDesired
                 subDrawArm()
+                ftnSetGripperOrientation = True
             End If
         Catch Excpt As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnSetGripperOrientation " & Excpt.ToString)
@@ -363,7 +364,7 @@ Public Class classArm
                 tjcJointCoordinates = ftnForwardKinematicsCoordinates(taaArmAngles)
             End If
             ' The elbow angle found above is passed on as the wanted gripper orientation.
-            ftnSetGripperOrientation(taaArmAngles.sngElbow, boolHigh, boolLow, boolMid)
+            ftnPointGripperAtPoint = ftnSetGripperOrientation(taaArmAngles.sngElbow, boolHigh, boolLow, boolMid)
         Catch Excpt As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnPointGripperAtPoint " & Excpt.ToString)
         End Try
@@ -398,7 +399,7 @@ Public Class classArm
                         ' servo, as stamped in ftnSetDynamixelPosition, so effort during a move is
                         ' not taken as overload.
                         If timeJointMove(intID).AddSeconds(12) < Now() Then
-                            If dynamixel.dxl_read_word(intID, constLoad) > 1000 Then
+                            If (dynamixel.dxl_read_word(intID, constLoad) And 1023) > 1000 Then
                                 ' Holds the servo in place: the goal becomes the present position,
                                 ' then the torque limit is rewritten from the max-torque register.
                                 ' STOP uses the same pair, as does a failed goal write.
@@ -419,6 +420,7 @@ Public Class classArm
             timerWatchDog.Enabled = True ' Turn it back on
         Catch Excpt As Exception
             frmDebug.subWriteLogs(" EXCEPTION in timerWatchDog_Tick " & Excpt.ToString)
+            timerWatchDog.Enabled = True
         End Try
     End Sub
 
@@ -532,7 +534,9 @@ Public Class classArm
         ' Do not Invoke.  Instead, let subTimerUpdate.Tick handle the Invoke.
         Try
             If Not Me.InvokeRequired Then ' Only invoke once. Not multiple times when MouseMove is fired.
-                pbbArm.CreateGraphics().Clear(Drawing.Color.LightGray)
+                Using grClear As Graphics = pbbArm.CreateGraphics()
+                    grClear.Clear(Drawing.Color.LightGray)
+                End Using
                 ' A zero-length segment whose only visible effect is the dot drawn at its end,
                 ' marking the shoulder.
                 subDrawArmVector(tjcJointCoordinates.tpcShoulder, tjcJointCoordinates.tpcShoulder, constShoulderSegment, False)
@@ -566,18 +570,20 @@ Public Class classArm
                 tpcStartCoordinate.Z = pbbArm.Height - tpcStartCoordinate.Z
                 tpcEndCoordinate.X += pbbArm.Width * 0.25 : tpcEndCoordinate.Z += pbbArm.Height * 0.5
                 tpcEndCoordinate.Z = pbbArm.Height - tpcEndCoordinate.Z
+                Using grArm As Graphics = pbbArm.CreateGraphics()
                 If boolError Then
                     Dim penArmSegment As New Pen(Brushes.Crimson) : penArmSegment.Width = 8
-                    pbbArm.CreateGraphics().DrawLine(penArmSegment, tpcStartCoordinate.X, tpcStartCoordinate.Z, tpcEndCoordinate.X, tpcEndCoordinate.Z)
+                    grArm.DrawLine(penArmSegment, tpcStartCoordinate.X, tpcStartCoordinate.Z, tpcEndCoordinate.X, tpcEndCoordinate.Z) : penArmSegment.Dispose()
                 ElseIf intArmSegment = intArmSegmentSelect Then
                     Dim penArmSegment As New Pen(Brushes.Green) : penArmSegment.Width = 8
-                    pbbArm.CreateGraphics().DrawLine(penArmSegment, tpcStartCoordinate.X, tpcStartCoordinate.Z, tpcEndCoordinate.X, tpcEndCoordinate.Z)
+                    grArm.DrawLine(penArmSegment, tpcStartCoordinate.X, tpcStartCoordinate.Z, tpcEndCoordinate.X, tpcEndCoordinate.Z) : penArmSegment.Dispose()
                 Else    ' Arbitrary line from P1 to P2
                     Dim penArmSegment As New Pen(Brushes.Black) : penArmSegment.Width = 8
-                    pbbArm.CreateGraphics().DrawLine(penArmSegment, tpcStartCoordinate.X, tpcStartCoordinate.Z, tpcEndCoordinate.X, tpcEndCoordinate.Z)
+                    grArm.DrawLine(penArmSegment, tpcStartCoordinate.X, tpcStartCoordinate.Z, tpcEndCoordinate.X, tpcEndCoordinate.Z) : penArmSegment.Dispose()
                 End If
                 subDrawSmallCircleArm(tpcEndCoordinate, True)
-                pbbArm.CreateGraphics().Flush()
+                grArm.Flush()
+                End Using
                 pbbArm.CreateGraphics().Dispose()
             End If
         Catch Excpt As Exception
@@ -588,14 +594,16 @@ Public Class classArm
     Sub subDrawSmallCircleArm(tpcCoordinate As typePointCoordinate, boolBlue As Boolean)
         Try
             If Not InvokeRequired Then
+                Using grCircle As Graphics = pbbArm.CreateGraphics()
                 If Not (tpcCoordinate.X = 0 And tpcCoordinate.Z = 0) And boolBlue Then ' This can happen sometimes during initialization.
-                    pbbArm.CreateGraphics().DrawArc(Pens.Blue, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24, 0, 360)
-                    pbbArm.CreateGraphics().FillEllipse(Brushes.Blue, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24)
+                    grCircle.DrawArc(Pens.Blue, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24, 0, 360)
+                    grCircle.FillEllipse(Brushes.Blue, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24)
                 ElseIf Not (tpcCoordinate.X = 0 And tpcCoordinate.Z = 0) Then ' This can happen sometimes during initialization.
-                    pbbArm.CreateGraphics().DrawArc(Pens.Green, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24, 0, 360)
-                    pbbArm.CreateGraphics().FillEllipse(Brushes.Green, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24)
+                    grCircle.DrawArc(Pens.Green, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24, 0, 360)
+                    grCircle.FillEllipse(Brushes.Green, tpcCoordinate.X - 12, tpcCoordinate.Z - 12, 24, 24)
                 End If
-                pbbArm.CreateGraphics().Flush()
+                grCircle.Flush()
+                End Using
                 pbbArm.CreateGraphics().Dispose()
             End If
         Catch Excpt As Exception
@@ -766,6 +774,7 @@ Public Class classArm
             If Not boolArmSimulationMode Then
                 ftnGetJointAngle = ftnPositionToDegree(dynamixel.dxl_read_word(intID, constPresentPosition))
                 If intID = 7 Then ' fix the gripper value.
+                    ftnGetJointAngle = dynamixel.dxl_read_word(intID, constPresentPosition)
                     If ftnGetJointAngle < constGripperOpenPosition Then
                         ftnGetJointAngle = constGripperOpenPosition + (constGripperOpenPosition - ftnGetJointAngle)
                     End If
@@ -875,7 +884,7 @@ Public Class classArm
                 Beep()
             Else
                 taaArmAngles.sngShoulder = sngIndex : taaArmAngles.sngWrist = sngGripperAngleDesired : taaArmAngles.sngWristRotate = sngGripperAngleDesired
-                taaArmAngles.sngElbow = ftnConvertTo180(taaArmAngles.sngShoulder + taaArmAngles.sngWrist)
+                taaArmAngles.sngElbow = ftnConvertTo180(sngGripperAngleDesired)
                 tjcJointCoordinates = ftnForwardKinematicsCoordinates(taaArmAngles) ' Assuming local matches we can save a step here.
             End If
             frmDebug.subWriteLogs(" ftnReverseKinematics:  = " & ftnReverseKinematics)
