@@ -20,6 +20,7 @@ Partial Public Class frmArm
         'It is called by the watchdog timer until a connection is achieved.
         ' It initialises the dynamixel interface dll and reads the present servo angles.
         ' subInitializeDynamixels sets up the servos.
+        Dim boolHoldsArmAccess As Boolean = False
         Try
             If boolDebugArm Then frmDebug.subWriteLogs(" subArmLoad :  START " & boolArmConnected)
 
@@ -30,7 +31,7 @@ Partial Public Class frmArm
                 ' Once shutdown or closing has begun, the watchdog cannot bring the form back.
                 If boolShutDown Or boolArmAlreadyClosed Then Exit Sub
 
-                If boolGetArmAccess Then subGetArmAccess("subArmLoad")
+                If boolGetArmAccess Then subGetArmAccess("subArmLoad") : boolHoldsArmAccess = True
                 Visible = True
                 strStatusDriving = "Starting Arm "
                 boolLocationFocused = False
@@ -58,7 +59,7 @@ Partial Public Class frmArm
                 ' The read takes arm access itself only when this sub does not already hold it, so
                 ' access is taken once.
                 taaArmAngles = ftnGetArmAngles(Not (boolGetArmAccess)) ' READ the present angles of the servos
-                If boolGetArmAccess Then subReleaseArmAccess()
+                If boolGetArmAccess Then subReleaseArmAccess() : boolHoldsArmAccess = False
                 tjcJointCoordinates = ftnForwardKinematicsCoordinates(taaArmAngles) ' get the temporary joint coordinates corresponding to the present angles
 
                 UpDnObject_ValueChanged() 'reposition object and camera
@@ -78,6 +79,7 @@ Partial Public Class frmArm
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION In subArmLoad :  " & ex.ToString)
+            If boolHoldsArmAccess Then subReleaseArmAccess()
         End Try
 
     End Sub
