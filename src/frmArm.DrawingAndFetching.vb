@@ -115,7 +115,9 @@ Partial Public Class frmArm
             Else
                 ' CreateGraphics drawing is not kept by the PictureBox and vanishes on the next
                 ' repaint. That is why the whole arm is cleared and redrawn each time.
-                pbxArm.CreateGraphics.Clear(Color.LightGray)
+                Using g As Graphics = pbxArm.CreateGraphics
+                    g.Clear(Color.LightGray)
+                End Using
                 ' Start and end are the same point, so no line shows and only the shoulder joint
                 ' circle is drawn. The segment numbers passed here are matched against
                 ' intArmSegmentSelect to draw the chosen segment in green.
@@ -179,23 +181,27 @@ Partial Public Class frmArm
 
                 ' Only Y and Z reach DrawLine, so this is a side view of the arm. The error colour
                 ' wins over the selected-segment colour.
+                Using g As Graphics = pbxArm.CreateGraphics
                 If boolError Then
-                    Dim pen2 As Pen = New Pen(Brushes.Crimson)
+                    Using pen2 As Pen = New Pen(Brushes.Crimson)
                     pen2.Width = 8
-                    pbxArm.CreateGraphics.DrawLine(pen2, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                    g.DrawLine(pen2, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                    End Using
 
                 ElseIf intArmSegment = intArmSegmentSelect Then
-                    Dim pen2 As Pen = New Pen(Brushes.Green)
+                    Using pen2 As Pen = New Pen(Brushes.Green)
                     pen2.Width = 8
-                    pbxArm.CreateGraphics.DrawLine(pen2, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                    g.DrawLine(pen2, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                    End Using
                 Else
-                    Dim pen2 As Pen = New Pen(Brushes.Black)
+                    Using pen2 As Pen = New Pen(Brushes.Black)
                     pen2.Width = 8
-                    pbxArm.CreateGraphics.DrawLine(pen2, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                    g.DrawLine(pen2, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                    End Using
                 End If
 
-                pbxArm.CreateGraphics.Flush()
-                pbxArm.CreateGraphics.Dispose()
+                g.Flush()
+                End Using
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION In subDrawArmVector :  " & ex.ToString)
@@ -215,17 +221,18 @@ Partial Public Class frmArm
                 tpcCoordinate.Z = pbxArm.Height - tpcCoordinate.Z ' Height is flipped
 
                 If Not (tpcCoordinate.Y = tjcJointCoordinates.tpcShoulderBase.Y And tpcCoordinate.Z = tjcJointCoordinates.tpcShoulderBase.Z) Then ' Can not have both ON the "up and over..
+                    Using g As Graphics = pbxArm.CreateGraphics
                     If boolBlue Then
                         ' The circle is 24 pixels across, and offsetting by 12 centres it on the
                         ' joint.
-                        pbxArm.CreateGraphics.DrawArc(Pens.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
-                        pbxArm.CreateGraphics.FillEllipse(Brushes.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
+                        g.DrawArc(Pens.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
+                        g.FillEllipse(Brushes.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
                     Else
-                        pbxArm.CreateGraphics.DrawArc(Pens.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
-                        pbxArm.CreateGraphics.FillEllipse(Brushes.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
+                        g.DrawArc(Pens.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
+                        g.FillEllipse(Brushes.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
                     End If
-                    pbxArm.CreateGraphics.Flush()
-                    pbxArm.CreateGraphics.Dispose()
+                    g.Flush()
+                    End Using
                 End If
             End If
         Catch ex As Exception
@@ -252,7 +259,7 @@ Partial Public Class frmArm
             If Me.InvokeRequired Then
                 frmDebug.subWriteLogs(" ftnDriveToAndGetObject:  INVOKE ")
                 Dim d As New DelegateGetObject(AddressOf ftnDriveToAndGetObject)
-                Me.Invoke(d, New Object() {intObjectNumber})
+                ftnDriveToAndGetObject = CBool(Me.Invoke(d, New Object() {intObjectNumber}))
             Else
                 ' boolGetObjectBusy stops a second get or pull from starting while one runs. Any
                 ' set stop or shutdown flag refuses the request and only logs it.
@@ -305,7 +312,7 @@ Partial Public Class frmArm
             ftnDriveToAndPullObject = False
             If Me.InvokeRequired Then
                 Dim d As New DelegateDriveToAndPullObject(AddressOf ftnDriveToAndPullObject)
-                Me.Invoke(d, New Object() {intObjectNumber})
+                ftnDriveToAndPullObject = CBool(Me.Invoke(d, New Object() {intObjectNumber}))
             Else
                 If Not boolGetObjectBusy And Not boolStop And Not boolShutDown Then
                     boolGetObjectBusy = True

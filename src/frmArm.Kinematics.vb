@@ -58,8 +58,8 @@ Partial Public Class frmArm
     Public Delegate Sub DelegateDrawArm()
     Public Delegate Sub DelegateDrawArmVector(tpcStartCoordinate As typePointCoordinate, tpcEndCoordinate As typePointCoordinate, intArmSegment As Integer, boolError As Boolean)
     Public Delegate Sub DelegateDrawSmallCircle(tpcCoordinate As typePointCoordinate, boolBlue As Boolean)
-    Public Delegate Sub DelegateDriveToAndPullObject(intObjectNumber As Integer)
-    Public Delegate Sub DelegateGetObject(intObjectNumber As Integer)
+    Public Delegate Function DelegateDriveToAndPullObject(intObjectNumber As Integer) As Boolean
+    Public Delegate Function DelegateGetObject(intObjectNumber As Integer) As Boolean
     Public Delegate Sub DelegateHome(boolSetGripperToOpen As Boolean)
     Public Delegate Sub DelegateMoveArm(ByRef taaDesiredArmAngles As typeArmAngles, ByRef intIterations As Integer)
     Public Delegate Sub DelegateOpenGripper()
