@@ -41,8 +41,11 @@ Partial Public Class frmArm
             Do While (Abs(Atan(tpcObject.X / tpcObject.Y)) * 57.29578 > 2 Or Not ftnObjectWithinReach(tpcObject, intObjectNumber)) And boolShutDown = False And boolStop = False
 
                 ' Each pass drives closer and then re-locates with the sanity check on. There is
-                ' no pass limit: the loop ends only when the bearing is within 2° and the object
-                ' is in reach, or on stop or shutdown.
+                ' no pass limit: the loop ends when the bearing is within 2° and the object
+                ' is in reach, on stop or shutdown, or when no standoff distance can be computed.
+                If Single.IsNaN(ftnPickUpDistance_mm(tpcObject, intObjectNumber)) Then
+                    Exit Do
+                End If
                 tbpBotPose = ftnForwardToObject(tbpBotPose, tpcObject, intObjectNumber, boolLocated)
                 tpcObject = ftnPointAndLocate(tbpBotPose, tpcObject, intObjectNumber, boolLocated, True)
             Loop
@@ -543,7 +546,9 @@ Partial Public Class frmArm
                     ' With boolLocalize True this calls ftnPointAndLocate, which calls back into
                     ' this function. The chain ends only when the bearing is inside the threshold
                     ' or a stop or shutdown flag is set.
+                    tbpBotPose = ftnTurnToObject
                     tpcObject = ftnPointAndLocate(tbpBotPose, tpcObject, intObjectNumber, boolLocated, False)
+                    ftnTurnToObject = tbpBotPose
                 End If
             End If
 
