@@ -375,6 +375,7 @@ Partial Public Class frmArm
                 ' face 270.
                 tbpBotPose = ftnBotTurnToOrientation(tbpBotPose, 270)
                 sngBotLinearVelocityPlanned = Min(sngBotLinearVelocityMax, 10)
+                Call subRecalculateBotSpeeds()
                 ' Slow speed with collision detection off lets the bot push the door shut by
                 ' reversing.
                 boolCollisionDetectionEnable = False
@@ -383,6 +384,7 @@ Partial Public Class frmArm
                 tbpBotPose = ftnBotFwdDistance(tbpBotPose, -2)
                 boolCollisionDetectionEnable = True
                 sngBotLinearVelocityPlanned = sngBotLinearVelocityMax
+                Call subRecalculateBotSpeeds()
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION In subCloseFridge :  " & ex.ToString)
