@@ -288,7 +288,8 @@ Partial Public Class frmArm
                 ' ftnJointAngleVerify. The elbow is raised 20 so the gripper tilts further than
                 ' the shoulder moves.
                 taaLocalArmAngles.sngShoulder = ftnJointAngleVerify(taaArmAngles.sngShoulder + 10)
-                taaLocalArmAngles.sngElbow = taaArmAngles.sngElbow + 20
+                Dim sngElbowAngle As Single = ftnJointAngleVerify(taaArmAngles.sngElbow + 20 - taaLocalArmAngles.sngShoulder)
+                taaLocalArmAngles.sngElbow = sngElbowAngle + taaLocalArmAngles.sngShoulder
                 subMoveArmToNewAngles(taaLocalArmAngles, 1)
             ElseIf boolLookDownAPI Then
                 boolLookDownAPI = False
@@ -376,6 +377,7 @@ Partial Public Class frmArm
                 taaLocalArmAngles.sngElbow = 0
                 taaLocalArmAngles.sngGripperOpening = sngGripperOpenAngle
                 subMoveArmToNewAngles(taaLocalArmAngles, 9)
+                boolDebugArm = False
                 Beep()
                 Process.Start("notepad", "TorreRio_Log.txt")
             End If
