@@ -82,6 +82,8 @@ Public Class frmCompass
     Public Function ftnCompassCheck(ByVal tbpCompassPose As typeBotPose, _
                                     ByVal tbpEstimatedPose As typeBotPose) As typeBotPose
         Try
+            ftnCompassCheck = tbpEstimatedPose
+
             If boolDebugCompass Then
                 frmDebug.WritePose("ftnCompassCheck  tbpEstimatedPose ", tbpEstimatedPose)
                 frmDebug.WritePose("ftnCompassCheck  tbpCompassPose ", tbpCompassPose)
@@ -166,6 +168,7 @@ Public Class frmCompass
 
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subUpdateOrientation")
+            Timer1.Enabled = True
         End Try
     End Sub
 
