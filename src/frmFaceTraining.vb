@@ -59,7 +59,7 @@ Public Class frmFaceTraining
             End If
 
             While boolFileUnique
-                If Not System.IO.File.Exists(Application.StartupPath & "/TrainedFaces/facename") Then
+                If Not System.IO.File.Exists(Application.StartupPath & "/TrainedFaces/" & writefilename) Then
                     boolFileUnique = False
                 Else
                     writefilename = "face_" & NAME_PERSON.Text & "_" & random.Next.ToString & ".jpg"
@@ -77,7 +77,8 @@ Public Class frmFaceTraining
             If System.IO.File.Exists(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml") Then
 
                 Dim isXmlOpen As Boolean = True
-                ' Retries every 10 ms with no upper limit. Each failed attempt starts a fresh
+                ' Retries every 10 ms with no upper limit while the file cannot be read. Content
+                ' that is not valid XML is not retried. Each retried attempt starts a fresh
                 ' XmlDocument so a partly loaded one is not reused.
                 While isXmlOpen
                     Try
@@ -85,6 +86,8 @@ Public Class frmFaceTraining
                         xmlDocumnt.XmlResolver = Nothing
                         xmlDocumnt.Load(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
                         isXmlOpen = False
+                    Catch xmlEx As Xml.XmlException
+                        Throw
                     Catch
                         xmlDocumnt = Nothing
                         xmlDocumnt = New Xml.XmlDocument
@@ -110,7 +113,7 @@ Public Class frmFaceTraining
 
             Else
                 'This section will create a new XML if the document is not existing
-                Dim fstream As System.IO.FileStream = System.IO.File.OpenWrite(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
+                Using fstream As System.IO.FileStream = System.IO.File.OpenWrite(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
                 Using writer As Xml.XmlWriter = Xml.XmlWriter.Create(fstream)
                     'Create the starting node of the document
                     writer.WriteStartDocument()
@@ -131,7 +134,7 @@ Public Class frmFaceTraining
                 End Using
                 ' The writer does not close a stream it did not open, so the stream is closed
                 ' here.
-                fstream.Close()
+                End Using
             End If
             ' True only after both the image and its label entry are saved. Any exception is
             ' logged and gives False.
@@ -170,11 +173,11 @@ Public Class frmFaceTraining
             'Checks if the List has the number of faces needed for training. Default is 10 faces.    
             If resultImages.Count = intNumFacesToAquire Then
                 If Not ftnSaveTrainingData(picbxFaceTraining.Image) Then
-                    MessageBox.Show("Error", "Error in saving file info. Training data not saved", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Error in saving file info. Training data not saved", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
             Else
                 If Not ftnSaveTrainingData(picbxFaceTraining.Image) Then
-                    MessageBox.Show("Error", "Error in saving file info. Training data not saved", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Error in saving file info. Training data not saved", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
             End If
 
@@ -209,11 +212,11 @@ Public Class frmFaceTraining
     End Sub
 
     Private Sub NEXT_BTN_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNextImage.Click
-        ' Shows the image at the current position and then moves forward, never past Count - 1. An
+        ' Moves forward and then shows the image at the new position, never past Count - 1. An
         ' empty list only disables the button.
         If intResultsListPos < resultImages.Count - 1 Then
-            picbxFaceTraining.Image = resultImages.Item(intResultsListPos).ToBitmap
             intResultsListPos = intResultsListPos + 1
+            picbxFaceTraining.Image = resultImages.Item(intResultsListPos).ToBitmap
             btnPrevImage.Enabled = True
         Else
             btnNextImage.Enabled = False
@@ -238,7 +241,7 @@ Public Class frmFaceTraining
         For i = 0 To resultImages.Count - 1
             picbxFaceTraining.Image = resultImages.Item(i).ToBitmap
             If Not ftnSaveTrainingData(picbxFaceTraining.Image) Then
-                MessageBox.Show("Error", "Error in saving file info. Training data not saved", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Error in saving file info. Training data not saved", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
             ' This blocks the UI thread, so ten images take at least 1 second.
             Threading.Thread.Sleep(100)
