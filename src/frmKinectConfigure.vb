@@ -143,10 +143,11 @@ Public Class classScanner
         Dim strNewAngle As String = InputBox("Enter Default Elevation Angle (-27 to 27 degrees) ", "Elevation Angle", Str(intDefaultElevation))
 
         If strNewAngle <> "" And IsNumeric(strNewAngle) Then
-            intDefaultElevation = Convert.ToInt16(strNewAngle)
+            Dim dblNewAngle As Double = CDbl(strNewAngle)
             ' Clamped to the -27 to 27 range given in the prompt.
-            If intDefaultElevation < -27 Then intDefaultElevation = -27
-            If intDefaultElevation > 27 Then intDefaultElevation = 27
+            If dblNewAngle < -27 Then dblNewAngle = -27
+            If dblNewAngle > 27 Then dblNewAngle = 27
+            intDefaultElevation = CShort(dblNewAngle)
 
             K_Sensor.ElevationAngle = intDefaultElevation
             boolSettingsChanged = True
