@@ -183,8 +183,10 @@ Public Class frmLandmarkConfiguration
             ' The Focused test keeps Text written by subConfigureMenu, or by this handler, from
             ' being taken as a new choice. Nothing changes unless face recognition or video is
             ' enabled.
-            If mnuVidSelectComboBox.Focused And (boolEnableFaceRecognition Or boolEnableVideo) Then
+            If mnuVidSelectComboBox.Focused And mnuVidSelectComboBox.SelectedIndex >= 0 And (boolEnableFaceRecognition Or boolEnableVideo) Then
                 intVideoSource = Val(mnuVidSelectComboBox.SelectedIndex)
+                ' Rebuild the lists so the resolutions match the newly chosen device.
+                subPopulateCameraList()
                 mnuVidSelectComboBox.Text = "Video Device : " & mnuVidSelectComboBox.Items(intVideoSource).ToString
                 boolSettingsChanged = True
                 frmVideo.subInitializeCapture()
