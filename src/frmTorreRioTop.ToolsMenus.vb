@@ -271,8 +271,11 @@ Partial Public Class frmTorreRioTop
     Private Sub mnuApiPassword_Click(sender As Object, e As EventArgs) Handles mnuApiPassword.Click
 
         Try
-            strApiPassword = InputBox("Enter the Password ", " Password", strApiPassword)
-            boolSettingsChanged = True
+            Dim Answer As String = InputBox("Enter the Password ", " Password", strApiPassword)
+            If Answer <> "" Then
+                strApiPassword = Answer
+                boolSettingsChanged = True
+            End If
 
             Call subConfigureMenu()
 
