@@ -130,7 +130,7 @@ Partial Public Class frmTorreRioTop
                     ' lock the map again.
                     subUnLockMap(bmpdTemp)
                 Next
-
+                frmDebug.subWriteLogs(" copy bmpMapData   Time = " & ftnElapsedTimeS() / 1000)
 
                 tmiMoveInfo.timeMoveCommandSent = Now
                 For i = 1 To 100
@@ -150,7 +150,6 @@ Partial Public Class frmTorreRioTop
                 Next
                 frmDebug.subWriteLogs(" ftnFindPathToDestination Time = " & ftnElapsedTimeS() / 100)
 
-                frmDebug.subWriteLogs(" copy bmpMapData   Time = " & ftnElapsedTimeS() / 1000)
                 subWait_ms(500)
                 tmiMoveInfo.timeMoveCommandSent = Now
                 For i = 1 To 50
@@ -212,20 +211,20 @@ Partial Public Class frmTorreRioTop
                 frmDebug.subWriteLogs(" access 1   Time = " & ftnElapsedTimeS())
                 subSpeak("play phrase Beep")
 
-                Dim WidthMiminNum As Integer = 1
+                Dim WidthMiminNum As Long = 1
                 tmiMoveInfo.timeMoveCommandSent = Now
                 Dim intnum As Integer = 1
                 For i = 1 To 100000000
                     intnum = i
-                    ' The / operator always divides in Double, so intnum / i is 1.0 here and CInt
-                    ' rounds the sum back to Integer.
-                    WidthMiminNum = CInt(intnum + intnum / i + WidthMiminNum + 1)
+                    ' The / operator always divides in Double, so intnum / i is 1.0 here and CLng
+                    ' rounds the sum back to Long.
+                    WidthMiminNum = CLng(intnum + intnum / i + WidthMiminNum + 1)
                 Next
                 frmDebug.subWriteLogs(" assign   Time = " & ftnElapsedTimeS() & "    " & WidthMiminNum)
                 tmiMoveInfo.timeMoveCommandSent = Now
                 For i = 1 To 100000000
                     Dim intnum0 As Integer = i
-                    WidthMiminNum = CInt(intnum0 + intnum0 / i + WidthMiminNum + 1)
+                    WidthMiminNum = CLng(intnum0 + intnum0 / i + WidthMiminNum + 1)
                 Next
                 frmDebug.subWriteLogs(" Dim + assign   Time = " & ftnElapsedTimeS() & "    " & WidthMiminNum)
 
