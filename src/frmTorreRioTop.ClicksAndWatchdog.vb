@@ -291,6 +291,7 @@ Partial Public Class frmTorreRioTop
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in timerWatchDog_Tick: :  " & ex.ToString)
+            timerWatchDog.Enabled = True
         End Try
 
     End Sub
