@@ -242,7 +242,9 @@ Partial Public Class frmTorreRioTop
                 ' bmpMap alone meanwhile. The clone means later drawing on bmpMap does not change
                 ' the picture shown.
                 boolMapLocked = True
+                Dim imgPrevious As Image = myMap.Image
                 myMap.Image = bmpMap.Clone
+                If imgPrevious IsNot Nothing AndAlso imgPrevious IsNot bmpMap Then imgPrevious.Dispose()
                 boolMapLocked = False
                 Refresh()
                 ' Under Mono the form's Refresh paints the form only; the map's own repaint would
