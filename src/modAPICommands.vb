@@ -88,16 +88,16 @@ Module modAPICommands
                 sngMaxTravel = CSng(Val(strSplit(2)))
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "pose" Then
-                If Val(CDbl(strSplit(2)) >= 0) Then tbpBotPose.Location.X = CShort(Int(Val(strSplit(2))))
-                If Val(CDbl(strSplit(3)) >= 0) Then tbpBotPose.Location.Y = CShort(Int(Val(strSplit(3))))
-                If Val(CDbl(strSplit(4)) >= 0) Then tbpBotPose.LocationUncertainty.X = CShort(Int(Val(strSplit(4))))
-                If Val(CDbl(strSplit(5)) >= 0) Then tbpBotPose.LocationUncertainty.Y = CShort(Int(Val(strSplit(5))))
-                If Val(CDbl(strSplit(6)) >= 0) Then tbpBotPose.Orientation = CShort(Int(Val(strSplit(6))))
-                If Val(CDbl(strSplit(7)) >= 0) Then tbpBotPose.OrientationUncertainty = CShort(Int(Val(strSplit(7))))
+                If strSplit(2) <> "*" AndAlso Val(CDbl(strSplit(2)) >= 0) Then tbpBotPose.Location.X = CShort(Int(Val(strSplit(2))))
+                If strSplit(3) <> "*" AndAlso Val(CDbl(strSplit(3)) >= 0) Then tbpBotPose.Location.Y = CShort(Int(Val(strSplit(3))))
+                If strSplit(4) <> "*" AndAlso Val(CDbl(strSplit(4)) >= 0) Then tbpBotPose.LocationUncertainty.X = CShort(Int(Val(strSplit(4))))
+                If strSplit(5) <> "*" AndAlso Val(CDbl(strSplit(5)) >= 0) Then tbpBotPose.LocationUncertainty.Y = CShort(Int(Val(strSplit(5))))
+                If strSplit(6) <> "*" AndAlso Val(CDbl(strSplit(6)) >= 0) Then tbpBotPose.Orientation = CShort(Int(Val(strSplit(6))))
+                If strSplit(7) <> "*" AndAlso Val(CDbl(strSplit(7)) >= 0) Then tbpBotPose.OrientationUncertainty = CShort(Int(Val(strSplit(7))))
                 frmTorreRioTop.subGuiUpdate()
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "ranger" Then
-                If Val(strSplit(2)) >= 0 And Val(strSplit(2)) <= UBound(trfRangeFinders) And Val(strSplit(3)) >= 0 Then
+                If Val(strSplit(2)) >= 1 And Val(strSplit(2)) <= UBound(trfRangeFinders) And Val(strSplit(3)) >= 0 Then
                     If Val(strSplit(2)) > intHighestEnabledRangerNumber Then
                         intHighestEnabledRangerNumber = CShort(Val(strSplit(2)))
                         frmRangeFinder.updnFinderNumber.Maximum = intHighestEnabledRangerNumber
@@ -105,7 +105,7 @@ Module modAPICommands
                     trfRangeFinders(CInt(Val(strSplit(2)))).intOrientation = CShort(Val(strSplit(3)))
                     trfRangeFinders(CInt(Val(strSplit(2)))).sngRange = ftnCmToMapUnits(CSng(Val(strSplit(4))))
                     trfRangeFinders(CInt(Val(strSplit(2)))).boolEnable = True
-                    If Val(strSplit(5)) >= 0 Then
+                    If strSplit(5) <> "*" AndAlso Val(strSplit(5)) >= 0 Then
                         trfRangeFinders(CInt(Val(strSplit(2)))).sngMaxRange = ftnCmToMapUnits(CSng(Val(strSplit(5))))
                     Else
                         trfRangeFinders(CInt(Val(strSplit(2)))).sngMaxRange = 80
@@ -151,14 +151,14 @@ Module modAPICommands
                 End If
                 strAPIMessage = "OK"
             ElseIf strSplit(0) = "set" And strSplit(1) = "laptop_battery" Then
-                If Val(CDbl(strSplit(2)) >= 0) Then
+                If strSplit(2) <> "*" AndAlso Val(CDbl(strSplit(2)) >= 0) Then
                     sngLaptopBatteryPercent = CSng(Int(Val(strSplit(2)) * 100))
                     frmTorreRioTop.subUpdateStatusLine()
                 End If
                 strAPIMessage = "OK"
-            ElseIf strSplit(1) = "destination" Then
-                If Val(CDbl(strSplit(2)) >= 0) Then tmcDestination.X = CShort(Int(Val(strSplit(2))))
-                If Val(CDbl(strSplit(3)) >= 0) Then tmcDestination.Y = CShort(Int(Val(strSplit(3))))
+            ElseIf strSplit(0) = "set" And strSplit(1) = "destination" Then
+                If strSplit(2) <> "*" AndAlso Val(CDbl(strSplit(2)) >= 0) Then tmcDestination.X = CShort(Int(Val(strSplit(2))))
+                If strSplit(3) <> "*" AndAlso Val(CDbl(strSplit(3)) >= 0) Then tmcDestination.Y = CShort(Int(Val(strSplit(3))))
                 tmcDestination = ftnCheckMapArrayLimits(tmcDestination)
                 boolStop = False
                 boolDock = False

@@ -170,6 +170,9 @@ Public Class ApiTests
                 ' A bearing is a compass heading: 90 - bearing.
                 Assert.Equal(strOK, apiCaller.ftnSend("set bearing 30 1"))
                 Assert.Equal("POSE = 50 80 2 3 60 1" & vbCrLf & strOK, apiCaller.ftnSend("get pose"))
+                ' Fields left out keep their values.
+                Assert.Equal(strOK, apiCaller.ftnSend("set pose 40 70"))
+                Assert.Equal("POSE = 40 70 2 3 60 1" & vbCrLf & strOK, apiCaller.ftnSend("get pose"))
                 Assert.Equal(strOK, apiCaller.ftnSend("set laptop_battery 0.42"))
                 Assert.Equal(42, sngLaptopBatteryPercent)
                 Assert.Equal("stopped" & vbCrLf & strOK, apiCaller.ftnSend("get status"))
@@ -219,6 +222,9 @@ Public Class ApiTests
                 Assert.Equal(tbpBefore, tbpBotPose)
                 Assert.Equal(strOK, apiCaller.ftnSend("dock"))
                 Assert.Equal("docked" & vbCrLf & strOK, apiCaller.ftnSend("get status"))
+                Assert.Equal(tmcDock, tbpBotPose.Location)
+                ' Only the set command drives to the destination.
+                apiCaller.ftnSend("get destination")
                 Assert.Equal(tmcDock, tbpBotPose.Location)
                 Dim strLocalized As String = apiCaller.ftnSend("localize")
                 Assert.Equal(ftnPose("Pose"), strLocalized)
