@@ -14,6 +14,7 @@ Module modBackground
 				Thread.CurrentThread.Name = "threadBackground"
 				Thread.CurrentThread.Priority = ThreadPriority.AboveNormal
 				While boolShutDown = False
+					Try
 					If tmiMoveInfo.boolBotIsMoving Then
 						Do
 							' Update bot pose based on odometry updates
@@ -55,6 +56,10 @@ Module modBackground
 					End If
 
 					subWait_ms(550)
+					Catch ex As Exception
+						frmDebug.subWriteLogs(" EXCEPTION in subBackgroundMonitor :  " & ex.ToString)
+						subWait_ms(550)
+					End Try
 				End While
 
 			Catch ex As Exception
