@@ -98,7 +98,7 @@ Module modCollision
                 End If
 
                 'If there is a new collision, find out the pose and drive backward
-                If byteCollisionCode <> 7 Then
+                If byteCollisionCode <> 7 AndAlso Not boolCollisionDetected Then
 
                     '------------ Stop and determine location (dead reckoning) when collision occurs -------------------
                     'Initially, estimated pose = starting pose.  When the error is greater than 0.2 ft then
@@ -196,6 +196,8 @@ Module modCollision
         ' Collision Recovery
         '=========================================================================================
         'After stopping for a collision, this drives backwards and then goes forward in a different orientation
+        Dim boolEnableBumperSwitchesTemp As Boolean = False
+        Dim boolRecoveryActive As Boolean = False
         Try
 
             ' Default result is the incoming pose, returned as-is if boolStop is set and nothing
@@ -209,6 +211,7 @@ Module modCollision
 
                 'Disable collision detection while moving the bot backwards
                 boolCollisionDetectionEnable = False
+                boolRecoveryActive = True
 
                 frmDebug.subWriteLogs(Color.Purple, " }}}}}}}}}}  WARNING: Collision Recovery Initiated")
 
@@ -217,7 +220,7 @@ Module modCollision
                 subWait(250)
 
                 'When backing up with a collision, bumper switches don't stop
-                Dim boolEnableBumperSwitchesTemp As Boolean = boolEnableBumperSwitches_ER1
+                boolEnableBumperSwitchesTemp = boolEnableBumperSwitches_ER1
                 ' Saved above and restored after recovery, so backing away from the obstacle is
                 ' not halted by the same bumpers.
                 boolEnableBumperSwitches_ER1 = False
@@ -359,6 +362,7 @@ Module modCollision
 
                 'Restore test condition to original value
                 boolEnableBumperSwitches_ER1 = boolEnableBumperSwitchesTemp
+                boolRecoveryActive = False
 
             End If  'Was not stopped manually
 
@@ -377,7 +381,14 @@ Module modCollision
 
         Catch ex As Exception
 
-            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnCollisionRecovery")
+            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnCollisionRecovery: " & ex.Message)
+
+            If boolRecoveryActive Then
+                boolCollisionDetected = False
+                byteCollisionCode = 7
+                boolCollisionDetectionEnable = True
+                boolEnableBumperSwitches_ER1 = boolEnableBumperSwitchesTemp
+            End If
 
         End Try
 
