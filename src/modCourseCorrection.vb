@@ -138,9 +138,9 @@ Public Module modCourseCorrection
                             ElseIf strTypeOfMove = "Turn" And sngBotAngularVelocity <= 25 And boolEnableLocalizationWhileMoving = True Then
                                 ' During turns, localizes only at angular velocity 25 or less and
                                 ' while more than 10 degrees remain.
+                                tbpPossibleActualPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, 0.0, tbpTargetPoseGlobal)
                                 If Math.Abs(ftnAngleDifference(tbpPossibleActualPose.Orientation, tbpTargetPoseGlobal.Orientation)) > 10 Then
                                     '
-                                    tbpPossibleActualPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, 0.0, tbpTargetPoseGlobal)
                                     tbpPossibleActualPose.OrientationUncertainty += 15
                                     tbpScanPose = ftnLocalizeFrom2DScan_Top(tbpPossibleActualPose, tbpPossibleActualPose, True, boolValidLocation, sngRMS__Error)
                                     If sngRMS__Error < 0.35F Then
