@@ -62,7 +62,9 @@ Module modDriveToDestination
             frmTorreRioTop.subGuiUpdate()
             boolDrivingToDestination = False
         Catch ex As Exception
-            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subDriveToDestination_Top")
+            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subDriveToDestination_Top: " & ex.Message)
+            boolDrivingToDestination = False
+            ftnSendCommand("stop")
         End Try
     End Sub
 
