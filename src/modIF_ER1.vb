@@ -203,6 +203,7 @@ Module modIF_ER1
            ByRef byteOpCode As Byte, ByRef byte3 As Byte, ByRef byte4 As Byte, ByRef byte5 As Byte, _
            ByRef byte6 As Byte, ByRef byte7 As Byte, ByRef byte8 As Byte, ByRef intBytesToReceive As Integer) As UInt32
         Dim timeOut As Date, retries As Integer
+        Dim myTicket As New Object
 
 
         Try
@@ -211,11 +212,13 @@ Module modIF_ER1
                 If boolBotConnected Then
                     '------------------------------------------------------------------
                     'manage waiting for many threads to get ftnSendER1_CommandTop time slice
-                    queueMessageThread.Enqueue(Thread.CurrentThread.Name)
+                    SyncLock queueMessageThread
+                        queueMessageThread.Enqueue(myTicket)
+                    End SyncLock
                     timeOut = Now.AddMilliseconds(2500)
-                    ' Each caller waits until its own thread name is at the head of the queue.
+                    ' Each caller waits until its own entry is at the head of the queue.
                     ' After 2.5 s, or on shutdown, it goes ahead anyway.
-                    Do Until queueMessageThread.Peek Is Thread.CurrentThread.Name Or Now >= timeOut Or boolShutDown
+                    Do Until ftnQueueHeadIs(myTicket) Or Now >= timeOut Or boolShutDown
                         Thread.Sleep(15)
                     Loop
                     If Now > timeOut And boolDebugER1IF Then
@@ -242,9 +245,9 @@ Module modIF_ER1
                         retries += 1
                         'exit if no retry need
                     Loop Until retries = 2 Or boolBotConnected Or boolShutDown
-                    ' On the normal path each call adds one queue entry and removes one from the
-                    ' head.
-                    queueMessageThread.Dequeue()
+                    ' On the normal path each call adds one queue entry and removes its own
+                    ' entry.
+                    subQueueRemove(myTicket)
                 Else
                     If boolShutDown Then
                         ftnER1_Close()
@@ -256,6 +259,24 @@ Module modIF_ER1
             frmDebug.subWriteLogs(" EXCEPTION in ftnSendER1_CommandTop :  " & ex.ToString)
         End Try
     End Function 'ftnSendER1_CommandTop
+
+    Private Function ftnQueueHeadIs(ByVal ticket As Object) As Boolean
+        SyncLock queueMessageThread
+            Return queueMessageThread.Count > 0 AndAlso queueMessageThread.Peek() Is ticket
+        End SyncLock
+    End Function
+
+    Private Sub subQueueRemove(ByVal ticket As Object)
+        SyncLock queueMessageThread
+            Dim remaining As Integer = queueMessageThread.Count
+            For i As Integer = 1 To remaining
+                Dim item As Object = queueMessageThread.Dequeue()
+                If item IsNot ticket Then
+                    queueMessageThread.Enqueue(item)
+                End If
+            Next
+        End SyncLock
+    End Sub
 
     '------------------------------------------------------------------------
     ' Function ftnSendER1_Command
