@@ -6,7 +6,7 @@ Module modIF_ER1_Direct
     ''' <summary>
     ''' Holds the names of threads waiting to send; only the thread at the head may use the port.
     ''' </summary>
-    Private queueMessageThread As New Queue
+    Private queueMessageThread As Queue = Queue.Synchronized(New Queue)
 #End Region
 
 
@@ -260,8 +260,8 @@ Module modIF_ER1_Direct
                 Loop Until intRetry = 2 Or boolBotConnected
 
                 ' Must run once for every Enqueue, or every later caller waits out the full 2500
-                ' ms.
-                queueMessageThread.Dequeue()
+                ' ms. The caller takes out its own entry, which is not the head after a timeout.
+                subLeaveQueue(Threading.Thread.CurrentThread.Name)
 
 
             ElseIf boolShutDown Then
@@ -276,6 +276,24 @@ Module modIF_ER1_Direct
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Removes the caller's first entry from the queue, wherever it stands.
+    ''' </summary>
+    Private Sub subLeaveQueue(ByVal strName As String)
+        SyncLock queueMessageThread.SyncRoot
+            Dim objItems() As Object = queueMessageThread.ToArray()
+            queueMessageThread.Clear()
+            Dim boolRemoved As Boolean = False
+            For Each objItem As Object In objItems
+                If Not boolRemoved And objItem Is strName Then
+                    boolRemoved = True
+                Else
+                    queueMessageThread.Enqueue(objItem)
+                End If
+            Next
+        End SyncLock
+    End Sub
 
     Public Function ftnSendER1SerialCommand(ByRef intBytesToSend As Short, _
                                          ByRef byteAddress As Byte, _
@@ -298,7 +316,7 @@ Module modIF_ER1_Direct
                 ' checksum is the two's complement of the byte sum, so all bytes add to 0 modulo
                 ' 256; for address 1 and opcode 248 the sum is 249 and the checksum is 7.
                 Dim byteBuffer() As Byte = {byteAddress, _
-                                            (Not (byteAddress + byteOpCode + byte3 + byte4 + byte5 + byte6 + byte7 + byte8) + 1), _
+                                            CByte((Not (CInt(byteAddress) + byteOpCode + byte3 + byte4 + byte5 + byte6 + byte7 + byte8) + 1) And &HFF), _
                                             0, _
                                             byteOpCode, _
                                             byte3, _
@@ -308,7 +326,7 @@ Module modIF_ER1_Direct
                                             byte7, _
                                             byte8}
 
-                If boolDebugER1IF Then subSendDebug(byteBuffer, intBytesToReceive)
+                If boolDebugER1IF Then subSendDebug(byteBuffer, intBytesToSend)
 
                 ' Only the first intBytesToSend bytes go out. With 4 that is address, checksum,
                 ' zero and opcode, yet the checksum still counts byte3 to byte8, so those must
@@ -324,7 +342,7 @@ Module modIF_ER1_Direct
                     frmDebug.subWriteLogs(CStr(ftnElapsedTimeS()) & _
                                           " ##################### " & _
                                           "   ftnSendER1SerialCommand: Retry ftnGetResponse")
-                    subSendDebug(byteBuffer, intBytesToReceive)
+                    subSendDebug(byteBuffer, intBytesToSend)
                     ftnSendER1SerialCommand = ftnGetResponse(intBytesToReceive, boolReceived)
 
                 End If
