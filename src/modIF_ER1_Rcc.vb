@@ -212,10 +212,10 @@ Module modIF_ER1_Rcc
             If intTimeOut > 0 Then evntER1DataReceived.WaitOne(intTimeOut)
             evntER1DataReceived.Reset()
             ftnGetER1Response = strER1ReceiveMessage
-            ' Frees the receive callback blocked after signalling, so it can post the next read.
-            evntER1ClientDataPassed.Set()
             ' Cleared after the read so the same reply is not returned twice.
             strER1ReceiveMessage = ""
+            ' Frees the receive callback blocked after signalling, so it can post the next read.
+            evntER1ClientDataPassed.Set()
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnGetER1Response " & ex.ToString)
@@ -240,7 +240,8 @@ Module modIF_ER1_Rcc
                     Connected = False
                     boolErrorDetected = False
                     intNoResponseCounter = 0
-                    Dim ER1ClientSocket As Net.Sockets.Socket
+                    Dim ER1ClientSocket As Net.Sockets.Socket = Nothing
+                    Try
 
                     Dim socketIPEndPoint As New Net.IPEndPoint(ipRobot_IPAddress, intRobot_Port)
                     'set up the ipAddress
@@ -280,6 +281,10 @@ Module modIF_ER1_Rcc
                         End If
                     Loop
                     subDisconnect(ER1ClientSocket)
+                    Catch ex As Exception
+                        frmDebug.subWriteLogs(" EXCEPTION in subMain (modIF_ER1_AClient")
+                        subDisconnect(ER1ClientSocket)
+                    End Try
                 Loop
             Catch ex As Exception
                 frmDebug.subWriteLogs(" EXCEPTION in subMain (modIF_ER1_AClient")
@@ -363,9 +368,7 @@ Module modIF_ER1_Rcc
                     stateObject = CType(ar.AsyncState, typeSocketClass)
                     client = stateObject.workSocket
                     bytesRead = client.EndReceive(ar)
-                    ' Each callback replaces the shared message rather than extending it. A
-                    ' partial line not read before the next chunk arrives is overwritten.
-                    strER1ReceiveMessage = ""
+                    ' Each callback extends the shared message; the reader clears it once read.
 
                     If Connected = True And boolErrorDetected = False And bytesRead > 0 And boolShutDown = False And client IsNot Nothing Then
 
@@ -401,6 +404,7 @@ Module modIF_ER1_Rcc
 
                     ' Re-posting the receive is what keeps the read chain alive. If any condition
                     ' fails here, nothing reads again until subMain reconnects.
+                    If bytesRead = 0 Then boolErrorDetected = True
                     If Connected = True And boolShutDown = False And boolErrorDetected = False And client IsNot Nothing Then
                         client.BeginReceive(stateObject.byteReceiveBuffer, 0, 4096, 0, New AsyncCallback(AddressOf subReceiveCallback), stateObject)
                     End If
@@ -438,6 +442,7 @@ Module modIF_ER1_Rcc
             Try
                 If Connected = True And boolErrorDetected = False And boolShutDown = False And ar IsNot Nothing Then
                     Dim client As Net.Sockets.Socket = CType(ar.AsyncState, Net.Sockets.Socket)
+                    client.EndSend(ar)
                     ' Set only when the connection is still healthy; otherwise subSend falls
                     ' through after its 300 ms wait.
                     evntER1DataSent.Set()
