@@ -196,7 +196,7 @@ Module modIF_ER1_Rcc_Top
                     ' Turn overshoot: 4 plus a thirtieth of the amount, so 90 becomes 97.
                     sngCurveHypotenuse += 4 + sngCurveHypotenuse / 30
                 Else
-                    sngCurveHypotenuse -= 4 + sngCurveHypotenuse / 30
+                    sngCurveHypotenuse -= 4 - sngCurveHypotenuse / 30
                 End If
 
                 ' The command is rebuilt from the adjusted amount and token 2 only. strCommand is
@@ -232,6 +232,7 @@ Module modIF_ER1_Rcc_Top
 
 
         Catch ex As Exception
+            strResult = ""
             frmDebug.subWriteLogs(" EXCEPTION in ftnMoveCommand " & ex.ToString)
             frmDebug.subWriteLogs("           strCommand =  " & strCommand)
             frmDebug.subWriteLogs("           tmiMoveInfo.tomTypeOfMove =  " & tmiMoveInfo.tomTypeOfMove.ToString)
@@ -489,7 +490,7 @@ Module modIF_ER1_Rcc_Top
         'Exit:      
 
         Dim intCount        As Integer
-        Dim sngResult As Short = 0
+        Dim sngResult As Integer = 0
         Dim strResult As String
         ftnGetAnalog = ""
 
@@ -504,9 +505,8 @@ Module modIF_ER1_Rcc_Top
                     For intCount = 1 To UBound(strParsedText)
                         If Not strParsedText(intCount) Is Nothing And Not strParsedText(intCount) = "" Then
                             ' sngResult is not reset per token, so an empty token repeats the
-                            ' previous value: "OK 12  40" yields "12 12 40 ". A value above 32767
-                            ' overflows Short and ends the loop with the readings gathered so far.
-                            sngResult = CShort(Int(Val(strParsedText(intCount))))
+                            ' previous value: "OK 12  40" yields "12 12 40 ".
+                            sngResult = CInt(Int(Val(strParsedText(intCount))))
                         End If
                         'Concatenate all analog readings
                         ftnGetAnalog &= sngResult.ToString & " "
