@@ -25,6 +25,7 @@ Module modIF_ER1_Serial
         ' chosen.
         If boolShutDown = False And strBotComPort <> "None" And portnames.Contains(strBotComPort) = True Then
 
+          If comBot Is Nothing Then comBot = New IO.Ports.SerialPort
           If comBot.IsOpen = False Then
             ' Find the current COM port and set the serial port (from dial up menu)
             ' Configure the Serial Port settings
@@ -127,7 +128,7 @@ Module modIF_ER1_Serial
         ' Two's complement of the sum of the eight data bytes, so the data bytes plus this byte
         ' total zero modulo 256. For example, &H01 + &HF8 = &HF9, which gives &H07, and &HF9 +
         ' &H07 = &H100.
-        ucMessage(1) = System.Convert.ToByte((((Not (byte1 + byte2 + byte3 + byte4 + byte5 + byte6 + byte7 + byte8)) And &HFF) + 1) And &HFF)
+        ucMessage(1) = System.Convert.ToByte((((Not (CInt(byte1) + byte2 + byte3 + byte4 + byte5 + byte6 + byte7 + byte8)) And &HFF) + 1) And &HFF)
         ucMessage(2) = &H0 '  Last checksum value
         ucMessage(3) = byte2
         ucMessage(4) = byte3
