@@ -161,7 +161,7 @@ Module modIF_ER1_Serial_Top
             If sngAngle > 0 Then
                 sngAngle = sngAngle + (4 + sngAngle / 30)
             Else
-                sngAngle = sngAngle - (4 + sngAngle / 30) ' adds 4 deg. Needed because of velocities set great...
+                sngAngle = sngAngle - (4 - sngAngle / 30) ' adds 4 deg. Needed because of velocities set great...
             End If
             ' This is the arc each wheel travels in a pivot turn, pi times the separation times
             ' angle over 360. With a separation of 30 and an angle of 97 that is about 25.4 cm, or
