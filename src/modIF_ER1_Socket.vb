@@ -199,7 +199,7 @@ EmergencyExit:
                 ' Recomputed from this response alone, so a completion seen during an earlier
                 ' command does not carry over.
                 boolER1_MoveComplete = (InStr(strResponse, "move done") > 0)
-                boolMoveInProgress = Not boolMove
+                boolMoveInProgress = boolMove And Not boolER1_MoveComplete
             Else
                 strResponse = "COM ERROR"
                 frmDebug.subWriteLogs(Color.Red, " :  WARNING - Bot not connected")
@@ -241,8 +241,8 @@ EmergencyExit:
             strTemp = strER1ReceiveMessage
             ' Releases the receive callback waiting in subReceiveCallback. The shared message is
             ' cleared only after the local copy is taken.
-            evntER1ClientDataPassed.Set()
             strER1ReceiveMessage = ""
+            evntER1ClientDataPassed.Set()
             ' Stays True once any reply has contained "move done". It is only cleared where the
             ' module assigns it directly.
             boolER1_MoveComplete = InStr(strTemp, "move done") > 0 Or _
@@ -396,7 +396,8 @@ EmergencyExit:
                     Dim readSocket As typeSocketClass = CType(ar.AsyncState, typeSocketClass)
                     client = readSocket.workSocket
                     intRecvSize = client.EndReceive(ar)
-                    strER1ReceiveMessage = ""
+                    If intRecvSize = 0 Then boolErrorDetected = True
+                    If InStr(strER1ReceiveMessage, ControlChars.Cr) <> 0 Then strER1ReceiveMessage = ""
                     If Connected And Not boolErrorDetected And intRecvSize > 0 And Not boolShutDown And Not client Is Nothing Then
                         ' Chunks are only kept while the buffered text stays smaller than the
                         ' receive buffer.
@@ -460,6 +461,7 @@ EmergencyExit:
                 If Connected And Not boolErrorDetected And Not boolShutDown Then
                     If ar Is Nothing Then : Exit Sub : End If
                     Dim client As Socket = CType(ar.AsyncState, Socket)
+                    client.EndSend(ar)
                     evntER1DataSent.Set()
                 End If
             Catch ex As Exception
