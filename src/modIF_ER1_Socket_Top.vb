@@ -76,13 +76,11 @@ Module modIF_ER1_Socket_Top
             ' already under way when this call began.
             boolBotMovingWhenCalled = boolBotIsMoving
 
-            ' Fields 2 and 4 are taken as X and Y. For example, X=3 and Y=4 give 5 /
-            ' cos(atan(4/3)) = 5 / 0.6 ≈ 8.33.
+            ' Fields 2 and 4 are taken as X and Y. For example, X=3 and Y=4 give 5.
             If strTypeOfMove = "XY" Then
                 'Transform strParsedText for XY move
-                ' Use sqrt(X^2 + Y^2) / Cos(theta) to replace the distance of the first parsedtext
-                sngTravel = CSng(Math.Sqrt(Math.Pow(CSng(Val(strParsedText(2))), 2) + Math.Pow(CSng(Val(strParsedText(4))), 2)) / _
-                                    Math.Cos(Math.Atan(CSng(Val(strParsedText(4))) / CSng(Val(strParsedText(2))))))
+                ' Use sqrt(X^2 + Y^2) to replace the distance of the first parsedtext
+                sngTravel = CSng(Math.Sqrt(Math.Pow(CSng(Val(strParsedText(2))), 2) + Math.Pow(CSng(Val(strParsedText(4))), 2)))
             Else
                 sngTravel = CSng(Val(strParsedText(1)))
             End If
@@ -101,7 +99,7 @@ Module modIF_ER1_Socket_Top
                 End If
                 ' The command is rebuilt from the padded travel and field 2, so the caller's
                 ' original text is not what gets sent.
-                strCommand = "move " & sngTravel & " " & strParsedText(2)
+                strCommand = "move " & sngTravel.ToString(Globalization.CultureInfo.InvariantCulture) & " " & strParsedText(2)
 
             ElseIf strTypeOfMove = "Fwd" Then
                 sngTimeout = Math.Abs((ftnMapUnitsToInches(sngTravel) / (sngBotLinearVelocity * 2.54)) * _
@@ -114,7 +112,7 @@ Module modIF_ER1_Socket_Top
                 Else
                     sngTravel = sngTravel - ftnInchesToMapUnits(0.33333F)
                 End If
-                strCommand = "move " & sngTravel & " " & strParsedText(2)
+                strCommand = "move " & sngTravel.ToString(Globalization.CultureInfo.InvariantCulture) & " " & strParsedText(2)
 
             ElseIf strTypeOfMove = "XY" Then
                 ' For XY moves, velocity is capped at 30 for the timeout and 15000 ms of margin is
