@@ -251,7 +251,7 @@ Module modIF_ER1_Top
                 Case "stop"
                     ' The word after "stop" is the holding power percent. Val turns non-numeric
                     ' text into 0.
-                    strResult = ftnStop(strParsedCommand, CInt(Val(strParsedCommand(1))))
+                    strResult = ftnStop(strParsedCommand, If(UBound(strParsedCommand) >= 1, CInt(Val(strParsedCommand(1))), intPowerStopped))
 
             End Select
         End If
@@ -326,7 +326,7 @@ Module modIF_ER1_Top
         ' Pads the commanded angle so that ftnHysterisesCorrectedAngle reads the intended angle
         ' back. Example: 90 becomes 90 + 0.5 + 90/60 = 92, and 92 reads back as 92 - 0.5 - 92/60,
         ' about 89.97. Course-correction moves are not padded.
-        If tmiMoveInfo.boolCourseCorrection = False Then sngAngle += If(sngAngle > 0, constER1TurnHysterises + sngAngle / sngTurnFudgeFactor, -(constER1TurnHysterises + sngAngle / sngTurnFudgeFactor))
+        If tmiMoveInfo.boolCourseCorrection = False Then sngAngle += If(sngAngle > 0, constER1TurnHysterises + sngAngle / sngTurnFudgeFactor, -(constER1TurnHysterises - sngAngle / sngTurnFudgeFactor))
         ' Each wheel's arc for a spin about the midpoint is pi x separation x angle / 360, with
         ' the separation in cm. Example: separation 40 and 92 degrees give 32.11 cm, about 55,160
         ' steps. The sign is negated here and again in the call below, so both axes get a positive
@@ -354,7 +354,7 @@ Module modIF_ER1_Top
         Dim intVelocity As Integer = CInt(18700 * sngBotLinearVelocityPlanned)
         ' Pads the distance, in inches, away from zero. ftnHysterisesCorrectedDistance removes the
         ' padding on read-back, so 12 is sent as 13 and read as 12.
-        If tmiMoveInfo.boolCourseCorrection = False Then sngTargetDistance += If(sngTargetDistance > 0, constER1FwdHysterises, -constER1FwdHysterises)
+        If tmiMoveInfo.boolCourseCorrection = False Then sngTargetDistance += Math.Sign(sngTargetDistance) * constER1FwdHysterises
         Dim intSteps As Integer = ftnCmsToSteps(ftnInchesToCm(sngTargetDistance))
         Dim bytProfile As Byte = 0
         ' At a linear acceleration of 70 the acceleration equals ER1Default.Acceleration (245).
@@ -500,8 +500,8 @@ Module modIF_ER1_Top
         End If
 
 
-        ftnSendER1_CommandTop(8, 0, classPilotSet.SetPosition, CByte(intStepsL >> 24), CByte(intStepsL >> 16 And &HFF), CByte((intStepsL And 65535) >> 8), CByte(intStepsL And &HFF), 0, 0, 0)
-        ftnSendER1_CommandTop(8, 1, classPilotSet.SetPosition, CByte(intStepsR >> 24), CByte(intStepsR >> 16 And &HFF), CByte((intStepsR And 65535) >> 8), CByte(intStepsR And &HFF), 0, 0, 0)
+        ftnSendER1_CommandTop(8, 0, classPilotSet.SetPosition, CByte((intStepsL >> 24) And &HFF), CByte(intStepsL >> 16 And &HFF), CByte((intStepsL And 65535) >> 8), CByte(intStepsL And &HFF), 0, 0, 0)
+        ftnSendER1_CommandTop(8, 1, classPilotSet.SetPosition, CByte((intStepsR >> 24) And &HFF), CByte(intStepsR >> 16 And &HFF), CByte((intStepsR And 65535) >> 8), CByte(intStepsR And &HFF), 0, 0, 0)
         subSetWheelVelocity(intVelocityL, intVelocityR)
 
         subUpdateAll() 'Start moving!
@@ -634,11 +634,12 @@ Module modIF_ER1_Top
 
     Public Function ftnHysterisesCorrectedAngle(ByRef sngAngleTraveled As Single) As Single
         'REM  turn HAS constER1TurnHysterises
+        If tmiMoveInfo.boolCourseCorrection Then Return sngAngleTraveled
         If Math.Abs(sngAngleTraveled) < constER1TurnHysterises Then Return 0.0
         If sngAngleTraveled > 0 Then
             Return CType(Math.Max(0, sngAngleTraveled - constER1TurnHysterises - sngAngleTraveled / sngTurnFudgeFactor), Single)
         Else
-            Return CType(Math.Min(0, sngAngleTraveled + constER1TurnHysterises + sngAngleTraveled / sngTurnFudgeFactor), Single)
+            Return CType(Math.Min(0, sngAngleTraveled + constER1TurnHysterises - sngAngleTraveled / sngTurnFudgeFactor), Single)
         End If
     End Function
 
