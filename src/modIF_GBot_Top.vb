@@ -64,9 +64,8 @@ Module modIF_GBot_Top
                Case "stop"
 
                   ' The second word sets the stopped power and shadows the module-level value. A
-                  ' bare "stop" raises an out-of-range error, which the catch logs before
-                  ' returning an empty string.
-                  Return ftnStop(strParsedText, Val(strParsedText(1)))
+                  ' bare "stop" holds with the module-level value.
+                  Return ftnStop(strParsedText, If(UBound(strParsedText) >= 1, Val(strParsedText(1)), intPowerStopped))
 
             End Select
 
@@ -148,7 +147,7 @@ Module modIF_GBot_Top
             If sngAngle > 0 Then
                sngAngle += (1 + sngAngle / sngTurnFudgeFactor)
             Else
-               sngAngle -= (1 + sngAngle / sngTurnFudgeFactor)
+               sngAngle -= (1 - sngAngle / sngTurnFudgeFactor)
             End If
          End If
 
@@ -246,7 +245,7 @@ Module modIF_GBot_Top
          intLargerWheelVelocity = System.Math.Min(intLargerWheelVelocity, 1.3 * sngSpeedScale)
          ' This is overwritten for subRecalculateBotSpeeds during the arc and restored to the
          ' maximum once the move is queued.
-         sngBotLinearVelocityPlanned = (intLargerWheelVelocity + intSmallerWheelVelocity) / 18700
+         sngBotLinearVelocityPlanned = (intLargerWheelVelocity + intSmallerWheelVelocity) / 2 / 18700
 
          '---------------- Set Acceleration
 
@@ -366,8 +365,10 @@ Module modIF_GBot_Top
 
          '---------------- Mode 1 Provide number of steps to take
 
-         ftnSendGBot_CommandTop(8, 0, 16, ftnHiByte(ftnHiWord(intStepsL)), ftnHiWord(intStepsL) And 255, ftnHiByte(ftnLoWord(intStepsL)), ftnLoWord(intStepsL) And 255, 0, 0, 0)
-         ftnSendGBot_CommandTop(8, 1, 16, ftnHiByte(ftnHiWord(intStepsR)), ftnHiWord(intStepsR) And 255, ftnHiByte(ftnLoWord(intStepsR)), ftnLoWord(intStepsR) And 255, 0, 0, 0)
+         Dim uintStepsL As UInt32 = CUInt(intStepsL And &HFFFFFFFFL)
+         Dim uintStepsR As UInt32 = CUInt(intStepsR And &HFFFFFFFFL)
+         ftnSendGBot_CommandTop(8, 0, 16, ftnHiByte(ftnHiWord(uintStepsL)), ftnHiWord(uintStepsL) And 255, ftnHiByte(ftnLoWord(uintStepsL)), ftnLoWord(uintStepsL) And 255, 0, 0, 0)
+         ftnSendGBot_CommandTop(8, 1, 16, ftnHiByte(ftnHiWord(uintStepsR)), ftnHiWord(uintStepsR) And 255, ftnHiByte(ftnLoWord(uintStepsR)), ftnLoWord(uintStepsR) And 255, 0, 0, 0)
 
          subSetWheelVelocity(intVelocityL, intVelocityR)
 
@@ -544,6 +545,10 @@ Module modIF_GBot_Top
    Public Function ftnHysterisesCorrectedAngle(ByRef sngAngleTraveled As Single) As Single
 
       Try
+         If tmiMoveInfo.boolCourseCorrection Then
+            Return sngAngleTraveled
+         End If
+
          If Math.Abs(sngAngleTraveled) < constGBotTurnHysterises Then
             ftnHysterisesCorrectedAngle = 0
          End If
@@ -552,7 +557,7 @@ Module modIF_GBot_Top
             ' This removes the padding added in ftnMoveTurn and never crosses zero.
             Return System.Math.Max(0, sngAngleTraveled - constGBotTurnHysterises - sngAngleTraveled / sngTurnFudgeFactor)
          Else
-            Return System.Math.Min(0, sngAngleTraveled + constGBotTurnHysterises + sngAngleTraveled / sngTurnFudgeFactor)
+            Return System.Math.Min(0, sngAngleTraveled + constGBotTurnHysterises - sngAngleTraveled / sngTurnFudgeFactor)
          End If
 
       Catch ex As Exception
