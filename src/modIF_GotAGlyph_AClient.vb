@@ -23,6 +23,7 @@ Module modIF_GotAGlyph_AClient
     ''' </summary>
     Private intNoResponseCounter As Integer = 0
     Private boolErrorDetected As Boolean = False
+    Private ReadOnly objGotAGlyphReceiveLock As New Object
 
     ''' <summary>
     ''' Returns no text when the link is down. Returns without waiting when strResponse is empty, so
@@ -60,7 +61,7 @@ Module modIF_GotAGlyph_AClient
         Loop Until Now > dteTimeout Or InStr(ftnWaitForExpectedResponseGotAGlyph, strTextToWaitFor) <> 0 Or boolStop Or boolShutDown
         ' After four failed waits in a row, boolEnableGotAGlyph is cleared for 1200 ms, and
         ' subMain starts no new connection during that time.
-        If InStr(strGotAGlyphReceiveMessage, "OK") Then
+        If InStr(ftnWaitForExpectedResponseGotAGlyph, "OK") Then
             intNoResponseCounter = 0
         Else
             intNoResponseCounter += 1
@@ -79,10 +80,12 @@ Module modIF_GotAGlyph_AClient
             ' A timeout of 0 takes whatever text is already held, without waiting.
             If inttimeOut > 0 Then evntGotAGlyphDataReceived.WaitOne(inttimeOut)
 
+            System.Threading.Monitor.Enter(objGotAGlyphReceiveLock)
             ftnGetTextGotAGlyph = strGotAGlyphReceiveMessage
             ' The text is taken and cleared before DataPassed is set, so the callback cannot
             ' overwrite it before it is read.
             strGotAGlyphReceiveMessage = ""
+            System.Threading.Monitor.Exit(objGotAGlyphReceiveLock)
             evntGotAGlyphDataReceived.Reset()
             If Not boolShutDown Then evntGotAGlyphClientDataPassed.Set()
         End If
@@ -171,6 +174,7 @@ Module modIF_GotAGlyph_AClient
             Catch ex As Exception
                 Connected = False
                 boolErrorDetected = True
+                If Not client Is Nothing Then client.Dispose()
                 System.Threading.Thread.Sleep(500)
             End Try
         End Sub
@@ -182,6 +186,7 @@ Module modIF_GotAGlyph_AClient
                 If Not client Is Nothing Then
                     If client.Connected And Not boolShutDown Then
                         client.EndConnect(ar)
+                        Connected = client.Connected
                         evntConnectDone.Set()
                     End If
                     ' Connected is read from the socket, so a failed connect leaves it False and
@@ -214,8 +219,8 @@ Module modIF_GotAGlyph_AClient
 
                 Dim Socket As Socket = so.workSocket
                 read = Socket.EndReceive(ar)
-                ' Each chunk replaces whatever text the reader has not yet taken.
-                strGotAGlyphReceiveMessage = ""
+                If read = 0 Then boolErrorDetected = True
+                ' Each chunk is appended to whatever text the reader has not yet taken.
 
                 If Connected And Not boolErrorDetected And read > 0 And Not boolShutDown And Not Socket Is Nothing Then
                     ' A chunk is kept only while the pending text plus this read stays below the
@@ -226,10 +231,12 @@ Module modIF_GotAGlyph_AClient
                         ' "?".
                         so.sbReceivedData.Append(System.Text.Encoding.ASCII.GetString(so.byteReceiveBuffer, 0, read) & " ")
                         so.sbReceivedData.Append(" ")
+                        SyncLock objGotAGlyphReceiveLock
                         If strGotAGlyphReceiveMessage.Length + read < UBound(so.byteReceiveBuffer) Then
                             strGotAGlyphReceiveMessage += so.sbReceivedData.ToString
                             so.sbReceivedData.Clear()
                         End If
+                        End SyncLock
                     End If
                     ' A reply counts as complete once it is longer than 3 characters and holds a
                     ' CR or a ">" prompt.
@@ -271,6 +278,7 @@ Module modIF_GotAGlyph_AClient
             Try
                 If Connected And Not boolErrorDetected And Not boolShutDown And Not ar Is Nothing Then
                     Dim socket As Socket = CType(ar.AsyncState, Socket)
+                    socket.EndSend(ar)
                     evntGotAGlyphDataSent.Set()
                 End If
             Catch e As Exception
