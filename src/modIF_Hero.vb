@@ -190,11 +190,11 @@ Module modIF_Hero
             'Com is free, start comunication routine
             If boolShutDown = False And boolHeroComInProgress = False Then
 
-                boolHeroComInProgress = True
-
                 If comBot Is Nothing Or comBot.IsOpen = False Then
                     ftnHeroComsConfig()
                 End If
+
+                boolHeroComInProgress = True
 
                 If comBot IsNot Nothing AndAlso comBot.IsOpen = True Then
                     'Send the command
