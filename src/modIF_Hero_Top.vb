@@ -99,7 +99,7 @@ Module modIF_Hero_Top
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnMoveCommand :  " & ex.ToString)
-            For i = 0 To Len(strParsedText) - 1
+            For i = 0 To UBound(strParsedText)
                 frmDebug.subWriteLogs(i & " strParsedText " & strParsedText(i))
             Next
         End Try
@@ -337,7 +337,7 @@ Module modIF_Hero_Top
                 Dim strLine As String = ""
                 strStatusDriving = "Hero Downloading... "
                 intTotalLines = ftnLineCount("GOTAHERO.S19")
-                Dim objReader As New System.IO.StreamReader("GOTAHERO.S19")
+                Using objReader As New System.IO.StreamReader("GOTAHERO.S19")
                 frmTorreRioTop.pgbProgressBar1.Visible = True
                 frmTorreRioTop.pgbProgressBar1.Value = 0
                 While objReader.Peek <> -1
@@ -351,6 +351,7 @@ Module modIF_Hero_Top
                     subWait_ms(80)
                 End While
                 objReader.Close()
+                End Using
                 frmTorreRioTop.pgbProgressBar1.Visible = False
             Else
                 MsgBox(" ERROR:  File GOTAHERO.S19 is missing")
@@ -363,12 +364,13 @@ Module modIF_Hero_Top
         Try
             ' Returns 0 when the file cannot be read.
             ftnLineCount = 0
-            Dim objReader As New System.IO.StreamReader(strFileName)
+            Using objReader As New System.IO.StreamReader(strFileName)
 
             While (objReader.ReadLine IsNot Nothing)
                 ftnLineCount = ftnLineCount + 1
             End While
             objReader.Close()
+            End Using
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnLineCount :  " & ex.ToString)
         End Try
