@@ -34,7 +34,7 @@ Module modIF_RoboRealm_AClient
             If Math.Abs(sngDistance) < sngBotLinearAccelerationDistance Then
                 sngTimeToComplete = CSng(Math.Sqrt(Math.Abs(sngDistance) / ftnCmToMapUnits(sngBotLinearAcceleration)) * 1100)
             Else
-                sngTimeToComplete = CSng((((Math.Abs(sngDistance) - 1.4 * ftnCmToMapUnits(sngBotLinearAccelerationDistance)) / ftnCmToMapUnits(sngBotLinearVelocity)) + sngBotLinearAccelerationTime) * 1000)
+                sngTimeToComplete = CSng((((Math.Abs(sngDistance) - 1.4 * sngBotLinearAccelerationDistance) / ftnCmToMapUnits(sngBotLinearVelocity)) + sngBotLinearAccelerationTime) * 1000)
             End If
         ElseIf strTypeOfMove = "Turn" Then
             If Math.Abs(sngDistance) < sngBotAngularAccelerationDistance Then
@@ -291,8 +291,8 @@ Module modIF_RoboRealm_AClient
         Private Sub subDisconnect(ByRef client As Net.Sockets.Socket)
             Try
                 If Not client Is Nothing Then
-                    client.Shutdown(Net.Sockets.SocketShutdown.Both)
                     If client.Connected Then
+                        client.Shutdown(Net.Sockets.SocketShutdown.Both)
                         Threading.Thread.Sleep(500)
                         client.Disconnect(Not boolShutDown)
                         Threading.Thread.Sleep(500)
@@ -303,6 +303,7 @@ Module modIF_RoboRealm_AClient
             Catch ex As Exception
                 Connected = False
                 boolErrorDetected = True
+                If Not client Is Nothing Then client.Dispose()
                 Threading.Thread.Sleep(500)
             End Try
         End Sub
@@ -368,6 +369,10 @@ Module modIF_RoboRealm_AClient
                             evntRoboRealmClientDataPassed.Reset()
                         End If
                     End If
+                    If bytesRead = 0 Then
+                        Connected = False
+                        boolErrorDetected = True
+                    End If
                     If Not boolErrorDetected Then client.BeginReceive(state.byteReceiveBuffer, 0, 4096, Net.Sockets.SocketFlags.None, AddressOf subReceiveCallback, state)
                 End If
             Catch ex As Exception
@@ -395,6 +400,7 @@ Module modIF_RoboRealm_AClient
         Private Sub subSendCallback(ByVal ar As IAsyncResult)
             Try
                 Dim client As Net.Sockets.Socket = CType(ar.AsyncState, Net.Sockets.Socket)
+                client.EndSend(ar)
                 evntRoboRealmDataSent.Set()
             Catch ex As Exception
                 evntRoboRealmDataSent.Set()
