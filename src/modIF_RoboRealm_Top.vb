@@ -106,8 +106,8 @@ Module modIF_RoboRealm_Top
         Const rightTurn = 2
         Const leftTurn = 3
         Const LARGE_NUMBER = 99999
-        ' Initialised to "OK", so the reply stays "OK" even when parsing or the move throws and
-        ' the exception is only logged.
+        ' Initialised to "OK", so the reply stays "OK" even when parsing or the move throws; the
+        ' move info is then reset to not moving.
         Dim strReturn As String = "OK"
         Dim boolCurrentlyMoving As Boolean
         Dim dblDistanceToMoveMM As Single
@@ -167,6 +167,8 @@ Module modIF_RoboRealm_Top
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnMoveCommand " & ex.ToString) ''this would happen if the return value from Roborealm was empty and we cannot transform it to a number
+            tmiMoveInfo.boolMoveCommandInProgress = False
+            ftnSetMoveInfo(tmiMoveInfo.tomTypeOfMove, tmiMoveInfo.tbpStartingPose, tmiMoveInfo.tbpTargetPose, False)
         End Try
 
         Return strReturn
@@ -290,14 +292,16 @@ Module modIF_RoboRealm_Top
         ''---------------------------------------------------------------------------------
         Dim intRoborealmBattery As Integer
         Dim strBattery As String
+        Dim strRawBattery As String
 
         Try
 
             intRoborealmBattery = 0
 
-            ' Scales the raw reading so that 127 maps to 12.5 V. An empty or non-numeric reading
-            ' gives Val 0, which is 0 V and shows 0%.
-            sngBotBatteryVoltage = CSng(Val(ftnGetVariableFromRR("battery"))) / 127 * 12.5
+            ' Scales the raw reading so that 127 maps to 12.5 V. A non-numeric reading gives Val 0,
+            ' which is 0 V and shows 0%; an empty reading shows "   ??   ".
+            strRawBattery = ftnGetVariableFromRR("battery")
+            sngBotBatteryVoltage = CSng(Val(strRawBattery)) / 127 * 12.5
             ''Disp on Botcontrol screen
             intRoborealmBattery = Int(100.0 * (sngBotBatteryVoltage - 11.35) / 0.75)
             ' Clamping to 0..100 keeps voltages above 12.1 V or below 11.35 V inside the display
@@ -308,6 +312,7 @@ Module modIF_RoboRealm_Top
             ' and 100 are shown, and 100 needs at least about 12.1 V (raw 123 or more).
             intRoborealmBattery = (intRoborealmBattery \ 20) * 20
             strStatusBotVoltage = "Bot: " & intRoborealmBattery.ToString & "%"
+            If Trim(strRawBattery) = "" Then strStatusBotVoltage = "   ??   "
 
             ftnGetBattery = strStatusBotVoltage
 
