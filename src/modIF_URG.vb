@@ -20,6 +20,7 @@ Module modIF_URG
 	''' each command, so it holds only the reply to the latest command.
 	''' </summary>
 	Dim strUrgDataReceived As String
+	Private ReadOnly objUrgDataLock As New Object
 	Private boolURGInitializeTopBusy As Boolean = False
 	''' <summary>
 	''' Serialises ftnUrgXmit callers. A caller waits at most 150 ms for it to clear and then takes
@@ -108,7 +109,8 @@ Module modIF_URG
 				Else
 					' Test if URG is already running
 					strMsg = "BM"
-					boolURGConnected = (ftnUrgXmit(strMsg, 8, 1000) <> "")
+					strMsg = ftnUrgXmit(strMsg, 8, 1000)
+					boolURGConnected = (strMsg <> "" And strMsg <> "ERROR")
 				End If
 
 				ftnURGInitializeTop = boolURGConnected
@@ -158,7 +160,8 @@ Module modIF_URG
 							strMsg = "SCIP2.0"
 							' Any reply other than "ERROR" counts as success. The reply must echo
 							' the command and reach the given length before the timeout.
-							boolSuccess = (ftnUrgXmit(strMsg, 13, 500) <> "ERROR")
+							Dim strReply As String = ftnUrgXmit(strMsg, 13, 500)
+							boolSuccess = (strReply <> "ERROR" And strReply <> "")
 							subWait_ms(50)
 						End While
 
@@ -169,7 +172,8 @@ Module modIF_URG
 							While boolSuccess = False And intTryCount <= 3
 								intTryCount += 1
 								strMsg = "RS"
-								boolSuccess = (ftnUrgXmit(strMsg, 8, 500) <> "ERROR")
+								Dim strReply As String = ftnUrgXmit(strMsg, 8, 500)
+								boolSuccess = (strReply <> "ERROR" And strReply <> "")
 								subWait_ms(50)
 							End While
 						End If
@@ -181,7 +185,8 @@ Module modIF_URG
 							While boolSuccess = False And intTryCount <= 3
 								intTryCount += 1
 								strMsg = "BM"
-								boolSuccess = (ftnUrgXmit(strMsg, 8, 500) <> "ERROR")
+								Dim strReply As String = ftnUrgXmit(strMsg, 8, 500)
+								boolSuccess = (strReply <> "ERROR" And strReply <> "")
 								subWait_ms(50)
 							End While
 						End If
@@ -247,7 +252,9 @@ Module modIF_URG
 		' **************************************************************************************
 
 		Try
-			strUrgDataReceived &= comURG.ReadExisting()
+			SyncLock objUrgDataLock
+				strUrgDataReceived &= comURG.ReadExisting()
+			End SyncLock
 			If boolDebugURG Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " subURGDataReceived:  strUrgDataReceived =  " & strUrgDataReceived)
 
 		Catch ex As Exception
@@ -297,7 +304,9 @@ Module modIF_URG
 				boolftnUrgXmitBusy = True
 				ftnUrgXmit = ""
 				' Send command
-				strUrgDataReceived = ""
+				SyncLock objUrgDataLock
+					strUrgDataReceived = ""
+				End SyncLock
 				comURG.Write(strCommand & vbCrLf)
 				' The reply deadline starts after the write, so intTimeOut_ms does not include the
 				' wait for the busy flag.
