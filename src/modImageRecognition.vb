@@ -2,7 +2,7 @@ Option Explicit On
 
 Namespace TorreRio
 Module modImageRecognition
-    Public RecognizedImagesQueue As New Collections.Queue(24)
+    Public RecognizedImagesQueue As Collections.Queue = Collections.Queue.Synchronized(New Collections.Queue(24))
 
     '==========================================================
     '======= Visual Recognition (image recognition) ===========
