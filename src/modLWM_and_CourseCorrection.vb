@@ -162,7 +162,7 @@ Public Module modLWM_and_CourseCorrection
                                                             tbpDeadReckoningPose.LocationUncertainty.X = tbpDeadReckoningPose.LocationUncertainty.X + sngTwoInchesGrid
                                                             tbpDeadReckoningPose.LocationUncertainty.Y = tbpDeadReckoningPose.LocationUncertainty.Y + sngTwoInchesGrid
                                                             tbpDeadReckoningPose.OrientationUncertainty = CShort(tbpDeadReckoningPose.OrientationUncertainty + 5)
-                                                            Select Case strTypeOfMove
+                                                            Select Case strNewMove
                                                                 Case "Fwd"
                                                                     tbpBotPose = ftnBotFwd(tbpDeadReckoningPose, tbpTargetPoseGlobal)
                                                                 Case "XY"
@@ -183,8 +183,8 @@ Public Module modLWM_and_CourseCorrection
                                 End If
                             ElseIf strTypeOfMove = "Turn" And sngBotAngularVelocity <= 25.0F Then
                                 If boolEnableLocalizationWhileMoving Then
+                                    tbpDeadReckoningPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, intScannerDelay, timeMoveCommandSent, tbpStartingPose, tbpTargetPoseGlobal, strTypeOfMove, True)
                                     If Math.Abs(ftnAngleDifference(tbpDeadReckoningPose.Orientation, tbpTargetPoseGlobal.Orientation)) > 10 Then
-                                        tbpDeadReckoningPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, intScannerDelay, timeMoveCommandSent, tbpStartingPose, tbpTargetPoseGlobal, strTypeOfMove, True)
                                         tbpDeadReckoningPose.OrientationUncertainty = CShort(tbpDeadReckoningPose.OrientationUncertainty + 15)
                                         tbpScanPose = ftnLocalizeFrom2DScan_Top(tbpDeadReckoningPose, tbpDeadReckoningPose, True, boolValidScanMatch, sngCalcError)
                                         If sngCalcError < sngGoodMatch Then
