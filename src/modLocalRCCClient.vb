@@ -26,6 +26,7 @@ Module modLocalRccClient
     ''' will take the text.
     ''' </summary>
     Private boolWaitingForData As Boolean = False
+    Private ReadOnly objLocalRccReceiveLock As New Object
     Private boolErrorDetected As Boolean = False
 
     Public Function ftnLRCC_Communicate(ByVal strCommand As String, ByVal strResponse As String, ByVal inttimeOut As Integer) As String
@@ -39,8 +40,8 @@ Module modLocalRccClient
         ftnSendCommandLRCC(strCommand)
         If Not strResponse = "" Then ftnLRCC_Communicate = ftnWaitForExpectedResponseLRCC(strResponse, inttimeOut)
         ' A reply mentioning "login" means the session needs a new login, so one is made straight
-        ' after.
-        If Not boolLRccLoggedIn Or InStr(ftnLRCC_Communicate, "login") <> 0 Then Call ftnLogin()
+        ' after, except in reply to the login command itself.
+        If Not strCommand.StartsWith("Login ") AndAlso (Not boolLRccLoggedIn Or InStr(ftnLRCC_Communicate, "login") <> 0) Then Call ftnLogin()
     End Function
     Public Function ftnLogin() As String
         Dim strTemp As String
@@ -85,10 +86,13 @@ Module modLocalRccClient
         On Error Resume Next
         ftnGetTextLRCC = ""
         If Not (classLRCCClient.Connected And Not boolShutDown) Then Exit Function
+        evntLocalRccClientDataPassed.Reset()
         boolWaitingForData = True
         If intTimeout > 0 Then evntLocalRccDataReceived.WaitOne(intTimeout)
+        System.Threading.Monitor.Enter(objLocalRccReceiveLock)
         ftnGetTextLRCC = strLocalRccReceiveMessage
         strLocalRccReceiveMessage = ""
+        System.Threading.Monitor.Exit(objLocalRccReceiveLock)
         boolWaitingForData = False
         evntLocalRccDataReceived.Reset()
         ' Set even when nothing arrived, releasing a callback that is holding text.
@@ -173,6 +177,7 @@ Module modLocalRccClient
             Catch ex As Exception
                 Connected = False
                 boolErrorDetected = True
+                If Not client Is Nothing Then client.Dispose()
             End Try
         End Sub
         Private Shared Sub subConnectCallback(ByVal ar As System.IAsyncResult)
@@ -183,6 +188,7 @@ Module modLocalRccClient
                 If Not client Is Nothing Then
                     If client.Connected And Not boolShutDown Then
                         client.EndConnect(ar)
+                        Connected = client.Connected
                         evntConnectDone.Set()
                     End If
                     ' Connected is read from the socket, so a failed connect leaves it False and
@@ -224,11 +230,12 @@ Module modLocalRccClient
                     If so.sbReceivedData.Length < UBound(so.byteReceiveBuffer) - read Then
                         so.sbReceivedData.Append(System.Text.Encoding.ASCII.GetString(so.byteReceiveBuffer, 0, read) & " ")
                         so.sbReceivedData.Append(" ")
-                        If strLocalRccReceiveMessage.Length + read < UBound(so.byteReceiveBuffer) Then
-                            ' Unlike the glyph link, text builds up across chunks until a reader
-                            ' takes it.
-                            strLocalRccReceiveMessage += so.sbReceivedData.ToString
-                        End If
+                        SyncLock objLocalRccReceiveLock
+                            If strLocalRccReceiveMessage.Length + read < UBound(so.byteReceiveBuffer) Then
+                                ' Text builds up across chunks until a reader takes it.
+                                strLocalRccReceiveMessage += System.Text.Encoding.ASCII.GetString(so.byteReceiveBuffer, 0, read) & "  "
+                            End If
+                        End SyncLock
 
                     End If
                     ' Signals only when a reader is waiting and a CR has arrived; otherwise the
@@ -273,6 +280,7 @@ Module modLocalRccClient
             Try
                 If Connected And Not boolErrorDetected And Not boolShutDown And Not ar Is Nothing Then
                     Dim socket As Socket = CType(ar.AsyncState, Socket)
+                    socket.EndSend(ar)
                     evntLocalRccDataSent.Set()
                 End If
             Catch e As Exception
