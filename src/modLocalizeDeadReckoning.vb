@@ -19,7 +19,7 @@ Module modLocalizeDeadReckoning
     Try
 
       ' Determine the amount of time that the bot has been moving
-      sngElapsedTime = ftnElapsedTime() - sngSensorDelay_seconds
+      sngElapsedTime = Math.Max(0.0F, ftnElapsedTime() - sngSensorDelay_seconds)
       ' Elapsed time has the sensor delay removed, so the estimate refers to the moment the sensor
       ' data was captured rather than the present moment.
       If strTypeOfMove = "Turn" Then
@@ -176,9 +176,9 @@ Module modLocalizeDeadReckoning
       Dim sngDiameterOfTurnCircle_MapUnits As Single = _
         sngDiameterOfTurnCircle / sngGridSize
 
-      ' Arc length is sngBotDiameter times the turn in radians. Example: diameter 30 and a 90
-      ' degree turn (1.5708 rad) give 47.1.
-      sngTurnCircumference = System.Math.Abs(sngDiameterOfTurnCircle * sngTurnRadians)
+      ' Arc length is sngBotDiameter in map units times the turn in radians. Example: diameter 30
+      ' map units and a 90 degree turn (1.5708 rad) give 47.1.
+      sngTurnCircumference = System.Math.Abs(sngDiameterOfTurnCircle_MapUnits * sngTurnRadians)
 
       sngTurnFraction = 1.0
 
@@ -220,7 +220,7 @@ Module modLocalizeDeadReckoning
         Dim tmcCenterOfCircle As typeMapCoordinate
         ' For a left turn, the arc centre is placed 90 degrees to the left of the start heading,
         ' and the position is then taken on that circle. 3.14159 approximates pi.
-        tmcCenterOfCircle = modUtilities.ftnLocationFromEstimatedPose(tbpStartingPose, 90.0, sngDiameterOfTurnCircle)
+        tmcCenterOfCircle = modUtilities.ftnLocationFromEstimatedPose(tbpStartingPose, 90.0, sngDiameterOfTurnCircle_MapUnits)
 
         tbpCurrentPose.Location.X = _
            CShort(tmcCenterOfCircle.X - sngDiameterOfTurnCircle_MapUnits _
@@ -495,7 +495,7 @@ Module modLocalizeDeadReckoning
       End If
 
 
-      If sngElapsedTime > sngBotLinearAccelerationTime Then
+      If sngElapsedTime > If(strTypeOfMove = "XY", sngBotLinearAccelerationTimeXY, sngBotLinearAccelerationTime) Then
         If strTypeOfMove = "XY" Then
           sngDistanceMapUnits = sngBotLinearAccelerationDistanceXY + _
                                   modUtilities.ftnCmToMapUnits((sngElapsedTime - sngBotLinearAccelerationTimeXY) * sngBotLinearVelocityXY)
