@@ -143,7 +143,7 @@ Module modLocalizeLost
       If (boolKinectConnected = True) Then
 
         ' Swing on 60 degree turns since the Kinect has that much FOV
-        intNumberOfTurns = 5
+        intNumberOfTurns = 6
         ' 60 degree turns
         intTurnAngle = 60
 
