@@ -45,8 +45,8 @@ Public Module modLocalizeMoving2Dscan
                             If strTypeOfMove = "Fwd" Then
                                 ' No scan once the robot is within one increment of the target.
                                 If modUtilities.ftnDistanceBetweenLocations(tbpTargetPoseGlobal.Location, tbpDRPose.Location) > sngDistancePerIncrement Then
-                                    tbpDRPose.LocationUncertainty.X += modUtilities.ftnInchesToMapUnits(sngDistancePerIncrement)
-                                    tbpDRPose.LocationUncertainty.Y += modUtilities.ftnInchesToMapUnits(sngDistancePerIncrement)
+                                    tbpDRPose.LocationUncertainty.X += sngDistancePerIncrement
+                                    tbpDRPose.LocationUncertainty.Y += sngDistancePerIncrement
                                     ' Counts scan attempts; successful corrections are counted
                                     ' separately.
                                     intNumberOfTimesLostWhileMoving += 1
