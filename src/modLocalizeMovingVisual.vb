@@ -121,7 +121,7 @@ Module modLocalizeMovingVisual
             If (tirLandMark.Range > sngFifteenInches And distance_dead_reckon_travel > sngTenInches) Then   'reject if too close
 
                 Dim sngAngleBotBearingTube As Single
-                Dim intDeltaX As Short, intDeltaY As Short
+                Dim intDeltaX As Integer, intDeltaY As Integer
 
 
 
@@ -237,8 +237,8 @@ Module modLocalizeMovingVisual
             ' The allowed error is twice the angular velocity, never below 11 ticks.
             If (maxErrorInTicks < 11) Then maxErrorInTicks = 11
             If (tirLandMark.Range > ftnInchesToMapUnits(22.0F)) And
-               tbpPose.LocationUncertainty.X * sngGridSize > maxErrorInTicks Or
-               tbpPose.LocationUncertainty.Y * sngGridSize > maxErrorInTicks Then
+               (tbpPose.LocationUncertainty.X * sngGridSize > maxErrorInTicks Or
+               tbpPose.LocationUncertainty.Y * sngGridSize > maxErrorInTicks) Then
 
                 ' Extra output is silenced during the fix and restored before returning.
                 boolShowMore = False
