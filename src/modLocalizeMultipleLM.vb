@@ -165,9 +165,8 @@ Module modLocalizeMultipleLM
         'FIND THE TWO LARGEST VOTE GETTERS
         If boolVerboseLogFile Then frmDebug.subWriteLogs(Color.Purple, ">>>>>>>>>>>>> subFindMostRecognizedLandMarks: Images in Queue <<<<<<<<<<<<<<<<<<<" & CStr(RecognizedImagesQueueCopy.Count))
 
-        ' The loop stops with one entry left, so the last entry is never counted; a copy of 12
-        ' gives at most 11 votes.
-        While RecognizedImagesQueueCopy.Count > 1 And Not boolStop And Not boolShutDown
+        ' The loop runs until the copy is empty, so a copy of 12 gives at most 12 votes.
+        While RecognizedImagesQueueCopy.Count > 0 And Not boolStop And Not boolShutDown
             strOneRecognizedImage = Convert.ToString(RecognizedImagesQueueCopy.Dequeue())
             If strOneRecognizedImage <> "" Then
 
@@ -250,8 +249,8 @@ Module modLocalizeMultipleLM
     End Function
     ''' <summary>
     ''' Places the robot from two landmark range circles, searches for the best heading and
-    ''' validates. If the first candidate fails validation, a second with the baseline bearing's
-    ''' sign reversed is tried.
+    ''' validates. If the first candidate fails validation, a second on the other side of the
+    ''' baseline is tried.
     ''' </summary>
     Function ftnPoseFromMultipleLM(ByVal tirMostRecognizedLandMark1 As typeImageRecognized, ByVal tirMostRecognizedLandMark2 As typeImageRecognized, ByVal sngLM1ToLM2Angle As Single, ByRef boolValidLocation As Boolean) As typeBotPose
 
@@ -317,8 +316,8 @@ Module modLocalizeMultipleLM
         tbpPoseByMultipleLM = ftnMinPoseUncertainty(tbpPoseByMultipleLM)
         tbpPoseByMultipleLM = ftnValidatePose(tbpPoseByMultipleLM, tbpBotPose, boolValidLocation)
 
-        ' Second attempt. It repeats the first except that the baseline bearing enters with its
-        ' sign reversed.
+        ' Second attempt. It repeats the first except that the angle at landmark 1 is taken on
+        ' the other side of the baseline.
         If boolValidLocation = False Then
             'flip bot 180 if not valid
 
@@ -327,7 +326,7 @@ Module modLocalizeMultipleLM
             trvRangeVector.sngAngle = ((tirMostRecognizedLandMark1.Range ^ 2 + sngDistanceBetweenLandMarks ^ 2 - tirMostRecognizedLandMark2.Range ^ 2) / (2 * tirMostRecognizedLandMark1.Range * sngDistanceBetweenLandMarks))
             If trvRangeVector.sngAngle > 1 Then trvRangeVector.sngAngle = 1
             If trvRangeVector.sngAngle < -1 Then trvRangeVector.sngAngle = -1
-            trvRangeVector.sngAngle = -(-sngAngleFromLandMark1ToLandMark2 + ftnRadianToDegree(Math.Acos(trvRangeVector.sngAngle)))
+            trvRangeVector.sngAngle = -(sngAngleFromLandMark1ToLandMark2 - ftnRadianToDegree(Math.Acos(trvRangeVector.sngAngle)))
 
             tbpPoseByMultipleLM.Location = ftnLocationFromLocation(tlmLandMark1.LandMarkLocation, trvRangeVector.sngAngle, trvRangeVector.sngRange)
             tbpPoseByMultipleLM.LocationUncertainty.X = CShort(Math.Min(tbpBotPose.LocationUncertainty.X, ftnInchesToMapUnits(20)))
@@ -401,10 +400,10 @@ Module modLocalizeMultipleLM
                     subDrawSmallPurpleCircle(tmcTempBotLocation)
 
                     'ORIENTATION VISIT CHECKER
-                    If ftnConvertTo360(sngTempAngle) < sngEndingAngle Then sngEndingAngle = sngTempAngle
+                    If sngTempAngle < sngEndingAngle Then sngEndingAngle = sngTempAngle
                     ' sngEndingAngle ends up as the lowest accepted heading and sngStartingAngle
                     ' as the highest.
-                    If ftnConvertTo360(sngTempAngle) > sngStartingAngle Then sngStartingAngle = sngTempAngle
+                    If sngTempAngle > sngStartingAngle Then sngStartingAngle = sngTempAngle
 
                     ' Only candidates on a cell not equal to 255 widen the location extents;
                     ' others still count toward the heading range.
