@@ -25,8 +25,9 @@ Public Module modLocalizeOdometry
 
                 'BUILD A RANGE VECTOR BASED ON BOT'S PREVIOUS ESTIMATED ORIENTIENT AND ODOMETERY DISTANCES
                 tmcGlobalToRobot = ftnGetOdometry_ER1(tbpEstimatedPose, tbpStartingPose)
-                ' Distance in map cells between the previous reading and this one. A failed
-                ' reading comes back as 9999, 9999, giving a very large range.
+                ' A failed reading comes back as 9999, 9999; keep the estimate and the baseline.
+                If tmcGlobalToRobot.X = 9999 AndAlso tmcGlobalToRobot.Y = 9999 Then Return tbpReturnPose
+                ' Distance in map cells between the previous reading and this one.
                 trvRangeVektor.sngRange = ftnDistanceBetweenLocations(tmcStartingOdometry, tmcGlobalToRobot)
                 sngDesiredDistanceTraveled = ftnDistanceCommanded(tbpStartingPose, tbpTargetPoseGlobal)
                 ' The measured distance is never negative; the commanded distance supplies the
@@ -53,7 +54,8 @@ Public Module modLocalizeOdometry
 
             Else
                 'IF NOT MOVING FORWARD
-                tmcStartingOdometry = ftnGetOdometry_ER1(tbpEstimatedPose, tbpStartingPose)
+                Dim tmcReading As typeMapCoordinate = ftnGetOdometry_ER1(tbpEstimatedPose, tbpStartingPose)
+                If Not (tmcReading.X = 9999 AndAlso tmcReading.Y = 9999) Then tmcStartingOdometry = tmcReading
             End If
 
         Catch ex As Exception
@@ -88,7 +90,7 @@ Public Module modLocalizeOdometry
     Public Function ftnGetOdometry_ER1(ByVal tbpEstimatedPose As typeBotPose, ByVal tbpStartingPose As typeBotPose) As typeMapCoordinate
 
         ' Sends "position" up to three times while the reply contains ERROR. If an exception is
-        ' thrown before parsing, the previous baseline is returned, so the caller sees no travel.
+        ' thrown, the 9999, 9999 failed-read marker is returned.
         Dim tmcOdometeryPose As typeMapCoordinate
         Dim strCommandResponse As String
         Dim strTokens() As String
@@ -129,6 +131,8 @@ Public Module modLocalizeOdometry
 
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnGetOdometry_ER1")
+            tmcOdometeryPose.X = 9999
+            tmcOdometeryPose.Y = 9999
         End Try
 
         Return tmcOdometeryPose
