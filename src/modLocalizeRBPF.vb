@@ -80,6 +80,7 @@ Public Module modLocalizeRBPF
             For intParticleNumber = 0 To intParticles - 1       'Initialize all particles
                 tbpParticlePose(intParticleNumber) = tbpParticleProposalPose(intParticleNumber)
                 tbpParticleStartPose(intParticleNumber) = tbpParticleProposalPose(intParticleNumber)
+                ReDim boolCellUpdated(intMapWidth, intMapHeight)                        'Flase means the cell has not been updated yet
 
                 'Best Match Scan
                 subConvertScanToMapOccupencyOdds(intParticleNumber)
@@ -233,9 +234,9 @@ Public Module modLocalizeRBPF
                 Dim tbpPseudoPose As typeBotPose
                 For intParticleNumber As Integer = 0 To intParticles - 1
                     tbpPseudoPose = tbpParticleStartPose(intParticleNumber)
-                    ' The direction comes from the odometry pose, so it is the same for every
-                    ' particle. 0.017453 converts degrees to radians.
-                    Dim sngOrientationRad As Single = ftnConvertTo180(tbpPseudoPoseFromStart.Orientation + sngCurveAngle) * 0.017453
+                    ' The direction comes from each particle's own start pose. 0.017453 converts
+                    ' degrees to radians.
+                    Dim sngOrientationRad As Single = ftnConvertTo180(tbpPseudoPose.Orientation + sngCurveAngle) * 0.017453
                     tbpPseudoPose.Location.X += Math.Round(sngCurveRadius * Math.Cos(sngOrientationRad))
                     tbpPseudoPose.Location.Y += Math.Round(sngCurveRadius * -Math.Sin(sngOrientationRad))
                     tbpPseudoPose.Location.Y = Math.Max(Math.Min(tbpPseudoPose.Location.Y, intMapHeight - 1), 0)
