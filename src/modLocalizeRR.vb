@@ -24,30 +24,34 @@ Module modLocalizeRR
         ' into one field and the loop does not run.
         Dim words As String() = strFiducials.Split(New Char() {","c})
         Dim i As Integer
+        Dim intSlot As Integer
 
         ' An empty Name ends the list, so the array needs one slot beyond the last fiducial.
         tirFiducials(0).Name = ""
         If words.Length > 0 Then
-            For i = 0 To words.Length / 17 - 1
+            For i = 0 To words.Length \ 17 - 1
                 Call subDoEventsIfMainThread()
                 ' Fields 15 and 16 are the start and length of this fiducial's name within
                 ' FIDUCIALS_PATH.
+                intY = 0
+                intX = 0
                 intY = CType(words((i * 17) + 15), Integer)
                 intX = CType(words((i * 17) + 16), Integer)
 
                 ' Records with a zero or negative start or length are skipped.
                 If intY > 0 And intX > 0 Then
-                    tirFiducials(i).Name = Mid(strFiducialsPath, intY, intX)
-                    tirFiducials(i).Name = tirFiducials(i).Name.Replace("\", "")
-                    tirFiducials(i).Name = tirFiducials(i).Name.Replace(".gif", "")
-                    tirFiducials(i).Name = tirFiducials(i).Name.Replace("gif" & Chr(16) & Chr(16), "")
+                    tirFiducials(intSlot).Name = Mid(strFiducialsPath, intY, intX)
+                    tirFiducials(intSlot).Name = tirFiducials(intSlot).Name.Replace("\", "")
+                    tirFiducials(intSlot).Name = tirFiducials(intSlot).Name.Replace(".gif", "")
+                    tirFiducials(intSlot).Name = tirFiducials(intSlot).Name.Replace("gif" & Chr(16) & Chr(16), "")
                     ' Pixel X is the average of fields 1, 3, 5 and 7.
-                    tirFiducials(i).intPixelX = CType((CType(words((i * 17) + 1), Short) + CType(words((i * 17) + 3), Short) + CType(words((i * 17) + 5), Short) + CType(words((i * 17) + 7), Short)) / 4, Short)
+                    tirFiducials(intSlot).intPixelX = CType((CType(words((i * 17) + 1), Short) + CType(words((i * 17) + 3), Short) + CType(words((i * 17) + 5), Short) + CType(words((i * 17) + 7), Short)) / 4, Short)
                     ' For example, field 11 of 111 with sngCameraFOV of 42 gives 2442 / 111 * 42 /
                     ' 42 = 22.
-                    tirFiducials(i).Range = 2442 / CType(words((i * 17) + 11), Short) * 42 / sngCameraFOV
-                    tirFiducials(i).sngYRotation = CType(CType(words((i * 17) + 13), Single), Single)
-                    tirFiducials(i + 1).Name = ""
+                    tirFiducials(intSlot).Range = 2442 / CType(words((i * 17) + 11), Short) * 42 / sngCameraFOV
+                    tirFiducials(intSlot).sngYRotation = CType(CType(words((i * 17) + 13), Single), Single)
+                    tirFiducials(intSlot + 1).Name = ""
+                    intSlot = intSlot + 1
                     Call subDoEventsIfMainThread()
                 End If
             Next
