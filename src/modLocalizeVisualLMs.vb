@@ -118,9 +118,9 @@ Module modLocalizeVisualLMs
             tlmRecognizedLandMark = ftnGetLandMarkDetails(tirRecognizedLandmark.Name, tirRecognizedLandmark.intNumber)
             sngBotToLMAngle = ftnLMtoBotAngle(tirRecognizedLandmark, tbpReferencePose.Orientation)
             sngBotToLMRelativeAngle = ftnRelativeLandMarkBearing(tirRecognizedLandmark)
-            ' Every decoded sighting is counted against its landmark before any validation;
+            ' Every sighting of a known landmark is counted against it before any validation;
             ' LandMarkValid counts only accepted ones.
-            tlmLandMarkArray(tirRecognizedLandmark.intNumber).LandMarkRecognized += 1
+            If tlmRecognizedLandMark.LandMarkName = tirRecognizedLandmark.Name And tirRecognizedLandmark.Name <> "" Then tlmLandMarkArray(tirRecognizedLandmark.intNumber).LandMarkRecognized += 1
             ' The editor is refreshed only when the bot is stopped and the call is already on the
             ' UI thread.
             If Not boolBotIsMoving And frmLandMarkEdit.Visible And Not frmTorreRioTop.InvokeRequired Then
@@ -225,6 +225,8 @@ Module modLocalizeVisualLMs
                         Else
                             ftnDecodeRecognitionString.sngYRotation = 9999
                         End If
+                    Else
+                        ftnDecodeRecognitionString.sngYRotation = 9999
                     End If
                 End If
             Else
