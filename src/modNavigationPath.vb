@@ -64,6 +64,7 @@ Module modNavigationPath
             intNextLocationCost = 4097
             intMaxThreshold = constNearWall
             If ftnInWall(tbpBotPose.Location) Then intMaxThreshold += 1
+            If intPathArray(tmcStartLocation.X, tmcStartLocation.Y) > intMaxThreshold Then intPathArray(tmcStartLocation.X, tmcStartLocation.Y) = intMaxThreshold
             ' Clears the flags left by an earlier search.
             ReDim boolCostIsUsed(UInt16.MaxValue)
             ' Seeding at 4097 keeps every costed cell at 4096 or more, so costed cells can be told
@@ -71,8 +72,8 @@ Module modNavigationPath
             intPathArray(tmcDestination.X, tmcDestination.Y) = intNextLocationCost
             Dim tsDesiredElapsedTime As Date = Now.AddMilliseconds(30000)
             intCurrentLocationCost = 4096
-            ' A start cell already at 4096 or more, including wall and no-go cells, ends the loop
-            ' before any spreading.
+            ' A start cell already at 4096 or more ends the loop before any spreading. Wall and
+            ' no-go start cells were lowered to the spreading limit above so they can take a cost.
             Do Until intPathArray(tmcStartLocation.X, tmcStartLocation.Y) >= 4096 Or boolStop Or intNextLocationCost = UInt16.MaxValue
 
                 For intX = 0 To intXMax
