@@ -118,14 +118,17 @@ Module modPath
 
             '  Update path until either the intCurrentLocation is reached or no path can 
             '  be found
-            While (intPathArray(tmcStartLocation.X, tmcStartLocation.Y) < 4096) And (Now < dtStopTime_i)
+            ' Before the wave only the destination holds 4097, so a higher start value marks a
+            ' blocked start cell.
+            Dim boolStartBlocked_i As Boolean = intPathArray(tmcStartLocation.X, tmcStartLocation.Y) > 4097
+            While (intPathArray(tmcStartLocation.X, tmcStartLocation.Y) < 4096) And (Now < dtStopTime_i) And (intCurrentLocationCost_i < 65535)
                 subUpdatePathStep(intCurrentLocationCost_i)
             End While
 
-            ' Reaching 65535 means no flagged cost level remained. Either condition reports the
+            ' Reaching 65535 means no flagged cost level remained. Any of these conditions reports the
             ' destination unreachable and sets boolStop, which also ends the loop in
             ' ftnFindTargetPoseTurnAndFwd.
-            If (intCurrentLocationCost_i >= 65535) Or (Now >= dtStopTime_i) Then
+            If boolStartBlocked_i Or (intCurrentLocationCost_i >= 65535) Or (Now >= dtStopTime_i) Then
                 strStatusDriving = CStr(intDrivingSequenceNumber) & " : Invalid Destination. -"
                 If Not boolSlam Then subSpeak("play phrase 'ERROR! Will Robinson, ERROR!'")
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " ftnFindPathToDestination: =================  ERROR:  Invalid Destination :  " _
