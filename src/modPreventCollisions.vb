@@ -40,6 +40,9 @@ Module modPreventCollisions
 
                 Do Until boolShutDown
 
+                    ' Start each drive's test pose from the bot's current pose.
+                    tbpObstacleAdjustedTarget = tbpBotPose
+
                     'This loop runs while the bot is driving to a destination
                     Do While boolBotIsMoving And boolDrivingToDestination And boolSimulatedMovement = False And boolStop = False
 
