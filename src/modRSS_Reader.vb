@@ -23,6 +23,8 @@ Module modRSS_Reader
         ' With no resolver, Load does not fetch external DTDs or entities.
         doc.XmlResolver = Nothing
         doc.Load(stream)
+        stream.Close()
+        resp.Close()
         ' Overwrites weather.xml in the current working directory on every call.
         doc.Save("weather.xml")
         Dim nodes As XmlNodeList = doc.SelectNodes("rss/channel/item")
