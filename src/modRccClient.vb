@@ -10,6 +10,7 @@ Module modRccClient
     Private intNoResponseCounter As Integer = 0
     Private boolWaitingForData As Boolean = False
     Private boolErrorDetected As Boolean = False
+    Private ReadOnly objRccReceiveLock As New Object
 
     ''' <summary>
     ''' Starts the Robot Control Center, the program strRccProgram names, unless an "er1" process
@@ -105,13 +106,17 @@ Module modRccClient
                 If intTimeOut > 0 Then
                     evntRccDataReceived.WaitOne(intTimeOut)
                 End If
-                strReply = strRccReceiveMessage
-                strRccReceiveMessage = ""
+                SyncLock objRccReceiveLock
+                    strReply = strRccReceiveMessage
+                    strRccReceiveMessage = ""
+                End SyncLock
                 boolWaitingForData = False
                 evntRccDataReceived.Reset()
                 ' Releases the receive callback, which waits up to 500 ms at the handoff before
                 ' clearing its copy.
-                evntRccClientDataPassed.Set()
+                If strReply <> "" Then
+                    evntRccClientDataPassed.Set()
+                End If
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnGetTextRcc :  " & ex.ToString)
@@ -240,7 +245,6 @@ Module modRccClient
                         subDisconnect(client)
                     End If
                 Else
-                    subDisconnect(ar)
                     Connected = False
                 End If
             Catch ex As Exception
@@ -285,17 +289,20 @@ Module modRccClient
                     If bytesRead = 0 Then boolErrorDetected = True
                     If Connected = True And boolErrorDetected = False And bytesRead > 0 And boolShutDown = False And Not client Is Nothing Then
                         If state.sbReceivedData.Length < UBound(state.byteReceiveBuffer) - bytesRead Then
-                            state.sbReceivedData.Append(System.Text.ASCIIEncoding.ASCII.GetString(state.byteReceiveBuffer, 0, bytesRead) & " ")
-                            state.sbReceivedData.Append(" ")
-                            If strRccReceiveMessage.Length + bytesRead < UBound(state.byteReceiveBuffer) Then
-                                strRccReceiveMessage = strRccReceiveMessage & state.sbReceivedData.ToString
-                            End If
+                            state.sbReceivedData.Append(System.Text.ASCIIEncoding.ASCII.GetString(state.byteReceiveBuffer, 0, bytesRead))
+                            SyncLock objRccReceiveLock
+                                If strRccReceiveMessage.Length + bytesRead < UBound(state.byteReceiveBuffer) Then
+                                    strRccReceiveMessage = strRccReceiveMessage & state.sbReceivedData.ToString
+                                End If
+                            End SyncLock
+                            state.sbReceivedData.Clear()
                         End If
                         ' Hands text over only when a reader is waiting and a carriage return has
                         ' arrived. More than 3 characters are required, so a bare CR or a short
                         ' fragment is not passed on.
                         If strRccReceiveMessage.Length > 3 And boolWaitingForData = True Then
                             If InStr(strRccReceiveMessage, vbCr) <> 0 Then
+                                evntRccClientDataPassed.Reset()
                                 evntRccDataReceived.Set()
                                 ' After up to 500 ms the text is cleared whether or not the reader
                                 ' took it.
@@ -313,7 +320,7 @@ Module modRccClient
                     End If
                     Connected = client.Connected
                 Else
-                    subDisconnect(ar)
+                    ' subMain disconnects the socket once the error ends its loop.
                     boolErrorDetected = True
                 End If
             Catch ex As Exception
@@ -348,6 +355,7 @@ Module modRccClient
             Try
                 If Connected = True And boolErrorDetected = False And boolShutDown = False And Not ar Is Nothing Then
                     Dim handler As System.Net.Sockets.Socket = DirectCast(ar.AsyncState, System.Net.Sockets.Socket)
+                    handler.EndSend(ar)
                     evntRccDataSent.Set()
                 End If
             Catch ex As Exception
