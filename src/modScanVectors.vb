@@ -46,8 +46,8 @@ Module modScanVectors
                                 For intDegr = 0 To 639 Step intBeamStepLocal
 
                                     ' Beams are read right to left along row 320. For example,
-                                    ' beam 0 reads column 638 of that row.
-                                    trvScanVectors(intDegr).sngRange = intDistanceData(640 * 320 + 638 - 1 * intDegr).Depth
+                                    ' beam 0 reads column 639 of that row.
+                                    trvScanVectors(intDegr).sngRange = intDistanceData(640 * 320 + 639 - 1 * intDegr).Depth
                                     trvScanVectors(intDegr).sngRange = trvScanVectors(intDegr).sngRange * sngScannerCalCoefficients(intDegr)
                                     ' A range beyond the max is stored as 0.
                                     If trvScanVectors(intDegr).sngRange > intScanVectorsMaxRangeInches Then trvScanVectors(intDegr).sngRange = 0
@@ -229,11 +229,11 @@ Module modScanVectors
 
             If boolDebugURG Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " ftnDecodeStr: START " & CStr(strUrgDataReceivedLine.Length))
 
-            ' Short input yields 222 zeros, one for each value of 0 to 663 step 3.
+            ' Short input yields 664 zeros, one for each value of 0 to 663.
             If strUrgDataReceivedLine.Length < 1980 Then
                 frmDebug.subWriteLogs(" ftnDecodeStr: ERROR ERROR ERROR Incomplete URG data received " & CStr(strUrgDataReceivedLine.Length))
                 frmDebug.subWriteLogs(" ftnDecodeStr:                strUrgDataReceivedLine =  " & strUrgDataReceivedLine)
-                For intDegr As Integer = 0 To 663 Step 3
+                For intDegr As Integer = 0 To 663
                     intDistanceData.Add(0)
                 Next
             Else

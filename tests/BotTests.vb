@@ -271,7 +271,10 @@ Public Class BotTests
         Dim lstRange As List(Of Integer) = classGetScanVectors.ftnDecodeStr(New String("0"c, 1974) & "0@0" & "1?0")
         Assert.Equal(661, lstRange.Count)
         Assert.Equal(New Integer() {1024, 5056}, lstRange.Skip(658).Take(2).ToArray())
-        Assert.All(classGetScanVectors.ftnDecodeStr("0@0"), Sub(intRange) Assert.Equal(0, intRange))
+        Dim lstShort As List(Of Integer) = classGetScanVectors.ftnDecodeStr("0@0")
+        Assert.All(lstShort, Sub(intRange) Assert.Equal(0, intRange))
+        ' As many as the scanner loop reads, up to its index 660.
+        Assert.True(lstShort.Count > 660)
     End Sub
 
 End Class

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Depth frames for the Kinect stand-in, made at test time from the shipped map and a chosen pose
-''' with the program's own geometry: beam i of the scanner loop reads column 638 - i of row 320,
+''' with the program's own geometry: beam i of the scanner loop reads column 639 - i of row 320,
 ''' looks along trvScanVectors(i).sngAngle from the pose and turns depth into range with
 ''' sngScannerCalCoefficients(i). Also the Kinect's connect and disconnect around a test.
 ''' </summary>
@@ -56,7 +56,7 @@ Friend Module modDepthFrames
             sngRanges(intBeam) = ftnBeamRange(tbpPose, intBeam)
             If ftnRange IsNot Nothing Then sngRanges(intBeam) = ftnRange(intBeam, sngRanges(intBeam))
             Dim intDepth As Integer = CInt(Math.Min(sngRanges(intBeam) / sngScannerCalCoefficients(intBeam), 32767))
-            Dim intByte As Integer = bytHeader.Length + (640 * 320 + 638 - intBeam) * 2
+            Dim intByte As Integer = bytHeader.Length + (640 * 320 + 639 - intBeam) * 2
             bytFrame(intByte) = CByte(intDepth >> 8)
             bytFrame(intByte + 1) = CByte(intDepth And 255)
         Next
