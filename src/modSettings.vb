@@ -19,7 +19,7 @@ Public Module modSettings
                 .xml_sngKinectCalibrate = sngKinectCalibrate
                 .xml_sngKinectCurveAdjust = sngKinectCurveAdjust
                 ' Convert.ToString returns "" for Nothing. An unset address is therefore saved as
-                ' an empty string, and LoadSettings cannot parse it back.
+                ' an empty string, and LoadSettings then keeps the current address.
                 .xml_ipKinectAddress = Convert.ToString(ipKinectAddress)
                 .xml_tmcScanVectorOffset = tmcScanVectorOffset
                 .xml_intNumberOfBeams = intNumberOfBeams
@@ -100,8 +100,8 @@ Public Module modSettings
                 .xml_boolEnableRcc = boolEnableRcc
                 .xml_boolEnableArm = frmArm.boolEnableArm
             End With
-            ' SaveSettingsXml uses On Error Resume Next, so a failed write does not reach the
-            ' Catch below, and the redraw still runs.
+            ' A failed write in SaveSettingsXml raises an exception that reaches the Catch below,
+            ' and the redraw is skipped.
             selectSettings.SaveSettingsXml(strFileName)
 
             frmTorreRioTop.subGuiUpdate()
@@ -138,17 +138,17 @@ Public Module modSettings
             sngKinectCalibrate = selectSettings.xml_sngKinectCalibrate
             sngKinectCurveAdjust = selectSettings.xml_sngKinectCurveAdjust
             ' Loading stops at the first statement that throws, and the rest of the block is
-            ' skipped. An empty or malformed address here, including the empty string saved when
-            ' the address was Nothing, leaves the docking values above applied and everything
+            ' skipped. An empty address, as saved when the address was Nothing, keeps the current
+            ' one. A malformed address here leaves the docking values above applied and everything
             ' below unchanged.
-            ipKinectAddress = IPAddress.Parse(selectSettings.xml_ipKinectAddress.Trim)
+            If Trim(selectSettings.xml_ipKinectAddress) <> "" Then ipKinectAddress = IPAddress.Parse(selectSettings.xml_ipKinectAddress.Trim)
             intNumberOfBeams = selectSettings.xml_intNumberOfBeams
             intDefaultElevation = selectSettings.xml_intDefaultElevation
             tmcScanVectorOffset = selectSettings.xml_tmcScanVectorOffset
 
-            ' Trim drops surrounding whitespace before parsing. A missing element is Nothing here,
-            ' and calling Trim on it throws, which ends the load at this point.
-            ipRobot_IPAddress = IPAddress.Parse(selectSettings.xml_Robot_IPAddress.Trim)
+            ' Trim drops surrounding whitespace before parsing. A missing or empty element keeps
+            ' the current address.
+            If Trim(selectSettings.xml_Robot_IPAddress) <> "" Then ipRobot_IPAddress = IPAddress.Parse(selectSettings.xml_Robot_IPAddress.Trim)
             intRobot_Port = selectSettings.xml_Robot_Port
 
             sngLocalizationTime = selectSettings.xml_sngLocalizationTime
@@ -487,6 +487,86 @@ Public Module modSettings
                        ByVal _xml_boolEnableArm As Boolean)
 
             Try
+                Me.xml_tmcDock = _xml_tmcDock
+                Me.xml_intDockOrientation = _xml_intDockOrientation
+                Me.xml_intDockTriggerPC = _xml_intDockTriggerPC
+                Me.xml_boolDockBackIn = _xml_boolDockBackIn
+                Me.xml_sngDockTriggerBot = _xml_sngDockTriggerBot
+                Me.xml_boolRemoteKinect = _xml_boolRemoteKinect
+                Me.xml_sngKinectCalibrate = _xml_sngKinectCalibrate
+                Me.xml_sngKinectCurveAdjust = _xml_sngKinectCurveAdjust
+                Me.xml_ipKinectAddress = _xml_ipKinectAddress
+                Me.xml_Robot_IPAddress = _xml_Robot_IPAddress
+                Me.xml_tmcScanVectorOffset = _xml_tmcScanVectorOffset
+                Me.xml_intNumberOfBeams = _xml_intNumberOfBeams
+                Me.xml_intDefaultElevation = _xml_intDefaultElevation
+                Me.xml_Robot_Port = _xml_Robot_Port
+                Me.xml_sngLocalizationTime = _xml_sngLocalizationTime
+                Me.xml_intCompassOrientationOffset = _xml_intCompassOrientationOffset
+                Me.xml_sngAngularVelocityCorrectionFactor = _xml_sngAngularVelocityCorrectionFactor
+                Me.xml_sngBotLinearAcceleration = _xml_sngBotLinearAcceleration
+                Me.xml_sngBotLinearVelocity = _xml_sngBotLinearVelocity
+                Me.xml_sngBotAngularVelocity = _xml_sngBotAngularVelocity
+                Me.xml_sngBotAngularAcceleration = _xml_sngBotAngularAcceleration
+                Me.xml_intNumberOfBeamsDefault = _xml_intNumberOfBeamsDefault
+                Me.xml_strNewsURL = _xml_strNewsURL
+                Me.xml_strWeatherURL = _xml_strWeatherURL
+                Me.xml_strPassword = _xml_strPassword
+                Me.xml_sngBotDiameter = _xml_sngBotDiameter
+                Me.xml_sngCameraFOV = _xml_sngCameraFOV
+                Me.xml_ticCameraResolution = _xml_ticCameraResolution
+                Me.xml_sngBotMovementAccuracy = _xml_sngBotMovementAccuracy
+                Me.xml_sngCameraOffset = _xml_sngCameraOffset
+                Me.xml_sngMaxTravel = _xml_sngMaxTravel
+                Me.xml_sngGridSize = _xml_sngGridSize
+                Me.xml_sngZoom = _xml_sngZoom
+                Me.xml_sngVideoDelay = _xml_sngVideoDelay
+                Me.xml_strUnits = _xml_strUnits
+                Me.xml_tbpBotPose = _xml_tbpBotPose
+                Me.xml_intRangeCorrectionFactor = _xml_intRangeCorrectionFactor
+                Me.xml_LandMark = _xml_LandMark
+                Me.xml_RangeLandMark = _xml_RangeLandMark
+                Me.xml_boolPCVoice = _xml_boolPCVoice
+                Me.xml_boolVoiceCommandEnable = _xml_boolVoiceCommandEnable
+                Me.xml_boolShowMore = _xml_boolShowMore
+                Me.xml_boolVerboseLogFile = _xml_boolVerboseLogFile
+                Me.xml_boolEnableYRotation = _xml_boolEnableYRotation
+                Me.xml_boolSimulatedMovement = _xml_boolSimulatedMovement
+                Me.xml_mnuEnableLocalRCC = _xml_mnuEnableLocalRCC
+                Me.xml_mnuEnableGotAGlyph = _xml_mnuEnableGotAGlyph
+                Me.xml_mnuEnableAVM = _xml_mnuAVM
+                Me.xml_mnuEnableLocalRR = _xml_mnuEnableLocalRR
+                Me.xml_mnuEnableBotRCC = _xml_mnuEnableBotRCC
+                Me.xml_boolViewLM = _xml_boolViewLM
+                Me.xml_boolViewDebug = _xml_boolViewDebug
+                Me.xml_boolEnableLocalizationWhileMoving = _xml_boolEnableLocalizationWhileMoving
+                Me.xml_boolEnableMidCourseCorrection = _xml_boolEnableMidCourseCorrection
+                Me.xml_boolEnableXY_Motion = _xml_boolEnableXY_Motion
+                Me.xml_boolMute = _xml_boolMute
+                Me.xml_boolLogFileEnable = _xml_boolLogFileEnable
+                Me.xml_boolER1Selected = _xml_boolER1Selected
+                Me.xml_boolEnableBumperSwitches_ER1 = _xml_boolEnableBumperSwitches_ER1
+                Me.xml_boolEnableEvolutionIR_ER1 = _xml_boolEnableEvolutionIR_ER1
+                Me.xml_intEvolution_IR_Threshold = _xml_intEvolution_IR_Threshold
+                Me.xml_boolEnableRangerAveraging = _xml_boolEnableRangerAveraging
+                Me.xml_boolRoboRealmBotSelected = _xml_boolRoboRealmBotSelected
+                Me.xml_boolAllowRoboRealmToControlBot = _xml_boolAllowRoboRealmToControlBot
+                Me.xml_boolHeroSelected = _xml_boolHeroSelected
+                Me.xml_boolGBotSelected = _xml_boolGBotSelected
+                Me.xml_strBotComName = _xml_strBotComName
+                Me.xml_intPowerMoving = _xml_intPowerMoving
+                Me.xml_intPowerStopped = _xml_intPowerStopped
+                Me.xml_sngBotWheelSeparation = _xml_sngBotWheelSeparation
+                Me.xml_sngBotLinearVelocityMax = _xml_sngBotLinearVelocityMax
+                Me.xml_sngSteeringBiasOffsetCorrection = _xml_sngSteeringBiasOffsetCorrection
+                Me.xml_strApiPassword = _xml_strApiPassword
+                Me.xml_boolEnableVideo = _xml_boolEnableVideo
+                Me.xml_boolEnableFaceRecognition = _xml_boolEnableFaceRecognition
+                Me.xml_intVideoSource = _xml_intVideoSource
+                Me.xml_sngCameraOffsetDegrees = _xml_sngCameraOffsetDegrees
+                Me.xml_boolEnableRcc = _xml_boolEnableRcc
+                Me.xml_boolEnableArm = _xml_boolEnableArm
+
                 tmcDock = Me.xml_tmcDock
                 intDockOrientation = Me.xml_intDockOrientation
                 intDockTriggerPC = Me.xml_intDockTriggerPC
@@ -495,12 +575,12 @@ Public Module modSettings
                 boolRemoteKinect = Me.xml_boolRemoteKinect
                 sngKinectCalibrate = Me.xml_sngKinectCalibrate
                 sngKinectCurveAdjust = Me.xml_sngKinectCurveAdjust
-                ipKinectAddress = IPAddress.Parse(xml_ipKinectAddress.Trim)
+                If Trim(xml_ipKinectAddress) <> "" Then ipKinectAddress = IPAddress.Parse(xml_ipKinectAddress.Trim)
                 tmcScanVectorOffset = Me.xml_tmcScanVectorOffset
                 intNumberOfBeams = Me.xml_intNumberOfBeams
                 intDefaultElevation = Me.xml_intDefaultElevation
 
-                ipRobot_IPAddress = IPAddress.Parse(Me.xml_Robot_IPAddress.Trim) ' Parse converts a dotted quad string to an 32 bit address value
+                If Trim(Me.xml_Robot_IPAddress) <> "" Then ipRobot_IPAddress = IPAddress.Parse(Me.xml_Robot_IPAddress.Trim) ' Parse converts a dotted quad string to an 32 bit address value
                 intRobot_Port = Me.xml_Robot_Port
 
                 sngBotLinearAcceleration = Me.xml_sngBotLinearAcceleration
@@ -603,8 +683,7 @@ Public Module modSettings
         ' Save and Load Methods
         Public Sub SaveSettingsXml(ByVal path As String)
             ' FileMode.Create replaces any existing file of this name. Errors while opening or
-            ' serializing are skipped rather than raised to the caller.
-            On Error Resume Next
+            ' serializing are raised to the caller.
             ' Create the XmlSerializer to serialize 'this'
             ' object, that is initialized in its constructor
             ' with the BotSettings type.
