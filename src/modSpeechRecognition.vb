@@ -34,12 +34,12 @@ Module modSpeechRecognition
                                    "four", "five", "six", "seven", "eight", _
                                    "nine", "ten", "zero", "eleven", _
                                    "twelve", "thirteen", "fourteen", "fifteen", _
-                                   "sixteen", "seventeen", "eightteen", _
-                                   "nineteen", "teen", "twenty", "forty", _
+                                   "sixteen", "seventeen", "eighteen", _
+                                   "nineteen", "teen", "twenty", "thirty", "forty", _
                                    "fifty", "sixty", "seventy", "eighty", _
                                    "ninety", "hundred", "thousand", "million", _
                                    "newscast", "npr", "bbc", "foxnews", _
-                                   "batchfile", "funny", _
+                                   "batchfile", "funny", "proceed", _
                                    "torrerio", "thankyou", "goodbye", "hello")
         ruleVoice.Add(oneOf)
         docVoice.Rules.Add(ruleVoice)
@@ -76,15 +76,15 @@ Module modSpeechRecognition
             ' A partial command expires once its window has passed. The wake word gives 7 seconds,
             ' and elevate, destination, enter and comma extend it to 15.
             If Now > timeOut Then   'reset voice command after timeout
-                ' A single space, not empty, so the status update at the end skips this reset
-                ' state.
-                strVoiceCommand = " "   'reset voice command
-                timeOut = Now().AddSeconds(15)
                 If InStr(strVoiceCommand, "command") Then
                     If boolMute = False Then Beep() 'beep to indicate timeout
                     If boolMute = False Then Beep() 'beep to indicate timeout
                     If boolMute = False Then Beep() 'beep to indicate timeout
                 End If
+                ' A single space, not empty, so the status update at the end skips this reset
+                ' state.
+                strVoiceCommand = " "   'reset voice command
+                timeOut = Now().AddSeconds(15)
             End If
 
             ' The wake word always restarts the command, clears the number and latches the audio
@@ -391,8 +391,9 @@ Module modSpeechRecognition
     ''' </summary>
     Public Sub subUpdateVoiceNumber(ByVal intNumber As Integer)
         ' Drops as many trailing characters as the current number has digits (ftnDigitsToTrim
-        ' gives 2 for 25) before the rebuilt number is appended.
-        subRemoveNumberFrom_strVoiceCommand(CInt(ftnDigitsToTrim))
+        ' gives 2 for 25), when the command ends in it, before the rebuilt number is appended.
+        Dim boolTrim As Boolean = strVoiceCommand.EndsWith(CStr(intVoiceNumber))
+        Dim intDigitsToTrim As Integer = CInt(ftnDigitsToTrim)
         If intNumber < 10 Then
             If boolLastDigitWasDecade Then
                 intVoiceNumber = CShort(intVoiceNumber + intNumber)
@@ -412,12 +413,13 @@ Module modSpeechRecognition
         ElseIf intNumber = 1000000 Then
             intVoiceNumber = CShort(intVoiceNumber * 1000000)
         End If
+        If boolTrim Then subRemoveNumberFrom_strVoiceCommand(intDigitsToTrim)
 
         intLastDigit = intNumber
         ' True for nonzero multiples of ten. "one hundred" sets it, so a following "five" gives
         ' 100+5 = 105.
         boolLastDigitWasDecade = (Int(intNumber / 10) * 10 = intNumber And intNumber <> 0)
-        strVoiceCommand &= " " & CStr(intVoiceNumber)
+        strVoiceCommand &= CStr(intVoiceNumber)
     End Sub
 
     Public Function ftnDigitsToTrim()
