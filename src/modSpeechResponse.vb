@@ -80,6 +80,7 @@ Module modSpeechResponse
 
             ElseIf InStr(strVoiceCommand, "forecast") <> 0 Then
                 strForecast = ftnGetWeatherRSS(strWeatherURL)
+                strForecast = Replace(strForecast, "'", "")
                 Call ftnSendCommand("play phrase '" & strForecast & "'")
             ElseIf InStr(strVoiceCommand, "time") <> 0 Then
                 ' The current culture's short time format decides what is spoken.
@@ -94,13 +95,20 @@ Module modSpeechResponse
                 tbpBotPose = ftnLocalize_Top(tbpBotPose)
 
             ElseIf InStr(strVoiceCommand, "move") <> 0 And InStr(strVoiceCommand, ",") <> 0 And UBound(Words) >= 3 Then
-                tmcDestination.X = CShort(Words(2))
-                tmcDestination.Y = CShort(Words(3))
+                Dim shtX As Short
+                Dim shtY As Short
+                Information.Err.Clear()
+                shtX = CShort(Words(2))
+                shtY = CShort(Words(3))
+                If Information.Err.Number = 0 Then
+                    tmcDestination.X = shtX
+                    tmcDestination.Y = shtY
 
-                'update the map drawing
-                Call subDrawDestination(tmcDestination)
-                'Now drive to the new destination
-                Call subDriveToDestination_Top(tmcDestination) 'this is a equiv. to the comand 'drive'
+                    'update the map drawing
+                    Call subDrawDestination(tmcDestination)
+                    'Now drive to the new destination
+                    Call subDriveToDestination_Top(tmcDestination) 'this is a equiv. to the comand 'drive'
+                End If
 
             ElseIf InStr(strVoiceCommand, "report") <> 0 Then
                 'return the status
