@@ -33,8 +33,11 @@ Module modURG
 
                         comURG.Write("SCIP2.0" + vbLf + "RS" + vbLf + "QT" + vbLf)
                         Dim strResponse As String = comURG.ReadExisting.Trim.Replace(vbLf, ";").Replace(";;", ";")
-                        Do While strResponse.EndsWith("00P")
+                        Dim intTries As Integer = 0
+                        Do While Not strResponse.EndsWith("00P") And intTries < 10
+                            intTries += 1
                             comURG.Write("QT" + vbLf)
+                            subWait(50)
                             strResponse = comURG.ReadExisting.Trim.Replace(vbLf, ";").Replace(";;", ";")
                         Loop
                         boolURGConnected = ftnGetURGScanVectors()
@@ -56,9 +59,9 @@ Module modURG
     Private Sub subURGportDataReceived(ByVal sender As System.Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles comURG.DataReceived
         Try
 
-            ' Each event replaces strMessage with the latest chunk, so a reply is accepted only
-            ' when one read carries all of it.
-            strMessage = comURG.ReadExisting
+            ' Each event appends the latest chunk to strMessage, so a reply split across
+            ' several reads is assembled whole.
+            strMessage &= comURG.ReadExisting
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Red, " EXCEPTION in subURGportDataReceived " & ex.ToString)
         End Try
@@ -73,6 +76,7 @@ Module modURG
                 strMessage = ""
                 comURG.Write("BM" + vbLf)
                 subWait(150)
+                strMessage = ""
                 comURG.Write("GD0044072501" + vbNewLine)
                 ' The reply gets at most one second. DoEvents keeps the UI running during the
                 ' wait.
