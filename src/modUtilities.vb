@@ -82,7 +82,7 @@ Public Module modUtilities
         Dim intDeltaX, intDeltaY As Short
         intDeltaX = tmcLocation2.X - tmcLocation1.X
         intDeltaY = tmcLocation2.Y - tmcLocation1.Y
-        Return (Math.Sqrt(intDeltaX * intDeltaX + intDeltaY * intDeltaY) * sngGridSize)
+        Return (Math.Sqrt(CDbl(intDeltaX) * intDeltaX + CDbl(intDeltaY) * intDeltaY) * sngGridSize)
     End Function
 
     ''' <summary>
@@ -353,7 +353,7 @@ Public Module modUtilities
         Try
             If Math.Abs(ftnConvertTo180(ftnConvertTo360(intAngle1) - ftnConvertTo360(intAngle2))) <= intMaxDifference Then
                 Return True
-            ElseIf ftnConvertTo180(Math.Abs(ftnConvertTo180(intAngle1)) - ftnConvertTo180(intAngle2)) <= intMaxDifference Then
+            ElseIf Math.Abs(ftnConvertTo180(ftnConvertTo180(intAngle1) - ftnConvertTo180(intAngle2))) <= intMaxDifference Then
                 Return True
             Else
                 Return False
@@ -368,7 +368,7 @@ Public Module modUtilities
             ' CShort rounds each angle to whole degrees before comparing, so 10.6 becomes 11.
             If Math.Abs(ftnConvertTo180(ftnConvertTo360(CShort(sngAngle1)) - ftnConvertTo360(CShort(sngAngle2)))) <= sngMaxDifference Then
                 Return True
-            ElseIf ftnConvertTo180(CShort(Math.Abs(ftnConvertTo180(sngAngle1))) - ftnConvertTo180(CShort(sngAngle2))) <= sngMaxDifference Then
+            ElseIf Math.Abs(ftnConvertTo180(CShort(ftnConvertTo180(sngAngle1)) - ftnConvertTo180(CShort(sngAngle2)))) <= sngMaxDifference Then
                 Return True
             Else
                 Return False
@@ -499,7 +499,7 @@ Public Module modUtilities
             Dim sngXUnitHypotenuse As Single = sngCoSineLookupTable(shtCoefficientIndex) / sngGridSize
             Dim sngYUnitHypotenuse As Single = sngSineLookupTable(shtCoefficientIndex) / sngGridSize
             ftnLocationFromEstimatedPose.X = tbpEstimatedPose.Location.X + Int(tmcRelativeOffset.X * sngXUnitHypotenuse - tmcRelativeOffset.Y * sngYUnitHypotenuse)
-            ftnLocationFromEstimatedPose.Y = tbpEstimatedPose.Location.Y - Int(tmcRelativeOffset.Y * sngXUnitHypotenuse - tmcRelativeOffset.X * sngYUnitHypotenuse)
+            ftnLocationFromEstimatedPose.Y = tbpEstimatedPose.Location.Y - Int(tmcRelativeOffset.Y * sngXUnitHypotenuse + tmcRelativeOffset.X * sngYUnitHypotenuse)
             Return ftnCheckMapArrayLimits(ftnLocationFromEstimatedPose)
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in ftnLocationFromEstimatedPose")

@@ -225,6 +225,19 @@ Public Class LocalizationTests
     End Sub
 
     ''' <summary>
+    ''' The checks localization rests on: headings a quarter turn apart are not within 10 degrees
+    ''' of each other, headings either side of 0 are, and locations far apart on the map have a
+    ''' distance.
+    ''' </summary>
+    <Fact>
+    Public Sub HeadingsAndDistancesCompareAcrossTheMap()
+        Assert.False(ftnAnglesWithinUncertainty(0S, 90S, 10S))
+        Assert.False(ftnAnglesWithinUncertainty(0.0F, 90.0F, 10.0F))
+        Assert.True(ftnAnglesWithinUncertainty(355S, 5S, 10S))
+        Assert.Equal(200 * Math.Sqrt(2) * sngGridSize, ftnDistanceBetweenLocations(ftnConvertToTMC(0, 0), ftnConvertToTMC(200, 200)), 2)
+    End Sub
+
+    ''' <summary>
     ''' Tools > Localize matches a scan made at a known pose against the map and moves the bot
     ''' there from a nearby estimate; the map's context menu Localize with a scan that fits nowhere
     ''' reports the failure and keeps the estimate.
