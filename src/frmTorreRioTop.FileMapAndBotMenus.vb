@@ -233,11 +233,11 @@ Partial Public Class frmTorreRioTop
                 Dim d As New DelegateOpenMap(AddressOf subOpenMap)
                 Me.BeginInvoke(d, New Object() {strFileName})
             Else
-                bmpMap.Dispose()
                 ' Image.FromFile keeps the file locked until disposed. Copying into a new Bitmap
                 ' and disposing the original frees the file, so Paint or a later save can write to
                 ' it.
                 Using imgFile As Image = Image.FromFile(strFileName)
+                    bmpMap.Dispose()
                     bmpMap = New Bitmap(imgFile)
                 End Using
                 intMapHeight = bmpMap.Height
