@@ -363,14 +363,16 @@ Module modFaceRecognition
         Try
             If IO.File.Exists(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml") Then
                 Dim blnLoadLabelsCheck As Boolean = True
-                ' Retries every 10 ms until the file loads or shutdown begins. If shutdown stops
-                ' it first, the document is empty, the root is Nothing and the append throws, so
-                ' False is returned.
+                ' Retries every 10 ms until the file loads or shutdown begins; content that is not
+                ' valid XML is not retried. If shutdown stops it first, the document is empty, the
+                ' root is Nothing and the append throws, so False is returned.
                 Do While blnLoadLabelsCheck And Not boolShutDown
                     Try
 
                         xmlDocumnt.Load(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
                         blnLoadLabelsCheck = False
+                    Catch exXml As XmlException
+                        Throw
                     Catch ex As Exception
                         xmlDocumnt = Nothing
                         ' A fresh document makes sure a failed load leaves no partial nodes
@@ -394,7 +396,7 @@ Module modFaceRecognition
                 xmlDocumnt.Save(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
             Else
                 ' Raw Data method: Create Scripted XML file. 
-                Dim fws As IO.FileStream = IO.File.OpenWrite(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
+                Using fws As IO.FileStream = IO.File.OpenWrite(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
                 Using XmlWT As XmlWriter = XmlWriter.Create(fws)
                     XmlWT.WriteStartDocument()
                     XmlWT.WriteStartElement("Faces_For_Training")
@@ -406,6 +408,7 @@ Module modFaceRecognition
                     XmlWT.WriteEndDocument()
                     XmlWT.Close()
                     fws.Close()
+                End Using
                 End Using
             End If
             Return True
