@@ -128,8 +128,9 @@ Public Class frmVideo
 
     Private Sub VidSelectComboBox1_Change(sender As Object, e As EventArgs) Handles mnuVidSelectComboBox.TextChanged
         Try
-            If (mnuVidSelectComboBox.Focused And (boolEnableFaceRecognition Or boolEnableVideo)) Then
+            If (mnuVidSelectComboBox.Focused And mnuVidSelectComboBox.SelectedIndex >= 0 And (boolEnableFaceRecognition Or boolEnableVideo)) Then
                 intVideoSource = Val(mnuVidSelectComboBox.SelectedIndex)
+                Call subPopulateCameraList()
                 mnuVidSelectComboBox.Text = "Video Device : " & mnuVidSelectComboBox.Items(intVideoSource).ToString
                 message_bar1.Text = "Video Device : " & mnuVidSelectComboBox.Items(intVideoSource).ToString
                 boolSettingsChanged = True
