@@ -92,10 +92,10 @@ Module modIF_ER1_Socket_Top
                                                   sngStartOfMoveDelay + 4000
                 If sngTravel > 0 Then
                     ' Turns are padded away from zero by 4 plus one thirtieth of the angle. 90
-                    ' becomes 97, and -90 becomes -90 - 4 + 3 = -91.
+                    ' becomes 97, and -90 becomes -97.
                     sngTravel = sngTravel + 4 + sngTravel / 30
                 Else
-                    sngTravel = sngTravel - 4 - sngTravel / 30
+                    sngTravel = sngTravel - 4 + sngTravel / 30
                 End If
                 ' The command is rebuilt from the padded travel and field 2, so the caller's
                 ' original text is not what gets sent.

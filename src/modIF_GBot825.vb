@@ -207,7 +207,7 @@ Module modIF_GBot825
             ' both must use constTurnFudgeFactor.
             sngTurnAngle = sngTurnAngle + (0.5F + sngTurnAngle / constTurnFudgeFactor)
         Else
-            sngTurnAngle = sngTurnAngle - (0.5F + sngTurnAngle / constTurnFudgeFactor)
+            sngTurnAngle = sngTurnAngle - (0.5F - sngTurnAngle / constTurnFudgeFactor)
         End If
         '----- Convert turn angle to Steps and set the Target position pose
         Dim sngStepsPerDegree As Single                 ' nominal steps per full turn of the robot
@@ -759,7 +759,7 @@ Module modIF_GBot825
             ftnHysterisesCorrectedAngle = Math.Max(0, sngAngleTraveled - constER1TurnHysterises -
                                                sngAngleTraveled / constTurnFudgeFactor)
         Else
-            ftnHysterisesCorrectedAngle = Math.Min(0, sngAngleTraveled + constER1TurnHysterises +
+            ftnHysterisesCorrectedAngle = Math.Min(0, sngAngleTraveled + constER1TurnHysterises -
                                                sngAngleTraveled / constTurnFudgeFactor)
         End If
     End Function
