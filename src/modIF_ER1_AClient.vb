@@ -161,6 +161,7 @@ Module modIF_ER1_AClient
                 ' reconnecting.
                 Connected = False
                 boolErrorDetected = True
+                If Not client Is Nothing Then client.Dispose()
                 Thread.Sleep(500)
             End Try
         End Sub
@@ -180,10 +181,10 @@ Module modIF_ER1_AClient
                             ' Complete the connection. A refused connect throws here, and the
                             ' error makes subMain try again on a new socket.
                             client_Received.EndConnect(ar)
+                            Connected = client_Received.Connected
                             If client_Received.Connected = True And boolShutDown = False Then
                                 evntConnectDone.Set()
                             End If
-                            Connected = client_Received.Connected
                             ' A socket whose connect failed takes no second attempt (Mono refuses
                             ' it), so the failure ends subMain's connect loop, which then tries
                             ' again on a new socket.
@@ -267,6 +268,7 @@ Module modIF_ER1_AClient
                             If strER1ReceiveMessage.Length > 3 Then
                                 If InStr(strER1ReceiveMessage, vbCr) <> 0 Then
                                     typeSocketClass.sbReceivedData.Clear()
+                                    evntER1ClientDataPassed.Reset()
                                     evntER1DataReceived.Set()
                                     ' Holds the next BeginReceive for up to 500 ms until
                                     ' ftnGetER1Response signals it took the message, so the next
@@ -333,6 +335,7 @@ Module modIF_ER1_AClient
                         handler = CType(ar.AsyncState, Socket)
 
                         ' Complete sending the data to the remote device.
+                        handler.EndSend(ar)
                         evntER1DataSent.Set()
                     End If
                 End If
@@ -369,8 +372,9 @@ Module modIF_ER1_AClient
                             strDataReceived = ftnWaitForExpectedResponse(strResponse, inttimeOut)
                         End If
 
-                        ' An unexpected login prompt in the reply re-runs the whole login sequence.
-                        If Not boolBotConnected Or InStr(strDataReceived, "login") <> 0 Then   'Typing something on the com port may cause a Login response
+                        ' An unexpected login prompt in the reply re-runs the whole login sequence,
+                        ' except in the reply to the login command itself.
+                        If Not strCommand.StartsWith("Login ") AndAlso (Not boolBotConnected Or InStr(strDataReceived, "login") <> 0) Then   'Typing something on the com port may cause a Login response
                             ftnLogin()
                         End If
                     End SyncLock
