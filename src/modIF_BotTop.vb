@@ -123,9 +123,8 @@ Module modIF_BotTop
             bWasMoving = boolBotIsMoving
 
             If strTypeOfMove = "XY" Then
-                ' The tokens at index 2 and 4 are the X and Y parts. For X=3, Y=4 this gives 5 /
-                ' cos(atan(4/3)) = 5 / 0.6 = 8.33.
-                sngDistance = Sqrt(CSng(Val(strParsedText(2))) ^ 2 + CSng(Val(strParsedText(4))) ^ 2) / Cos(Atan(CSng(Val(strParsedText(4))) / CSng(Val(strParsedText(2)))))
+                ' The tokens at index 2 and 4 are the X and Y parts. For X=3, Y=4 this gives 5.
+                sngDistance = Sqrt(CSng(Val(strParsedText(2))) ^ 2 + CSng(Val(strParsedText(4))) ^ 2)
             Else                '*** For all other moves only 1 parameter to be parsed
                 sngDistance = CSng(Val(strParsedText(1)))
             End If
