@@ -238,9 +238,9 @@ Module modIF_ER1_AClient
                     ' No bytes means the RCC closed the connection; the error makes subMain
                     ' reconnect.
                     If iTotalBytesRead = 0 Then boolErrorDetected = True
-                    ' strER1ReceiveMessage is cleared on every chunk, so it only ever holds the
-                    ' latest chunk; the reader must take it before the next read completes.
-                    strER1ReceiveMessage = ""
+                    ' A complete reply (one with a carriage return) not taken by the reader is
+                    ' dropped; a partial one is kept, so a reply split over two reads arrives whole.
+                    If InStr(strER1ReceiveMessage, vbCr) <> 0 Then strER1ReceiveMessage = ""
 
                     If Connected = True And boolErrorDetected = False And iTotalBytesRead > 0 And boolShutDown = False Then
                         If Not client Is Nothing Then
@@ -253,8 +253,8 @@ Module modIF_ER1_AClient
                                 typeSocketClass.sbReceivedData.Append(System.Text.Encoding.ASCII.GetString(typeSocketClass.byteReceiveBuffer, 0, iTotalBytesRead) & " ")
                                 typeSocketClass.sbReceivedData.Append(" ")
 
-                                ' strER1ReceiveMessage was just cleared, so this only compares the
-                                ' chunk size with the buffer's upper bound.
+                                ' The text kept so far and this chunk must stay under the
+                                ' buffer's upper bound.
                                 If strER1ReceiveMessage.Length + iTotalBytesRead < UBound(typeSocketClass.byteReceiveBuffer) Then
                                     strER1ReceiveMessage = strER1ReceiveMessage & typeSocketClass.sbReceivedData.ToString
                                     typeSocketClass.sbReceivedData.Clear()
