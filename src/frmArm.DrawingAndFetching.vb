@@ -225,11 +225,11 @@ Partial Public Class frmArm
                     If boolBlue Then
                         ' The circle is 24 pixels across, and offsetting by 12 centres it on the
                         ' joint.
-                        g.DrawArc(Pens.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
-                        g.FillEllipse(Brushes.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
+                        g.DrawArc(Pens.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, 24, 24, 0, 360)
+                        g.FillEllipse(Brushes.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, 24, 24)
                     Else
-                        g.DrawArc(Pens.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
-                        g.FillEllipse(Brushes.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
+                        g.DrawArc(Pens.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, 24, 24, 0, 360)
+                        g.FillEllipse(Brushes.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, 24, 24)
                     End If
                     g.Flush()
                     End Using
