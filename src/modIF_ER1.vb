@@ -218,7 +218,7 @@ Module modIF_ER1
                     timeOut = Now.AddMilliseconds(2500)
                     ' Each caller waits until its own entry is at the head of the queue.
                     ' After 2.5 s, or on shutdown, it goes ahead anyway.
-                    Do Until ftnQueueHeadIs(myTicket) Or Now >= timeOut Or boolShutDown
+                    Do Until ftnQueueHeadIs(queueMessageThread, myTicket) Or Now >= timeOut Or boolShutDown
                         Thread.Sleep(15)
                     Loop
                     If Now > timeOut And boolDebugER1IF Then
@@ -247,7 +247,7 @@ Module modIF_ER1
                     Loop Until retries = 2 Or boolBotConnected Or boolShutDown
                     ' On the normal path each call adds one queue entry and removes its own
                     ' entry.
-                    subQueueRemove(myTicket)
+                    subQueueRemove(queueMessageThread, myTicket)
                 Else
                     If boolShutDown Then
                         ftnER1_Close()
@@ -260,19 +260,27 @@ Module modIF_ER1
         End Try
     End Function 'ftnSendER1_CommandTop
 
-    Private Function ftnQueueHeadIs(ByVal ticket As Object) As Boolean
-        SyncLock queueMessageThread
-            Return queueMessageThread.Count > 0 AndAlso queueMessageThread.Peek() Is ticket
+    ''' <summary>
+    ''' The queues of callers waiting to send (this module's and the GBot's) are locked on the queue
+    ''' itself. A caller's turn comes when its entry is at the head.
+    ''' </summary>
+    Friend Function ftnQueueHeadIs(ByVal queueCallers As Queue, ByVal ticket As Object) As Boolean
+        SyncLock queueCallers
+            Return queueCallers.Count > 0 AndAlso queueCallers.Peek() Is ticket
         End SyncLock
     End Function
 
-    Private Sub subQueueRemove(ByVal ticket As Object)
-        SyncLock queueMessageThread
-            Dim remaining As Integer = queueMessageThread.Count
+    ''' <summary>Removes the caller's first entry, wherever it stands, keeping the others in order.</summary>
+    Friend Sub subQueueRemove(ByVal queueCallers As Queue, ByVal ticket As Object)
+        SyncLock queueCallers
+            Dim boolRemoved As Boolean = False
+            Dim remaining As Integer = queueCallers.Count
             For i As Integer = 1 To remaining
-                Dim item As Object = queueMessageThread.Dequeue()
-                If item IsNot ticket Then
-                    queueMessageThread.Enqueue(item)
+                Dim item As Object = queueCallers.Dequeue()
+                If boolRemoved Or item IsNot ticket Then
+                    queueCallers.Enqueue(item)
+                Else
+                    boolRemoved = True
                 End If
             Next
         End SyncLock

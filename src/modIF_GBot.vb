@@ -183,7 +183,7 @@ Module modIF_GBot
                     Dim timeOut As Date = Now.AddMilliseconds(2500)
                     ' Callers take turns by the thread name at the head of the queue. Each calling
                     ' thread needs its own Name. After 2.5 s a waiting thread goes ahead anyway.
-                    While Not ftnQueueHeadIsCurrent() And Now < timeOut And Not boolShutDown
+                    While Not ftnQueueHeadIs(queueMessageThread, Threading.Thread.CurrentThread.Name) And Now < timeOut And Not boolShutDown
                         System.Threading.Thread.Sleep(15)
                     End While
                     If Now > timeOut And boolDebugGBotIF Then frmDebug.subWriteLogs(ftnElapsedTimeS() & "  #####################    ftnSendGBot_CommandTop: ERROR   Thread Name timeOut")
@@ -200,7 +200,7 @@ Module modIF_GBot
                     Loop Until intCount = 2 Or boolBotConnected Or boolShutDown
                     ' Each thread removes its own entry once for each Enqueue above, so the queue
                     ' length is back where it was.
-                    subRemoveQueuedThread()
+                    subQueueRemove(queueMessageThread, Threading.Thread.CurrentThread.Name)
                 ElseIf boolShutDown Then
                     If comGBot1.IsOpen Then comGBot1.Close()
                     boolBotConnected = False
@@ -210,26 +210,6 @@ Module modIF_GBot
             frmDebug.subWriteLogs(" EXCEPTION in ftnSendGBot_CommandTop :  " & ex.ToString)
         End Try
     End Function
-    Private Function ftnQueueHeadIsCurrent() As Boolean
-        SyncLock queueMessageThread
-            Return queueMessageThread.Peek Is Threading.Thread.CurrentThread.Name
-        End SyncLock
-    End Function
-    Private Sub subRemoveQueuedThread()
-        'Remove the first entry of the current thread, keeping the order of the others
-        SyncLock queueMessageThread
-            Dim arrQueued As Object() = queueMessageThread.ToArray()
-            Dim boolRemoved As Boolean = False
-            queueMessageThread.Clear()
-            For Each objName As Object In arrQueued
-                If Not boolRemoved AndAlso objName Is Threading.Thread.CurrentThread.Name Then
-                    boolRemoved = True
-                Else
-                    queueMessageThread.Enqueue(objName)
-                End If
-            Next
-        End SyncLock
-    End Sub
     Public Function ftnSendGBot_Command(ByRef intBytesToSend As Integer, ByRef byteAddress As Integer,
             ByRef byteOpCode As Byte, ByRef byte3 As Byte, ByRef byte4 As Byte, ByRef byte5 As Byte,
             ByRef byte6 As Byte, ByRef byte7 As Byte, ByRef byte8 As Byte, ByRef intBytesToReceive As Integer) As UInt32
