@@ -167,7 +167,6 @@ Module modIF_RoboRealm_Top
 
         Catch ex As Exception
             frmDebug.subWriteLogs(" EXCEPTION in ftnMoveCommand " & ex.ToString) ''this would happen if the return value from Roborealm was empty and we cannot transform it to a number
-            tmiMoveInfo.boolMoveCommandInProgress = False
             ftnSetMoveInfo(tmiMoveInfo.tomTypeOfMove, tmiMoveInfo.tbpStartingPose, tmiMoveInfo.tbpTargetPose, False)
         End Try
 
