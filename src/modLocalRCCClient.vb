@@ -228,12 +228,12 @@ Module modLocalRccClient
                     ' A chunk is kept only while the pending text plus this read stays below the
                     ' buffer's upper bound.
                     If so.sbReceivedData.Length < UBound(so.byteReceiveBuffer) - read Then
-                        so.sbReceivedData.Append(System.Text.Encoding.ASCII.GetString(so.byteReceiveBuffer, 0, read) & " ")
-                        so.sbReceivedData.Append(" ")
+                        Dim strChunk As String = System.Text.Encoding.ASCII.GetString(so.byteReceiveBuffer, 0, read) & "  "
+                        so.sbReceivedData.Append(strChunk)
                         SyncLock objLocalRccReceiveLock
                             If strLocalRccReceiveMessage.Length + read < UBound(so.byteReceiveBuffer) Then
                                 ' Text builds up across chunks until a reader takes it.
-                                strLocalRccReceiveMessage += System.Text.Encoding.ASCII.GetString(so.byteReceiveBuffer, 0, read) & "  "
+                                strLocalRccReceiveMessage += strChunk
                             End If
                         End SyncLock
 
