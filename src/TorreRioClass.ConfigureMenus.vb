@@ -241,12 +241,14 @@ Partial Public Class TorreRioClass
     ' MenuPassword ****************************************************
 #Region "MenuPassword"
     Private Sub mnuPassword_Click(sender As Object, e As System.EventArgs) Handles mnuPassword.Click
+        Dim Variable As String
 
         On Error Resume Next
 
-        ' The reply is stored without any check: Cancel stores an empty string, and accepting the
-        ' prompt unchanged stores "XXXXXXXX".
-        strPassword = InputBox("Enter password ", "Password", "XXXXXXXX")
+        ' Cancel gives an empty string and accepting the prompt unchanged gives the placeholder
+        ' "XXXXXXXX"; both keep the current password.
+        Variable = InputBox("Enter password ", "Password", "XXXXXXXX")
+        If Variable <> "" And Variable <> "XXXXXXXX" Then strPassword = Variable
 
         boolSettingsChanged = True
         subRedraw(tbpBotPose)
@@ -302,13 +304,13 @@ Partial Public Class TorreRioClass
         On Error Resume Next
 
         Resolution = InputBox("Enter Camera Resolution in the form 640, 480", "Camera Resolution", Str(ticCameraResolution.X) & ", " & Str(ticCameraResolution.Y))
-        ' The padding supplies Y when only one number is typed: "800" becomes "800 , 640, 480",
-        ' giving X = 800 and Y = 640.
-        Resolution = Resolution + " , 640, 480" ' Add a default in case user's entry is only one coordinate
+        ' The padding supplies Y when only one number is typed: "800" becomes "800 , 480",
+        ' giving X = 800 and Y = 480.
+        Resolution = Resolution + " , 480" ' Add a default in case user's entry is only one coordinate
         RString = (Resolution.Split(","c))
         ' Convert.ToInt16 fails on fractions, on blanks and on values above 32767; the failing
         ' assignment is skipped and that coordinate keeps its old value. An empty entry therefore
-        ' leaves X as is while Y still becomes 640.
+        ' leaves X as is while Y becomes 480.
         ticCameraResolution.X = Convert.ToInt16(RString(0))
         ticCameraResolution.Y = Convert.ToInt16(RString(1))
 

@@ -159,8 +159,7 @@ Partial Public Class TorreRioClass
     End Sub
     Public Sub mnuSaveSettings_Click(sender As Object, e As EventArgs) Handles mnuSaveSettings.Click
         On Error Resume Next
-        SaveSettings("TorreRio_Settings.xml")
-        boolSettingsChanged = False
+        If SaveSettings("TorreRio_Settings.xml") Then boolSettingsChanged = False
         subRedraw(tbpBotPose)
     End Sub
     Private Sub mnuSaveSettingsFileSelect_Click(sender As Object, e As EventArgs) Handles mnuSaveSettingsFileSelect.Click

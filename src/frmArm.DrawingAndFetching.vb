@@ -453,7 +453,7 @@ Partial Public Class frmArm
             ' before touching the arm.
             If Me.InvokeRequired Then
                 Dim d As New DelegatePullObject(AddressOf ftnLocateAndPull)
-                Me.Invoke(d, New Object() {intObjectNumber})
+                ftnLocateAndPull = CBool(Me.Invoke(d, New Object() {intObjectNumber}))
 
             Else
                 If Not boolStop And Not boolShutDown Then

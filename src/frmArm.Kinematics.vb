@@ -377,7 +377,9 @@ Partial Public Class frmArm
             ' this method draws on the form.
             If InvokeRequired Then
                 frmDelegate = New DelegatePlaceGripperAtPoint(AddressOf ftnPlaceGripperAtPoint)
-                Invoke(frmDelegate, New Object() {tpcTarget, intIterations})
+                Dim objArguments() As Object = New Object() {tpcTarget, intIterations}
+                ftnPlaceGripperAtPoint = CBool(Invoke(frmDelegate, objArguments))
+                intIterations = CInt(objArguments(1))
             Else
                 ftnPlaceGripperAtPoint = False
 
@@ -539,7 +541,7 @@ Partial Public Class frmArm
         Try
             If InvokeRequired Then
                 frmDelegate = New DelegateAimCamera(AddressOf ftnAimCameraAtPoint)
-                Invoke(frmDelegate, New Object() {tpcAimPoint, sngDistanceFromPoint_mm})
+                ftnAimCameraAtPoint = CBool(Invoke(frmDelegate, New Object() {tpcAimPoint, sngDistanceFromPoint_mm}))
             Else
                 ftnAimCameraAtPoint = False
 

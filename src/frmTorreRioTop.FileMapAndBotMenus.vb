@@ -42,8 +42,8 @@ Partial Public Class frmTorreRioTop
     Public Sub mnuSaveSettings_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuSaveSettings.Click
         On Error Resume Next
 
-        SaveSettings("TorreRio_Settings.xml")
-        boolSettingsChanged = False
+        ' A failed save keeps the settings marked as changed, so the exit still offers to save them.
+        If SaveSettings("TorreRio_Settings.xml") Then boolSettingsChanged = False
     End Sub
     ''' <summary>
     ''' Takes no parameters so subTorreRioExit can call it directly as the save-on-exit prompt.

@@ -423,12 +423,13 @@ Public Class frmVideo
                 Marshal.PtrToStructure(mediaTypes(0).formatPtr, VIH)
 
                 ' Only formats with the highest bit depth seen so far are kept. A deeper format
-                ' clears what was collected.
+                ' clears what was collected and starts the list again.
                 If VIH.BmiHeader.Size <> 0 AndAlso VIH.BmiHeader.BitCount <> 0 Then
                     If VIH.BmiHeader.BitCount > highestBitCount Then
                         listResolution.Clear()
                         highestBitCount = VIH.BmiHeader.BitCount
-                    ElseIf VIH.BmiHeader.BitCount = highestBitCount Then
+                    End If
+                    If VIH.BmiHeader.BitCount = highestBitCount Then
                         listResolution.Add(VIH.BmiHeader.Width & "x" & VIH.BmiHeader.Height)
                     End If
                 End If

@@ -210,7 +210,7 @@ Module modIF_BotTop
             '*** Get current bot position using image recognition
             '***************************************************************
             If boolRoboRealmBotSelected Then
-                strReturn = "OK"
+                strReturn = "OK "
                 strReturn &= tbpBotPose.Location.X.ToString
                 strReturn &= " " & tbpBotPose.Location.Y.ToString
                 Return strReturn

@@ -29,7 +29,7 @@ Module modLocalizeVisualLMsSimulated
 
                     'Check if the next pixel is a LandMark
                     For intArrIdx = 0 To 127
-                        ftnMapLocationsEqual(tlcNextPoint, tlmLandMarkArray(intArrIdx).LandMarkLocation)
+                        If ftnMapLocationsEqual(tlcNextPoint, tlmLandMarkArray(intArrIdx).LandMarkLocation) Then tlmLandMarkArray(intArrIdx).LandMarkRecognized += 1
                     Next intArrIdx
 
                     tlcNextPoint = ftnNextPointOnLine(tlcNextPoint)

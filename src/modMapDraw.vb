@@ -64,21 +64,22 @@ Module modMapDraw
             intPixelY = CInt(Int(tbpBotPose.Location.Y * sngZoom))
 
             'draw green circle to represent bot
-            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
-            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter)
+            Dim g As Graphics = frmTorreRioTop.myMap.CreateGraphics
+            g.DrawArc(Pens.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
+            g.FillEllipse(Brushes.Green, intPixelX - intDiameter, intPixelY - intDiameter, sngZoomedDiameter, sngZoomedDiameter)
 
             'draw a yellow line to represent botsorientation
             intOrientationEndX = CInt(intPixelX + (intDiameter * Math.Cos(ftnDegreeToRadian(tbpBotPose.Orientation))))
             ' Screen Y grows downward, so the sine term is subtracted. A heading of 90 degrees
             ' therefore points straight up the screen, intDiameter pixels from the centre.
             intOrientationEndY = CInt(intPixelY - (intDiameter * Math.Sin(ftnDegreeToRadian(tbpBotPose.Orientation))))
-            frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.Yellow, intPixelX, intPixelY, intOrientationEndX, intOrientationEndY)
+            g.DrawLine(Pens.Yellow, intPixelX, intPixelY, intOrientationEndX, intOrientationEndY)
             ' This is drawn after the disc so the outline stays visible on top of it.
             If Not boolBotIsMoving Then
                 subDrawBotUncertaintyOutline()
             End If
-            frmTorreRioTop.myMap.CreateGraphics.Flush()
-            frmTorreRioTop.myMap.CreateGraphics.Dispose()
+            g.Flush()
+            g.Dispose()
         End If
 
 
@@ -141,12 +142,13 @@ Module modMapDraw
 
             'don't erase the position if it hasn't been set
             If tmcOldBotLocation.X = 0 And tmcOldBotLocation.Y = 0 Then Exit Sub
-            frmTorreRioTop.myMap.CreateGraphics.DrawArc(Pens.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
-            frmTorreRioTop.myMap.CreateGraphics.FillEllipse(Brushes.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter)
+            Dim g As Graphics = frmTorreRioTop.myMap.CreateGraphics
+            g.DrawArc(Pens.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter, 0, 360)
+            g.FillEllipse(Brushes.White, intPixelX, intPixelY, sngZoomedDiameter, sngZoomedDiameter)
 
 
-            frmTorreRioTop.myMap.CreateGraphics.Flush()
-            frmTorreRioTop.myMap.CreateGraphics.Dispose()
+            g.Flush()
+            g.Dispose()
         End If
     End Sub
 
@@ -185,21 +187,22 @@ Module modMapDraw
 
 
             'orientation start point = 1 uncertainty
-            frmTorreRioTop.myMap.CreateGraphics.DrawRectangle(Pens.YellowGreen, shtMinimumX * sngZoom, shtMinimumY * sngZoom, (shtMaximumX - shtMinimumX) * sngZoom, (shtMaximumY - shtMinimumY) * sngZoom)
+            Dim g As Graphics = frmTorreRioTop.myMap.CreateGraphics
+            g.DrawRectangle(Pens.YellowGreen, shtMinimumX * sngZoom, shtMinimumY * sngZoom, (shtMaximumX - shtMinimumX) * sngZoom, (shtMaximumY - shtMinimumY) * sngZoom)
             ' The two lines mark heading plus and minus the heading uncertainty. CShort rounds
             ' each angle to whole degrees before conversion.
-            frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.YellowGreen, _
+            g.DrawLine(Pens.YellowGreen, _
                                                        intPixelX, _
                                                        intPixelY, _
                                                        CInt(intPixelX + (sngZoomedDiameter * Math.Cos(ftnDegreeToRadian(CShort(tbpBotPose.Orientation + tbpBotPose.OrientationUncertainty))))), _
                                                        CInt(intPixelY - (sngZoomedDiameter * Math.Sin(ftnDegreeToRadian(CShort(tbpBotPose.Orientation + tbpBotPose.OrientationUncertainty))))))
-            frmTorreRioTop.myMap.CreateGraphics.DrawLine(Pens.YellowGreen, _
+            g.DrawLine(Pens.YellowGreen, _
                                                        CSng(intPixelX), _
                                                        tbpBotPose.Location.Y * sngZoom, _
                                                        CSng(CInt(intPixelX + (sngZoomedDiameter * Math.Cos(ftnDegreeToRadian(CShort(tbpBotPose.Orientation - tbpBotPose.OrientationUncertainty)))))), _
                                                        CSng(CInt(intPixelY - (sngZoomedDiameter * Math.Sin(ftnDegreeToRadian(CShort(tbpBotPose.Orientation - tbpBotPose.OrientationUncertainty)))))))
-            frmTorreRioTop.myMap.CreateGraphics.Flush()
-            frmTorreRioTop.myMap.CreateGraphics.Dispose()
+            g.Flush()
+            g.Dispose()
         End If
     End Sub
 

@@ -25,6 +25,9 @@ Module modObstacle
                     frmDebug.subWriteLogs(Color.Green, "               Obstacle Vector =" & trvObstacleVector.sngRange & " @ " & trvObstacleVector.sngAngle & " degrees")
                     ptcObstacle = ftnLocationFromEstimatedPose(ftnObstacleAvoid, trvObstacleVector)
                     subDrawSmallPurpleCircle(ptcObstacle)
+                    ' A reflexive IR contact reports range 0; the turns below take it as six inches,
+                    ' the distance the bot backs up, as a range of 0 would make their angle infinite.
+                    If trvObstacleVector.sngRange = 0 Then trvObstacleVector.sngRange = sngSixInches
                     ' When more than 18 inches of clearance remain, the bot drives to 12 inches
                     ' short of the obstacle. Example: 30 inches clear gives an 18-inch move.
                     If fltObstacleDistance > ftnInchesToMapUnits(18) Then
@@ -42,7 +45,7 @@ Module modObstacle
                         ftnObstacleAvoid = ftnLocalize_Top(ftnObstacleAvoid)       'Update position after backing up
                         ' A negative angle turns the bot left (orientation increases), otherwise
                         ' right. The turn shrinks with range: 10 * 12in / range gives 10 degrees
-                        ' at 12 inches and 5 at 24. A range of 0 makes this Single ratio infinite.
+                        ' at 12 inches and 5 at 24.
                         If ftnConvertTo180(trvObstacleVector.sngAngle) < 0 Then
                             strStatusDriving = intDrivingSequenceNumber & ":  Avoiding Obstacle - Turning Left"
                             frmTorreRioTop.subUpdateStatusLine()

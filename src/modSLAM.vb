@@ -864,8 +864,10 @@ Module modSLAM
 
         subCheckMapArrayLimits(tmcLocationToCheck.X, tmcLocationToCheck.Y)
 
+        Dim tmcWorkLocation As typeMapCoordinate
         ' The target must be free in the navigation map and have at least one raw cell under 120
-        ' in the four corner boxes offset 2 to 3 inches.
+        ' in the four corner boxes offset 2 to 3 inches, each cell held inside the map as
+        ' ftnLocationUnexplored does.
         If byteNavigationMap(tmcLocationToCheck.X, tmcLocationToCheck.Y) < 120 Then
 
             For intCheckboxX As Integer = sngTwoInches To ftnInchesToMapUnits(3)
@@ -873,10 +875,14 @@ Module modSLAM
                 For intCheckboxY As Integer = sngTwoInches To ftnInchesToMapUnits(3)
 
 
-                    If byteSlamRawMapArray(tmcLocationToCheck.X + intCheckboxX, tmcLocationToCheck.Y + intCheckboxY) < 120 Then ftnLocationReachable = True
-                    If byteSlamRawMapArray(tmcLocationToCheck.X - intCheckboxX, tmcLocationToCheck.Y + intCheckboxY) < 120 Then ftnLocationReachable = True
-                    If byteSlamRawMapArray(tmcLocationToCheck.X + intCheckboxX, tmcLocationToCheck.Y - intCheckboxY) < 120 Then ftnLocationReachable = True
-                    If byteSlamRawMapArray(tmcLocationToCheck.X - intCheckboxX, tmcLocationToCheck.Y - intCheckboxY) < 120 Then ftnLocationReachable = True
+                    tmcWorkLocation = ftnCheckMapArrayLimits(ftnConvertToTMC(tmcLocationToCheck.X + intCheckboxX, tmcLocationToCheck.Y + intCheckboxY))
+                    If byteSlamRawMapArray(tmcWorkLocation.X, tmcWorkLocation.Y) < 120 Then ftnLocationReachable = True
+                    tmcWorkLocation = ftnCheckMapArrayLimits(ftnConvertToTMC(tmcLocationToCheck.X - intCheckboxX, tmcLocationToCheck.Y + intCheckboxY))
+                    If byteSlamRawMapArray(tmcWorkLocation.X, tmcWorkLocation.Y) < 120 Then ftnLocationReachable = True
+                    tmcWorkLocation = ftnCheckMapArrayLimits(ftnConvertToTMC(tmcLocationToCheck.X + intCheckboxX, tmcLocationToCheck.Y - intCheckboxY))
+                    If byteSlamRawMapArray(tmcWorkLocation.X, tmcWorkLocation.Y) < 120 Then ftnLocationReachable = True
+                    tmcWorkLocation = ftnCheckMapArrayLimits(ftnConvertToTMC(tmcLocationToCheck.X - intCheckboxX, tmcLocationToCheck.Y - intCheckboxY))
+                    If byteSlamRawMapArray(tmcWorkLocation.X, tmcWorkLocation.Y) < 120 Then ftnLocationReachable = True
 
                 Next
             Next

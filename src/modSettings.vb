@@ -4,7 +4,7 @@ Imports System.Net
 
 Namespace TorreRio
 Public Module modSettings
-    Public Sub SaveSettings(ByVal strFileName As String)
+    Public Function SaveSettings(ByVal strFileName As String) As Boolean
         Try
             'save all of the settings values...
             Dim selectSettings As New BotSettings
@@ -101,14 +101,15 @@ Public Module modSettings
                 .xml_boolEnableArm = frmArm.boolEnableArm
             End With
             ' A failed write in SaveSettingsXml raises an exception that reaches the Catch below,
-            ' and the redraw is skipped.
+            ' and the redraw is skipped and False returned.
             selectSettings.SaveSettingsXml(strFileName)
+            SaveSettings = True
 
             frmTorreRioTop.subGuiUpdate()
         Catch ex As Exception
             frmDebug.subWriteLogs(Color.Green, " EXCEPTION in SaveSettings")
         End Try
-    End Sub
+    End Function
 
     Public Sub LoadSettings(ByVal strFileName As String)
         Try

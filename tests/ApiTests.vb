@@ -255,6 +255,18 @@ Public Class ApiTests
                 Assert.Equal(strOK, apiCaller.ftnSend("set diameter 23"))
                 Assert.Equal(strOK, apiCaller.ftnSend("save settings"))
                 Assert.Contains("<xml_sngBotDiameter>23</xml_sngBotDiameter>", IO.File.ReadAllText("TorreRio_Settings.xml"))
+                ' A save that fails (a folder stands at the file's name) leaves the settings changed.
+                IO.File.Move("TorreRio_Settings.xml", "ApiTestSettings.xml")
+                IO.Directory.CreateDirectory("TorreRio_Settings.xml")
+                Try
+                    boolSettingsChanged = True
+                    apiCaller.ftnSend("save settings")
+                    Assert.True(boolSettingsChanged)
+                Finally
+                    IO.Directory.Delete("TorreRio_Settings.xml")
+                    IO.File.Move("ApiTestSettings.xml", "TorreRio_Settings.xml")
+                    boolSettingsChanged = False
+                End Try
                 Assert.Equal(strOK, apiCaller.ftnSend("set diameter 19"))
                 Assert.Equal(strOK, apiCaller.ftnSend("load settings TorreRio_Settings.xml"))
                 Assert.Equal(23, sngBotDiameter)

@@ -178,6 +178,9 @@ Public Class ArmTests
             taaAngles = AppFixture.ftnOnUi(Function() frm.ftnGetArmAngles(True))
             Assert.InRange(taaAngles.sngShoulder, -0.5, 0.5)
             Assert.InRange(taaAngles.sngElbow, -0.5, 0.5)
+            ' Called from another thread, the arm moves on the window's thread and the caller is told so.
+            Assert.True(frm.ftnPlaceGripperAtPoint(tpcTarget, 9))
+            Assert.True(frm.ftnAimCameraAtPoint(tpcTarget, 9999))
         Finally
             frmArm.intArmSegmentSelect = 2
             subCloseArm()

@@ -139,6 +139,10 @@ Public Class BotTests
             Assert.StartsWith("OK 60 90", ftnCommand("pose"))
             boolGBotSelected = False : boolER1Selected = True
             Assert.StartsWith("OK 60 90", ftnCommand("pose"))
+            ' RoboRealm's camera-tracked bot gives its position in the ER1's form.
+            boolER1Selected = False : boolRoboRealmBotSelected = True
+            Assert.Equal("OK 60 90", ftnCommand("position"))
+            boolRoboRealmBotSelected = False : boolER1Selected = True
             ' ftnBotStop hands its holding power to the board as "stop <power>".
             boolDebugER1IF = True
             AppFixture.ftnOnUi(Function() ftnBotStop(tbpBotPose, 20))
@@ -149,7 +153,7 @@ Public Class BotTests
             Assert.Contains("Speech:  Hello there", AppFixture.ftnLog().Substring(intLogStart))
         Finally
             boolDebugER1IF = False
-            boolHeroSelected = False : boolGBotSelected = False : boolER1Selected = True
+            boolHeroSelected = False : boolGBotSelected = False : boolRoboRealmBotSelected = False : boolER1Selected = True
             boolStop = True
             strTypeOfMove = ""
         End Try

@@ -238,6 +238,50 @@ Public Class LocalizationTests
     End Sub
 
     ''' <summary>
+    ''' The simulated landmark sweep counts a landmark that lies on one of its rays as recognized.
+    ''' </summary>
+    <Fact>
+    Public Sub SimulatedLandmarkSweepRecognizesALandmarkAhead()
+        Dim tbpSaved As typeBotPose = tbpBotPose
+        Dim tlmSaved() As typeLandMark = CType(tlmLandMarkArray.Clone(), typeLandMark())
+        Try
+            tbpBotPose = ftnPose(60, 90, 0)
+            tlmLandMarkArray(5).LandMarkLocation = ftnConvertToTMC(80, 90)
+            tlmLandMarkArray(5).LandMarkRecognized = 0
+            subFindLmSimulated()
+            Assert.True(tlmLandMarkArray(5).LandMarkRecognized > 0)
+        Finally
+            tlmLandMarkArray = tlmSaved
+            tbpBotPose = tbpSaved
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Explore's check that a spot can be reached looks a few inches around it; at the map's edge
+    ''' the cells past it are taken from the edge, and a free one inside still makes it reachable.
+    ''' </summary>
+    <Fact>
+    Public Sub ExploreReachesASpotAtTheMapEdge()
+        Dim bytNavigationSaved(,) As Byte = byteNavigationMap, bytRawSaved(,) As Byte = byteSlamRawMapArray
+        Try
+            Dim intWidth As Integer = UBound(byteNavigationMap, 1), intHeight As Integer = UBound(byteNavigationMap, 2)
+            byteNavigationMap = New Byte(intWidth, intHeight) {}
+            byteSlamRawMapArray = New Byte(intWidth, intHeight) {}
+            For intX As Integer = 0 To intWidth
+                For intY As Integer = 0 To intHeight
+                    byteSlamRawMapArray(intX, intY) = 127
+                Next
+            Next
+            Assert.False(ftnLocationReachable(ftnConvertToTMC(intWidth, 50)))
+            byteSlamRawMapArray(intWidth - CInt(sngTwoInches), 50 + CInt(sngTwoInches)) = 0
+            Assert.True(ftnLocationReachable(ftnConvertToTMC(intWidth, 50)))
+        Finally
+            byteNavigationMap = bytNavigationSaved
+            byteSlamRawMapArray = bytRawSaved
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Tools > Localize matches a scan made at a known pose against the map and moves the bot
     ''' there from a nearby estimate; the map's context menu Localize with a scan that fits nowhere
     ''' reports the failure and keeps the estimate.

@@ -87,8 +87,8 @@ Namespace DirectShowLib
         End Sub
 
         ''' <summary>
-        ''' Like a camera driver's capture pin, lists first the format it is set to (the first frame's
-        ''' size), then every format it offers (each frame size found, in file order).
+        ''' Like a camera driver's capture pin, lists every format it offers (each frame size found, in
+        ''' file order).
         ''' </summary>
         Public Function EnumMediaTypes(ByRef ppEnum As IEnumMediaTypes) As Integer Implements IPin.EnumMediaTypes
             Dim lstSizes As New List(Of Drawing.Size)
@@ -97,7 +97,6 @@ Namespace DirectShowLib
                 Dim szFrame As New Drawing.Size(imgFrame.Width, imgFrame.Height)
                 If Not lstSizes.Contains(szFrame) Then lstSizes.Add(szFrame)
             Next
-            If lstSizes.Count > 0 Then lstSizes.Insert(0, lstSizes(0))
             ppEnum = New MediaTypeList(lstSizes)
             Return 0
         End Function
