@@ -6,8 +6,8 @@ Partial Public Class TorreRioClass
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Any exception abandons all remaining start-up steps. It is only logged, so later steps such
-    ''' as speech and the first redraw do not run.
+    ''' Any exception abandons all remaining start-up steps. It is logged with its cause, and later
+    ''' steps such as speech and the first redraw do not run.
     ''' </summary>
     Sub subInitialize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Try
@@ -102,7 +102,7 @@ Partial Public Class TorreRioClass
 
             Call subRedraw(tbpBotPose)
         Catch ex As Exception
-            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subInitialize")
+            frmDebug.subWriteLogs(Color.Green, " EXCEPTION in subInitialize :  " & ex.ToString)
         End Try
     End Sub
 

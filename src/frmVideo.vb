@@ -270,6 +270,9 @@ Public Class frmVideo
                     ' Shown after recognition, which hands back the frame with the faces boxed and
                     ' named.
                     bmpFrameGrab = frame.ToBitmap()
+                    frame.Dispose()
+                    ' The frame shown before is freed once the new one takes its place.
+                    If picVideo.Image IsNot Nothing Then picVideo.Image.Dispose()
                     picVideo.Image = bmpFrameGrab
                     Me.Refresh()
                     'Save a Bitmap file if required

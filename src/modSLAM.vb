@@ -687,6 +687,10 @@ Module modSLAM
         ' screen.
         If frmTorreRioTop.InvokeRequired = False Then
 
+            ' The SLAM picture is displayed as it is; the smooth and edge modes display a
+            ' processed copy in its place and leave bmpSlamMap itself unchanged.
+            bmpMap = bmpSlamMap
+
             If frmSlam.mnuMapRaw.Checked Then
 
                 strStatusDriving = "SLAM Raw Map"
@@ -702,7 +706,7 @@ Module modSLAM
                 Dim cvimSmoothMap As Image(Of Gray, Byte)
                 ' Shrinking and regrowing blurs away single-pixel noise before the 129 threshold.
                 cvimSmoothMap = cvimSlamMap.Convert(Of Gray, Byte)().PyrDown.PyrUp.SmoothGaussian(3).ThresholdBinary(New Gray(129), New Gray(255))
-                bmpSlamMap = cvimSmoothMap.ToBitmap()
+                bmpMap = cvimSmoothMap.ToBitmap()
 
                 strStatusDriving = "SLAM Smooth Map"
 
@@ -710,18 +714,13 @@ Module modSLAM
 
                 Dim cvimCannySlamMap As Image(Of Gray, Byte)
                 cvimCannySlamMap = cvimSlamMap.Convert(Of Gray, Byte)().PyrDown.PyrUp.Canny(New Gray(64), New Gray(120))
-                bmpSlamMap = cvimCannySlamMap.Not.ToBitmap()
+                bmpMap = cvimCannySlamMap.Not.ToBitmap()
 
                 strStatusDriving = "SLAM Edge Map "
 
             End If
 
             frmTorreRioTop.subUpdateStatusLine()
-
-
-            ' The displayed map is replaced by the processed bitmap. The smooth and edge modes
-            ' thereby overwrite bmpSlamMap itself.
-            bmpMap = bmpSlamMap
 
 
             frmTorreRioTop.subGuiUpdate()

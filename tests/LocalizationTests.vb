@@ -480,6 +480,10 @@ Public Class LocalizationTests
             Next
             Assert.Equal(sngLinearVelocity, sngBotLinearVelocityPlanned)
             Assert.Equal(sngAngularVelocity, sngBotAngularVelocity)
+            ' Map > Smooth shows a smoothed copy: the SLAM picture keeps the no-go block's grey.
+            AppFixture.subOnUi(Sub() My.MyProject.Forms.frmSlam.mnuMapSmooth.PerformClick())
+            Assert.Equal(Color.FromArgb(223, 223, 223).ToArgb, AppFixture.ftnOnUi(Function() bmpSlamMap.GetPixel(32, 112).ToArgb))
+            AppFixture.subOnUi(Sub() My.MyProject.Forms.frmSlam.mnuMapRaw.PerformClick())
 
             IO.File.Delete(IO.Path.Combine(Microsoft.Kinect.KinectSensor.DepthFolder, "a.pgm"))
             Dim sngRanges() As Single = ftnWriteDepthFrame("b", ftnPose(63, 88, 48))

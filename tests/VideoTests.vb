@@ -141,9 +141,10 @@ Public Class VideoTests
             subVideoOn()
             Dim frm As frmVideo = ftnVideo()
             Assert.True(AppFixture.ftnOnUi(Function() frm.Visible))
-            Dim lstSeen As New List(Of Color)
+            Dim lstSeen As New List(Of Color), imgFirst As Image = Nothing
             Assert.True(AppFixture.ftnWaitFor(
                 Function()
+                    If imgFirst Is Nothing Then imgFirst = AppFixture.ftnOnUi(Function() frm.picVideo.Image)
                     Dim colPixel As Color = AppFixture.ftnOnUi(Function() If(frm.picVideo.Image Is Nothing, Color.Empty, CType(frm.picVideo.Image, Bitmap).GetPixel(10, 10)))
                     If colPixel <> Color.Empty AndAlso (lstSeen.Count = 0 OrElse lstSeen.Last() <> colPixel) Then lstSeen.Add(colPixel)
                     Return lstSeen.Count >= 3
@@ -153,6 +154,8 @@ Public Class VideoTests
             Assert.Equal(lstSeen(0).ToArgb(), lstSeen(2).ToArgb())
             Assert.NotEqual(lstSeen(0).ToArgb(), lstSeen(1).ToArgb())
             Assert.Equal(New Size(ticCameraResolution.X, ticCameraResolution.Y), AppFixture.ftnOnUi(Function() frm.picVideo.Image.Size))
+            ' A frame shown is freed once the next one takes its place.
+            Assert.Throws(Of ArgumentException)(Function() imgFirst.Width)
 
             ' Tools > Video again closes the window and stops the frames.
             AppFixture.subOnUi(Sub() frmTop.mnuVideo.PerformClick())

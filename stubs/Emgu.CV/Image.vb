@@ -142,6 +142,11 @@ Namespace Emgu.CV
             Return New Image(Of TColor, TDepth)(matOut)
         End Function
 
+        ''' <summary>Frees the pixels.</summary>
+        Public Sub Dispose()
+            matImage.Dispose()
+        End Sub
+
         ''' <summary>A 24-bit colour bitmap of the image (gray images come out with equal channels).</summary>
         Public Function ToBitmap() As Drawing.Bitmap
             Dim bmpOut As New Drawing.Bitmap(Width, Height, PixelFormat.Format24bppRgb)
